@@ -1,0 +1,5 @@
+Namespace Components
+    Partial Public NotInheritable Class DRAVOLIOFilePickerControl
+
+    End Class
+End Namespace

@@ -1,0 +1,19 @@
+Option Strict On
+Option Explicit On
+Option Infer Off
+
+
+Namespace Components.Governance
+    ''' <summary>
+    ''' Ready is member 0, the value of an unassigned status.
+    ''' </summary>
+    Friend Enum DRAVOLIOMultilineTextBoxReadinessStatus
+        Ready
+        BlockedByMissingMultilinePolicy
+        BlockedByMissingInputBaseRoute
+        BlockedByMissingMultilineEditingRoute
+        BlockedByNativeTextBoxRoute
+        BlockedByParallelEditorRoute
+        BlockedByPublicApiLeak
+    End Enum
+End Namespace

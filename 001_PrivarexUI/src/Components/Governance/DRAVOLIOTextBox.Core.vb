@@ -1,0 +1,18 @@
+Option Strict On
+Option Explicit On
+Option Infer Off
+
+
+Namespace Components.Governance
+    ''' <summary>
+    ''' Ready is member 0, the value of an unassigned status.
+    ''' </summary>
+    Friend Enum DRAVOLIOTextBoxReadinessStatus
+        Ready
+        BlockedByMissingTextPolicy
+        BlockedByMissingInputBaseRoute
+        BlockedByMissingValidationRoute
+        BlockedByNativeTextBoxRoute
+        BlockedByPublicApiLeak
+    End Enum
+End Namespace

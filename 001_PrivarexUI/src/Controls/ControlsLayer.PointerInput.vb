@@ -1,0 +1,5 @@
+Namespace Controls
+Partial Friend NotInheritable Class ControlsLayer
+
+End Class
+End Namespace

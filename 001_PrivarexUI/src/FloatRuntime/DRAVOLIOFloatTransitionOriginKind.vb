@@ -1,0 +1,19 @@
+Namespace FloatRuntime
+
+    Friend Enum DRAVOLIOFloatTransitionOriginKind
+        ''' <summary>
+        ''' Auto is zero and therefore the default origin.
+        ''' </summary>
+        Auto
+        BoundsCenter
+        BoundsTopLeft
+        BoundsTopCenter
+        BoundsBottomLeft
+        BoundsBottomCenter
+        AnchorTopLeft
+        AnchorTopCenter
+        AnchorBottomLeft
+        AnchorBottomCenter
+    End Enum
+
+End Namespace

@@ -1,0 +1,13 @@
+Namespace Virtualization
+
+    Friend Enum DRAVOLIOVirtualizationConsumerKind
+        LinearTextList
+        MultiModeItemList
+        TabularDataGrid
+        HierarchicalTree
+        TileSurface
+        PopupList
+        FileExplorerSurface
+    End Enum
+
+End Namespace

@@ -1,0 +1,10 @@
+Namespace Virtualization
+
+    Friend Enum DRAVOLIOVirtualizationExtentStrategy
+        EstimatedFixedExtent
+        EstimatedWithMeasuredOverrides
+        HierarchicalVisibleProjection
+        TileGridMeasuredCells
+    End Enum
+
+End Namespace
