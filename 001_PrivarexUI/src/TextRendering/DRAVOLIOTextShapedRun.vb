@@ -67,7 +67,7 @@ Friend NotInheritable Class DRAVOLIOTextShapedRun
             ' A paint without a typeface is shaped with the default typeface rather than failing.
             Dim typeface As SkiaSharp.SKTypeface = If(paint.Typeface, SkiaSharp.SKTypeface.Default)
             ' Scale 1 and skew 0, so positions use the paint's text size with no stretching.
-            Using font As New SkiaSharp.SKFont(typeface, paint.TextSize, 1.0F, 0.0F)
+            Using font As New SkiaSharp.SKPaint() With {.Typeface = typeface, .TextSize = paint.TextSize, .TextScaleX = 1.0F, .TextSkewX = 0.0F}
                 Using shaper As New SkiaSharp.HarfBuzz.SKShaper(typeface)
                     Dim shapingResult As SkiaSharp.HarfBuzz.SKShaper.Result = shaper.Shape(text, font)
                     If shapingResult Is Nothing OrElse shapingResult.Points Is Nothing OrElse shapingResult.Clusters Is Nothing Then
