@@ -127,7 +127,7 @@ Namespace Application
             ' pass throws.
             _compositionApplying = True
             Try
-                Dim sizeContext = Global.Privarex.UI.Layout.DRAVOLIOSizeLayoutIntegrationGateway.FromTheme(ctx, Nothing)
+                Dim sizeContext = Global.Privarex.UI.Layout.DRAVOLIOSizeLayoutIntegrationGateway.FromTheme(ctx)
                 Dim measureContext As New Composition.DRAVOLIOLayoutMeasureContext(New SKSize(viewportLogical.Width, viewportLogical.Height), sizeContext, diagnosticBag)
                 layout.Measure(measureContext)
 
@@ -237,7 +237,7 @@ Namespace Application
             If ctx Is Nothing Then Return
             Dim diagnosticBag As New Composition.DRAVOLIOLayoutDiagnosticBag()
             Try
-                Dim sizeContext = Layout.DRAVOLIOSizeLayoutIntegrationGateway.FromTheme(ctx, Nothing)
+                Dim sizeContext = Layout.DRAVOLIOSizeLayoutIntegrationGateway.FromTheme(ctx)
                 Dim arrangeContext As New Composition.DRAVOLIOLayoutArrangeContext(_compositionViewportLogical, sizeContext, diagnosticBag, AddressOf _compositionScrollState.GetOffset)
                 Dim arrangeResult = _compositionLayout.Arrange(arrangeContext)
                 If _compositionScrollState.ApplyRequests(If(arrangeResult Is Nothing, Nothing, arrangeResult.ScrollRequests), _compositionScrollKeyPrefix, ctx) Then

@@ -81,12 +81,12 @@ Namespace Architecture
         Private Shared Function ResolveFocusStates(descriptor As DRAVOLIOComponentDescriptor) As DRAVOLIOInteractionState
             Select Case descriptor.FocusRole
                 Case DRAVOLIOFocusRole.None,
-                 DRAVOLIOFocusRole.Passive
+                 DRAVOLIOFocusRole.NotFocusable
                     Return DRAVOLIOInteractionState.None
 
                 Case DRAVOLIOFocusRole.Focusable,
-                 DRAVOLIOFocusRole.Composite,
-                 DRAVOLIOFocusRole.Proxy
+                 DRAVOLIOFocusRole.FocusScope,
+                 DRAVOLIOFocusRole.ModalFocusScope
                     Return DRAVOLIOInteractionState.Focused
 
                 Case Else

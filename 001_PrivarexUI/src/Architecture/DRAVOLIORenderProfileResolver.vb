@@ -36,7 +36,7 @@ Namespace Architecture
         Private Shared Sub AddSurfaceLayers(descriptor As DRAVOLIOComponentDescriptor, layers As DRAVOLIORenderLayerSet)
             ' A surface is drawn when either a material or a theme surface role is set.
             If descriptor.MaterialRole <> DRAVOLIOMaterialRole.None OrElse
-               descriptor.ThemeSurfaceRole <> DRAVOLIOThemeSurfaceRole.None Then
+               descriptor.ThemeSurfaceRole <> PrivarexUISurfaceRole.None Then
 
                 layers.Add(DRAVOLIORenderLayer.Surface)
             End If
@@ -70,10 +70,10 @@ Namespace Architecture
                 Case DRAVOLIOShadowRole.None
                     Return
 
-                ' This is a numeric range. Any member declared between SurfaceSm and FoldVoid gets
+                ' This is a numeric range. Any member declared between Control and Tooltip gets
                 ' a shadow, and members outside it throw, so reordering the enum changes the
                 ' result.
-                Case DRAVOLIOShadowRole.SurfaceSm To DRAVOLIOShadowRole.FoldVoid
+                Case DRAVOLIOShadowRole.Control To DRAVOLIOShadowRole.Tooltip
                     layers.Add(DRAVOLIORenderLayer.Shadow)
 
                 Case Else
@@ -85,14 +85,14 @@ Namespace Architecture
             Select Case descriptor.ThemeColorRole
                 ' Field outline colours always get a border. Otherwise a border needs material,
                 ' radius and surface family all set.
-                Case PrivarexUIColorRole.FieldOutline,
-                 PrivarexUIColorRole.FieldFocus
+                Case PrivarexUIColorRole.Border,
+                 PrivarexUIColorRole.BorderStrong
                     layers.Add(DRAVOLIORenderLayer.Border)
 
                 Case Else
                     If descriptor.MaterialRole <> DRAVOLIOMaterialRole.None AndAlso
                        descriptor.RadiusRole <> DRAVOLIORadiusRole.None AndAlso
-                       descriptor.SurfaceFamily <> DRAVOLIOSurfaceFamily.None Then
+                       descriptor.SurfaceFamily <> Values.CommonEnums.SurfaceFamily.None Then
 
                         layers.Add(DRAVOLIORenderLayer.Border)
                     End If
@@ -132,12 +132,12 @@ Namespace Architecture
         Private Shared Sub AddFocusLayers(descriptor As DRAVOLIOComponentDescriptor, layers As DRAVOLIORenderLayerSet)
             Select Case descriptor.FocusRole
                 Case DRAVOLIOFocusRole.None,
-                 DRAVOLIOFocusRole.Passive
+                 DRAVOLIOFocusRole.NotFocusable
                     Return
 
                 Case DRAVOLIOFocusRole.Focusable,
-                 DRAVOLIOFocusRole.Composite,
-                 DRAVOLIOFocusRole.Proxy
+                 DRAVOLIOFocusRole.FocusScope,
+                 DRAVOLIOFocusRole.ModalFocusScope
                     layers.Add(DRAVOLIORenderLayer.Focus)
 
                 Case Else

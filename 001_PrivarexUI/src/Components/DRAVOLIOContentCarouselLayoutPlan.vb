@@ -132,15 +132,15 @@ Friend NotInheritable Class DRAVOLIOContentCarouselLayoutPlan
         ' and side cards appear only in Comfortable and Dense, and the detail also appears in
         ' Compact.
         Dim showHeader = safeProfile.Mode <> DRAVOLIOResponsiveLayoutMode.Collapsed
-        Dim showHeaderSummary = safeProfile.Mode = DRAVOLIOResponsiveLayoutMode.Comfortable OrElse safeProfile.Mode = DRAVOLIOResponsiveLayoutMode.Dense
+        Dim showHeaderSummary = safeProfile.Mode = DRAVOLIOResponsiveLayoutMode.Full OrElse safeProfile.Mode = DRAVOLIOResponsiveLayoutMode.Dense
         Dim showFooter = safeProfile.Mode <> DRAVOLIOResponsiveLayoutMode.Collapsed
-        Dim showBoundaryText = safeProfile.Mode = DRAVOLIOResponsiveLayoutMode.Comfortable OrElse safeProfile.Mode = DRAVOLIOResponsiveLayoutMode.Dense
-        Dim showSideCards = safeProfile.Mode = DRAVOLIOResponsiveLayoutMode.Comfortable OrElse safeProfile.Mode = DRAVOLIOResponsiveLayoutMode.Dense
+        Dim showBoundaryText = safeProfile.Mode = DRAVOLIOResponsiveLayoutMode.Full OrElse safeProfile.Mode = DRAVOLIOResponsiveLayoutMode.Dense
+        Dim showSideCards = safeProfile.Mode = DRAVOLIOResponsiveLayoutMode.Full OrElse safeProfile.Mode = DRAVOLIOResponsiveLayoutMode.Dense
         Dim showNavButtons = safeProfile.Mode <> DRAVOLIOResponsiveLayoutMode.Collapsed
         Dim showSubtitle = safeProfile.Mode <> DRAVOLIOResponsiveLayoutMode.Collapsed
-        Dim showDetail = safeProfile.Mode = DRAVOLIOResponsiveLayoutMode.Comfortable OrElse safeProfile.Mode = DRAVOLIOResponsiveLayoutMode.Dense OrElse safeProfile.Mode = DRAVOLIOResponsiveLayoutMode.Compact
+        Dim showDetail = safeProfile.Mode = DRAVOLIOResponsiveLayoutMode.Full OrElse safeProfile.Mode = DRAVOLIOResponsiveLayoutMode.Dense OrElse safeProfile.Mode = DRAVOLIOResponsiveLayoutMode.Compact
         ' Comfortable and Dense allow 8 indicators; every other mode allows 5.
-        Dim maxIndicators = If(safeProfile.Mode = DRAVOLIOResponsiveLayoutMode.Comfortable OrElse safeProfile.Mode = DRAVOLIOResponsiveLayoutMode.Dense, 8, 5)
+        Dim maxIndicators = If(safeProfile.Mode = DRAVOLIOResponsiveLayoutMode.Full OrElse safeProfile.Mode = DRAVOLIOResponsiveLayoutMode.Dense, 8, 5)
 
         ' Arguments are positional and must stay in the constructor's order. A hidden header or
         ' footer gets height 0. With chromeScale 1.25 the inset is 20 and the header is 52.5.

@@ -130,7 +130,7 @@ Namespace Components
             ' The description appears only in Spacious or Dense mode, and compactOverride hides it
             ' in any mode.
             Dim showDescription = Not compactOverride AndAlso
-                                  (safeProfile.Mode = DRAVOLIOResponsiveLayoutMode.Spacious OrElse
+                                  (safeProfile.Mode = DRAVOLIOResponsiveLayoutMode.Full OrElse
                                    safeProfile.Mode = DRAVOLIOResponsiveLayoutMode.Dense)
             ' The summary ignores compactOverride; only Minimal and Collapsed hide it.
             Dim showSummary = safeProfile.Mode <> DRAVOLIOResponsiveLayoutMode.Minimal AndAlso
@@ -142,7 +142,7 @@ Namespace Components
             ' otherwise. A tight form raises either to 58, so stacked rows are at least 58 before
             ' scaling. Example: contentScale 1.25 gives 60 px for a roomy Spacious row and 72.5 px
             ' for a tight one.
-            Dim defaultRowHeight = If(compactOverride OrElse safeProfile.Mode <> DRAVOLIOResponsiveLayoutMode.Spacious, 40.0F, 48.0F)
+            Dim defaultRowHeight = If(compactOverride OrElse safeProfile.Mode <> DRAVOLIOResponsiveLayoutMode.Full, 40.0F, 48.0F)
             If isTightForm Then
                 defaultRowHeight = Math.Max(defaultRowHeight, 58.0F)
             End If

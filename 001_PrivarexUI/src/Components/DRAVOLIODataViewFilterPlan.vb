@@ -42,8 +42,8 @@ Namespace Components
 
         Friend ReadOnly Property IsComparison As Boolean
             Get
-                ' Any operator other than None makes this a comparison token.
-                Return OperatorKind <> DRAVOLIODataViewFilterOperator.None
+                ' Any operator other than Contains (the text search) makes this a comparison token.
+                Return OperatorKind <> DRAVOLIODataViewFilterOperator.Contains
             End Get
         End Property
     End Class

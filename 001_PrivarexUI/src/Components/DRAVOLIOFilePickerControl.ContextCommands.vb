@@ -147,8 +147,8 @@ Namespace Components
             Catch ex As Exception
                 DRAVOLIOExceptionSilencer.SwallowFileSystemBoundary(
                 ex,
-                options:=Nothing,
-                operation:=NameOf(TryRenameEntry))
+                context:=Nothing,
+                memberName:=NameOf(TryRenameEntry))
 
                 errorMessage = "Could not resolve the parent folder."
                 Return False
@@ -200,8 +200,8 @@ Namespace Components
             Catch ex As Exception
                 DRAVOLIOExceptionSilencer.SwallowFileSystemBoundary(
                 ex,
-                options:=Nothing,
-                operation:=NameOf(TryRenameEntry))
+                context:=Nothing,
+                memberName:=NameOf(TryRenameEntry))
 
                 ' The system's exception text is passed to the caller. "Rename failed." is used
                 ' only when that text is blank.
@@ -282,8 +282,8 @@ Namespace Components
             Catch ex As Exception
                 DRAVOLIOExceptionSilencer.SwallowNativeInterop(
                 ex,
-                options:=Nothing,
-                operation:=NameOf(OpenEntryInWindowsShell))
+                context:=Nothing,
+                memberName:=NameOf(OpenEntryInWindowsShell))
             End Try
         End Sub
 
@@ -316,8 +316,8 @@ Namespace Components
             Catch ex As Exception
                 DRAVOLIOExceptionSilencer.SwallowFileSystemBoundary(
                 ex,
-                options:=Nothing,
-                operation:=NameOf(ShowEntryProperties))
+                context:=Nothing,
+                memberName:=NameOf(ShowEntryProperties))
             End Try
         End Sub
 
@@ -338,8 +338,8 @@ Namespace Components
                 Catch ex As Exception
                     DRAVOLIOExceptionSilencer.SwallowClipboardBoundary(
                     ex,
-                    options:=Nothing,
-                    operation:=NameOf(CopyEntryPathToClipboard))
+                    context:=Nothing,
+                    memberName:=NameOf(CopyEntryPathToClipboard))
                 End Try
             End If
         End Sub
@@ -381,8 +381,8 @@ Namespace Components
             Catch ex As Exception
                 DRAVOLIOExceptionSilencer.SwallowClipboardBoundary(
                 ex,
-                options:=Nothing,
-                operation:=NameOf(CopyEntryToClipboard))
+                context:=Nothing,
+                memberName:=NameOf(CopyEntryToClipboard))
             End Try
         End Sub
 
@@ -424,8 +424,8 @@ Namespace Components
             Catch ex As Exception
                 DRAVOLIOExceptionSilencer.SwallowFileSystemBoundary(
                 ex,
-                options:=Nothing,
-                operation:=NameOf(DeleteEntryToRecycleBin))
+                context:=Nothing,
+                memberName:=NameOf(DeleteEntryToRecycleBin))
             End Try
         End Sub
         ''' <summary>
@@ -455,8 +455,8 @@ Namespace Components
             Catch ex As Exception
                 DRAVOLIOExceptionSilencer.SwallowClipboardBoundary(
                 ex,
-                options:=Nothing,
-                operation:=NameOf(PasteClipboardIntoCurrentFolder))
+                context:=Nothing,
+                memberName:=NameOf(PasteClipboardIntoCurrentFolder))
                 Return
             End Try
 
@@ -496,8 +496,8 @@ Namespace Components
                 Catch ex As Exception
                     DRAVOLIOExceptionSilencer.SwallowClipboardBoundary(
                     ex,
-                    options:=Nothing,
-                    operation:=NameOf(PasteClipboardIntoCurrentFolder))
+                    context:=Nothing,
+                    memberName:=NameOf(PasteClipboardIntoCurrentFolder))
                 End Try
             End If
 
@@ -580,8 +580,8 @@ Namespace Components
             Catch ex As Exception
                 DRAVOLIOExceptionSilencer.SwallowClipboardBoundary(
                 ex,
-                options:=Nothing,
-                operation:=NameOf(CopyOrMoveFileSystemEntry))
+                context:=Nothing,
+                memberName:=NameOf(CopyOrMoveFileSystemEntry))
             End Try
 
             Return False
@@ -605,8 +605,8 @@ Namespace Components
             Catch ex As Exception
                 DRAVOLIOExceptionSilencer.SwallowFileSystemBoundary(
                 ex,
-                options:=Nothing,
-                operation:=NameOf(ResolveCurrentFolderPhysicalPath))
+                context:=Nothing,
+                memberName:=NameOf(ResolveCurrentFolderPhysicalPath))
             End Try
 
             Return String.Empty
@@ -664,8 +664,8 @@ Namespace Components
             Catch ex As Exception
                 DRAVOLIOExceptionSilencer.SwallowClipboardBoundary(
                 ex,
-                options:=Nothing,
-                operation:=NameOf(IsClipboardCutOperation))
+                context:=Nothing,
+                memberName:=NameOf(IsClipboardCutOperation))
 
                 Return False
             End Try
@@ -711,7 +711,7 @@ Namespace Components
             End If
 
             Select Case entry.EntryType
-                Case FileSystemEntryType.File,
+                Case FileSystemEntryType.FileItem,
                  FileSystemEntryType.Folder
 
                 Case Else
@@ -735,8 +735,8 @@ Namespace Components
             Catch ex As Exception
                 DRAVOLIOExceptionSilencer.SwallowFileSystemBoundary(
                 ex,
-                options:=Nothing,
-                operation:=NameOf(CanModifyPhysicalEntry))
+                context:=Nothing,
+                memberName:=NameOf(CanModifyPhysicalEntry))
 
                 Return False
             End Try
@@ -764,8 +764,8 @@ Namespace Components
             Catch ex As Exception
                 DRAVOLIOExceptionSilencer.SwallowFileSystemBoundary(
                 ex,
-                options:=Nothing,
-                operation:=NameOf(ResolveExistingPhysicalPath))
+                context:=Nothing,
+                memberName:=NameOf(ResolveExistingPhysicalPath))
             End Try
 
             Return String.Empty

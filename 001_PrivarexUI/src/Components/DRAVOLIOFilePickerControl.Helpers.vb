@@ -22,8 +22,8 @@ Namespace Components
             Catch ex As Exception
                 DRAVOLIOExceptionSilencer.SwallowFileSystemBoundary(
                 ex,
-                options:=Nothing,
-                operation:=NameOf(SafeInvalidate))
+                context:=Nothing,
+                memberName:=NameOf(SafeInvalidate))
             End Try
         End Sub
 
@@ -44,8 +44,8 @@ Namespace Components
                                  Catch ex As Exception
                                      DRAVOLIOExceptionSilencer.SwallowFileSystemBoundary(
                                      ex,
-                                     options:=Nothing,
-                                     operation:=NameOf(PostFluentCallback))
+                                     context:=Nothing,
+                                     memberName:=NameOf(PostFluentCallback))
                                  End Try
                              End Sub, Nothing)
                 Return
@@ -57,8 +57,8 @@ Namespace Components
             Catch ex As Exception
                 DRAVOLIOExceptionSilencer.SwallowFileSystemBoundary(
                 ex,
-                options:=Nothing,
-                operation:=NameOf(PostFluentCallback))
+                context:=Nothing,
+                memberName:=NameOf(PostFluentCallback))
             End Try
         End Sub
 
@@ -76,38 +76,38 @@ Namespace Components
                 Try : RemoveHandler _primaryButton.Click, AddressOf OnPrimaryButtonClick : Catch ex As Exception
                         DRAVOLIOExceptionSilencer.SwallowDisposeCleanup(
                     ex,
-                    options:=Nothing,
-                    operation:=NameOf(Dispose))
+                    context:=Nothing,
+                    memberName:=NameOf(Dispose))
                 End Try
                 Try : RemoveHandler _cancelButton.Click, AddressOf OnCancelButtonClick : Catch ex As Exception
                         DRAVOLIOExceptionSilencer.SwallowDisposeCleanup(
                     ex,
-                    options:=Nothing,
-                    operation:=NameOf(Dispose))
+                    context:=Nothing,
+                    memberName:=NameOf(Dispose))
                 End Try
                 Try : RemoveHandler _navigationBar.UpRequested, AddressOf OnNavigationUpRequested : Catch ex As Exception
                         DRAVOLIOExceptionSilencer.SwallowDisposeCleanup(
                     ex,
-                    options:=Nothing,
-                    operation:=NameOf(Dispose))
+                    context:=Nothing,
+                    memberName:=NameOf(Dispose))
                 End Try
                 Try : RemoveHandler _navigationBar.RefreshRequested, AddressOf OnNavigationRefreshRequested : Catch ex As Exception
                         DRAVOLIOExceptionSilencer.SwallowDisposeCleanup(
                     ex,
-                    options:=Nothing,
-                    operation:=NameOf(Dispose))
+                    context:=Nothing,
+                    memberName:=NameOf(Dispose))
                 End Try
                 Try : RemoveHandler _navigationBar.BackRequested, AddressOf OnNavigationBackRequested : Catch ex As Exception
                         DRAVOLIOExceptionSilencer.SwallowDisposeCleanup(
                     ex,
-                    options:=Nothing,
-                    operation:=NameOf(Dispose))
+                    context:=Nothing,
+                    memberName:=NameOf(Dispose))
                 End Try
                 Try : RemoveHandler _navigationBar.ForwardRequested, AddressOf OnNavigationForwardRequested : Catch ex As Exception
                         DRAVOLIOExceptionSilencer.SwallowDisposeCleanup(
                     ex,
-                    options:=Nothing,
-                    operation:=NameOf(Dispose))
+                    context:=Nothing,
+                    memberName:=NameOf(Dispose))
                 End Try
 
                 ' Children are unregistered before they are disposed. Each step is guarded so a
@@ -115,57 +115,57 @@ Namespace Components
                 Try : UnregisterChild(_navigationBar) : Catch ex As Exception
                         DRAVOLIOExceptionSilencer.SwallowDisposeCleanup(
                     ex,
-                    options:=Nothing,
-                    operation:=NameOf(Dispose))
+                    context:=Nothing,
+                    memberName:=NameOf(Dispose))
                 End Try
                 Try : UnregisterChild(_primaryButton) : Catch ex As Exception
                         DRAVOLIOExceptionSilencer.SwallowDisposeCleanup(
                     ex,
-                    options:=Nothing,
-                    operation:=NameOf(Dispose))
+                    context:=Nothing,
+                    memberName:=NameOf(Dispose))
                 End Try
                 Try : UnregisterChild(_cancelButton) : Catch ex As Exception
                         DRAVOLIOExceptionSilencer.SwallowDisposeCleanup(
                     ex,
-                    options:=Nothing,
-                    operation:=NameOf(Dispose))
+                    context:=Nothing,
+                    memberName:=NameOf(Dispose))
                 End Try
                 Try : UnregisterChild(_footerLabel) : Catch ex As Exception
                         DRAVOLIOExceptionSilencer.SwallowDisposeCleanup(
                     ex,
-                    options:=Nothing,
-                    operation:=NameOf(Dispose))
+                    context:=Nothing,
+                    memberName:=NameOf(Dispose))
                 End Try
 
                 Try : _primaryButton.Dispose() : Catch ex As Exception
                         DRAVOLIOExceptionSilencer.SwallowDisposeCleanup(
                     ex,
-                    options:=Nothing,
-                    operation:=NameOf(Dispose))
+                    context:=Nothing,
+                    memberName:=NameOf(Dispose))
                 End Try
                 Try : _cancelButton.Dispose() : Catch ex As Exception
                         DRAVOLIOExceptionSilencer.SwallowDisposeCleanup(
                     ex,
-                    options:=Nothing,
-                    operation:=NameOf(Dispose))
+                    context:=Nothing,
+                    memberName:=NameOf(Dispose))
                 End Try
                 Try : _navigationBar.Dispose() : Catch ex As Exception
                         DRAVOLIOExceptionSilencer.SwallowDisposeCleanup(
                     ex,
-                    options:=Nothing,
-                    operation:=NameOf(Dispose))
+                    context:=Nothing,
+                    memberName:=NameOf(Dispose))
                 End Try
                 Try : _footerLabel.Dispose() : Catch ex As Exception
                         DRAVOLIOExceptionSilencer.SwallowDisposeCleanup(
                     ex,
-                    options:=Nothing,
-                    operation:=NameOf(Dispose))
+                    context:=Nothing,
+                    memberName:=NameOf(Dispose))
                 End Try
                 Try : _contentRenderer.Dispose() : Catch ex As Exception
                         DRAVOLIOExceptionSilencer.SwallowDisposeCleanup(
                     ex,
-                    options:=Nothing,
-                    operation:=NameOf(Dispose))
+                    context:=Nothing,
+                    memberName:=NameOf(Dispose))
                 End Try
             End If
             MyBase.Dispose(disposing)

@@ -145,8 +145,8 @@ Namespace Components
                 Catch ex As Exception
                     DRAVOLIOExceptionSilencer.SwallowDisposeCleanup(
                     ex,
-                    options:=Nothing,
-                    operation:=NameOf(DestroyController))
+                    context:=Nothing,
+                    memberName:=NameOf(DestroyController))
                 End Try
             End If
 
@@ -156,8 +156,8 @@ Namespace Components
                 Catch ex As Exception
                     DRAVOLIOExceptionSilencer.SwallowDisposeCleanup(
                     ex,
-                    options:=Nothing,
-                    operation:=NameOf(DestroyController))
+                    context:=Nothing,
+                    memberName:=NameOf(DestroyController))
                 End Try
             End If
 
@@ -244,8 +244,8 @@ Namespace Components
                 Catch ex As Exception
                     DRAVOLIOExceptionSilencer.SwallowFileSystemBoundary(
                     ex,
-                    options:=Nothing,
-                    operation:=NameOf(RemoveFileNameBox))
+                    context:=Nothing,
+                    memberName:=NameOf(RemoveFileNameBox))
                 End Try
 
                 Try
@@ -253,8 +253,8 @@ Namespace Components
                 Catch ex As Exception
                     DRAVOLIOExceptionSilencer.SwallowFileSystemBoundary(
                     ex,
-                    options:=Nothing,
-                    operation:=NameOf(RemoveFileNameBox))
+                    context:=Nothing,
+                    memberName:=NameOf(RemoveFileNameBox))
                 End Try
 
                 Try
@@ -262,8 +262,8 @@ Namespace Components
                 Catch ex As Exception
                     DRAVOLIOExceptionSilencer.SwallowFileSystemBoundary(
                     ex,
-                    options:=Nothing,
-                    operation:=NameOf(RemoveFileNameBox))
+                    context:=Nothing,
+                    memberName:=NameOf(RemoveFileNameBox))
                 End Try
 
                 _fileNameBox = Nothing
@@ -305,8 +305,8 @@ Namespace Components
                 Catch ex As Exception
                     DRAVOLIOExceptionSilencer.SwallowDisposeCleanup(
                     ex,
-                    options:=Nothing,
-                    operation:=NameOf(UnwireEvents))
+                    context:=Nothing,
+                    memberName:=NameOf(UnwireEvents))
                 End Try
 
                 Try
@@ -314,8 +314,8 @@ Namespace Components
                 Catch ex As Exception
                     DRAVOLIOExceptionSilencer.SwallowDisposeCleanup(
                     ex,
-                    options:=Nothing,
-                    operation:=NameOf(UnwireEvents))
+                    context:=Nothing,
+                    memberName:=NameOf(UnwireEvents))
                 End Try
 
                 Try
@@ -323,8 +323,8 @@ Namespace Components
                 Catch ex As Exception
                     DRAVOLIOExceptionSilencer.SwallowDisposeCleanup(
                     ex,
-                    options:=Nothing,
-                    operation:=NameOf(UnwireEvents))
+                    context:=Nothing,
+                    memberName:=NameOf(UnwireEvents))
                 End Try
             End If
 
@@ -334,8 +334,8 @@ Namespace Components
                 Catch ex As Exception
                     DRAVOLIOExceptionSilencer.SwallowDisposeCleanup(
                     ex,
-                    options:=Nothing,
-                    operation:=NameOf(UnwireEvents))
+                    context:=Nothing,
+                    memberName:=NameOf(UnwireEvents))
                 End Try
 
                 Try
@@ -343,8 +343,8 @@ Namespace Components
                 Catch ex As Exception
                     DRAVOLIOExceptionSilencer.SwallowDisposeCleanup(
                     ex,
-                    options:=Nothing,
-                    operation:=NameOf(UnwireEvents))
+                    context:=Nothing,
+                    memberName:=NameOf(UnwireEvents))
                 End Try
 
                 Try
@@ -352,8 +352,8 @@ Namespace Components
                 Catch ex As Exception
                     DRAVOLIOExceptionSilencer.SwallowDisposeCleanup(
                     ex,
-                    options:=Nothing,
-                    operation:=NameOf(UnwireEvents))
+                    context:=Nothing,
+                    memberName:=NameOf(UnwireEvents))
                 End Try
 
                 Try
@@ -362,8 +362,8 @@ Namespace Components
                 Catch ex As Exception
                     DRAVOLIOExceptionSilencer.SwallowDisposeCleanup(
                     ex,
-                    options:=Nothing,
-                    operation:=NameOf(UnwireEvents))
+                    context:=Nothing,
+                    memberName:=NameOf(UnwireEvents))
                 End Try
 
                 Try
@@ -372,8 +372,8 @@ Namespace Components
                 Catch ex As Exception
                     DRAVOLIOExceptionSilencer.SwallowDisposeCleanup(
                     ex,
-                    options:=Nothing,
-                    operation:=NameOf(UnwireEvents))
+                    context:=Nothing,
+                    memberName:=NameOf(UnwireEvents))
                 End Try
 
                 Try
@@ -382,8 +382,8 @@ Namespace Components
                 Catch ex As Exception
                     DRAVOLIOExceptionSilencer.SwallowDisposeCleanup(
                     ex,
-                    options:=Nothing,
-                    operation:=NameOf(UnwireEvents))
+                    context:=Nothing,
+                    memberName:=NameOf(UnwireEvents))
                 End Try
             End If
 
@@ -393,8 +393,8 @@ Namespace Components
                 Catch ex As Exception
                     DRAVOLIOExceptionSilencer.SwallowDisposeCleanup(
                     ex,
-                    options:=Nothing,
-                    operation:=NameOf(UnwireEvents))
+                    context:=Nothing,
+                    memberName:=NameOf(UnwireEvents))
                 End Try
             End If
         End Sub

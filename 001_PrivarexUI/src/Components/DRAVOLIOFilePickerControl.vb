@@ -227,8 +227,8 @@ Namespace Components
             Catch ex As Exception
                 DRAVOLIOExceptionSilencer.SwallowFileSystemBoundary(
                 ex,
-                options:=Nothing,
-                operation:=NameOf(FocusDefaultInput))
+                context:=Nothing,
+                memberName:=NameOf(FocusDefaultInput))
             End Try
             Return False
         End Function

@@ -133,13 +133,13 @@ Namespace Components
             Dim isCollapsed As Boolean = nextProfile.Mode = DRAVOLIOResponsiveLayoutMode.Collapsed
             ' Besides Regular and Dense, the title is kept in any mode at least 360 DIP wide. The
             ' footer has no such width exception.
-            Dim showTitle As Boolean = nextProfile.Mode = DRAVOLIOResponsiveLayoutMode.Regular OrElse
+            Dim showTitle As Boolean = nextProfile.Mode = DRAVOLIOResponsiveLayoutMode.Full OrElse
                                        nextProfile.Mode = DRAVOLIOResponsiveLayoutMode.Dense OrElse
                                        nextProfile.AvailableSizeDip.Width >= 360.0F
-            Dim showFooter As Boolean = nextProfile.Mode = DRAVOLIOResponsiveLayoutMode.Regular OrElse
+            Dim showFooter As Boolean = nextProfile.Mode = DRAVOLIOResponsiveLayoutMode.Full OrElse
                                         nextProfile.Mode = DRAVOLIOResponsiveLayoutMode.Dense
             ' Outside Regular, the clear action needs at least 460 DIP.
-            Dim showClearAction As Boolean = nextProfile.Mode = DRAVOLIOResponsiveLayoutMode.Regular OrElse
+            Dim showClearAction As Boolean = nextProfile.Mode = DRAVOLIOResponsiveLayoutMode.Full OrElse
                                              nextProfile.AvailableSizeDip.Width >= 460.0F
             ' The remove action needs a mode that is neither Minimal nor Collapsed, plus at least
             ' 330 DIP.
@@ -159,7 +159,7 @@ Namespace Components
                       3)))
             ' Rows are 5 in Regular and Dense, 4 in Compact and 3 in every other mode.
             Dim maxVisibleRows As Integer = If(
-                nextProfile.Mode = DRAVOLIOResponsiveLayoutMode.Regular OrElse
+                nextProfile.Mode = DRAVOLIOResponsiveLayoutMode.Full OrElse
                 nextProfile.Mode = DRAVOLIOResponsiveLayoutMode.Dense,
                 5,
                 If(nextProfile.Mode = DRAVOLIOResponsiveLayoutMode.Compact,
@@ -174,7 +174,7 @@ Namespace Components
                 If(isCollapsed, 0.0F, 34.0F * chromeScale),
                 38.0F * contentScale,
                 6.0F * gapScale,
-                If(nextProfile.Mode = DRAVOLIOResponsiveLayoutMode.Regular OrElse
+                If(nextProfile.Mode = DRAVOLIOResponsiveLayoutMode.Full OrElse
                    nextProfile.Mode = DRAVOLIOResponsiveLayoutMode.Dense,
                    28.0F * chromeScale,
                    0.0F),

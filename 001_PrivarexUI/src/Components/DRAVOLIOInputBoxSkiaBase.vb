@@ -611,7 +611,7 @@ Public MustInherit Class DRAVOLIOInputBoxSkiaBase
 
 #Region "State Mutations"
 
-    <ComponentModel.Browsable(True)>
+    <System.ComponentModel.Browsable(True)>
     Public Overridable Property Text As String
         Get
             Return _state.Text
@@ -664,7 +664,7 @@ Public MustInherit Class DRAVOLIOInputBoxSkiaBase
     ''' Validation state displayed by the input control.
     ''' This layer owns only validation visuals.
     ''' </summary>
-    <ComponentModel.Browsable(True)>
+    <System.ComponentModel.Browsable(True)>
     Public Overridable Property ValidationState As DRAVOLIOTextValidationState
         Get
             Return _validationVisuals.State
@@ -680,7 +680,7 @@ Public MustInherit Class DRAVOLIOInputBoxSkiaBase
     ''' <summary>
     ''' Optional validation message for host feedback.
     ''' </summary>
-    <ComponentModel.Browsable(True)>
+    <System.ComponentModel.Browsable(True)>
     Public Overridable Property ValidationMessage As String
         Get
             Return _validationVisuals.Message
@@ -694,7 +694,7 @@ Public MustInherit Class DRAVOLIOInputBoxSkiaBase
         End Set
     End Property
 
-    <ComponentModel.Browsable(True)>
+    <System.ComponentModel.Browsable(True)>
     Public Overridable Property ShowValidationIndicator As Boolean
         Get
             Return _validationVisuals.ShowIndicator
@@ -724,7 +724,7 @@ Public MustInherit Class DRAVOLIOInputBoxSkiaBase
     ''' Multiline state of the text-box.
     ''' False keeps the normal single-line behaviour.
     ''' </summary>
-    <ComponentModel.Browsable(True)>
+    <System.ComponentModel.Browsable(True)>
     Public Overridable Property Multiline As Boolean
         Get
             Return _multilineController.Enabled
@@ -739,7 +739,7 @@ Public MustInherit Class DRAVOLIOInputBoxSkiaBase
         End Set
     End Property
 
-    <ComponentModel.Browsable(True)>
+    <System.ComponentModel.Browsable(True)>
     Public Overridable Property MultilineWordWrap As Boolean
         Get
             Return _multilineController.WordWrap
@@ -758,7 +758,7 @@ Public MustInherit Class DRAVOLIOInputBoxSkiaBase
     ''' Advanced font profile used to resolve default/Latin/Arabic/Monospace text families.
     ''' Prefer the high-level UseArabicModernFontProfile/UseLatinModernFontProfile helpers in design-time.
     ''' </summary>
-    <ComponentModel.Browsable(False)>
+    <System.ComponentModel.Browsable(False)>
     Friend Overridable Property FontProfile As DRAVOLIOTextInputFontProfile
         Get
             Return _fontProfile
@@ -779,7 +779,7 @@ Public MustInherit Class DRAVOLIOInputBoxSkiaBase
     ''' <summary>
     ''' Preferred text size in DIP. Zero keeps the current DRAVOLIOTypography size.
     ''' </summary>
-    <ComponentModel.Browsable(True)>
+    <System.ComponentModel.Browsable(True)>
     Public Overridable Property TextFontSizeDip As Single
         Get
             Return _textFontSizeDip
@@ -802,7 +802,7 @@ Public MustInherit Class DRAVOLIOInputBoxSkiaBase
     ''' <summary>
     ''' Enables pixel-safe text placement and text-size snapping in the shared text pipeline.
     ''' </summary>
-    <ComponentModel.Browsable(True)>
+    <System.ComponentModel.Browsable(True)>
     Public Overridable Property TextCrispRendering As Boolean
         Get
             Return _textCrispRendering
@@ -845,7 +845,7 @@ Public MustInherit Class DRAVOLIOInputBoxSkiaBase
     ''' <summary>
     ''' Font family used directly for Latin / ordinary UI text.
     ''' </summary>
-    <ComponentModel.Browsable(True)>
+    <System.ComponentModel.Browsable(True)>
     Public Overridable Property LatinFontFamily As String
         Get
             Return If(_fontProfile?.LatinFamily, String.Empty)
@@ -868,7 +868,7 @@ Public MustInherit Class DRAVOLIOInputBoxSkiaBase
     ''' <summary>
     ''' Font family used directly for Arabic text.
     ''' </summary>
-    <ComponentModel.Browsable(True)>
+    <System.ComponentModel.Browsable(True)>
     Public Overridable Property ArabicFontFamily As String
         Get
             Return If(_fontProfile?.ArabicFamily, String.Empty)
@@ -890,7 +890,7 @@ Public MustInherit Class DRAVOLIOInputBoxSkiaBase
     ''' <summary>
     ''' Optional monospace family used by code/display editor experiences.
     ''' </summary>
-    <ComponentModel.Browsable(True)>
+    <System.ComponentModel.Browsable(True)>
     Public Overridable Property MonospaceFontFamily As String
         Get
             Return If(_fontProfile?.MonospaceFamily, String.Empty)
@@ -912,7 +912,7 @@ Public MustInherit Class DRAVOLIOInputBoxSkiaBase
     ''' <summary>
     ''' When true, the font profile prefers the monospace family.
     ''' </summary>
-    <ComponentModel.Browsable(True)>
+    <System.ComponentModel.Browsable(True)>
     Public Overridable Property PreferMonospaceFont As Boolean
         Get
             Return _fontProfile IsNot Nothing AndAlso _fontProfile.PreferMonospace
@@ -991,7 +991,7 @@ Public MustInherit Class DRAVOLIOInputBoxSkiaBase
     ''' <summary>
     ''' Internal syntax-highlighting provider used when the concrete input is configured as a code editor.
     ''' </summary>
-    <ComponentModel.Browsable(False)>
+    <System.ComponentModel.Browsable(False)>
     Friend Overridable Property SyntaxHighlighter As IMASTextSyntaxHighlighter
         Get
             Return _syntaxHighlighter
@@ -1006,7 +1006,7 @@ Public MustInherit Class DRAVOLIOInputBoxSkiaBase
     ''' <summary>
     ''' Enables syntax highlighting through the shared text render pipeline.
     ''' </summary>
-    <ComponentModel.Browsable(True)>
+    <System.ComponentModel.Browsable(True)>
     Public Overridable Property SyntaxHighlightingEnabled As Boolean
         Get
             Return _syntaxHighlightingEnabled

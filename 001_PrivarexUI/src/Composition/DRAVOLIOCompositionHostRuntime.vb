@@ -205,7 +205,7 @@ Namespace Composition
                 ' feeds the size integration and the scroll requests.
                 _rootHost.EnsureThemeContextForComposition()
                 Dim target As DRAVOLIOLayoutApplyTarget = DRAVOLIOLayoutApplyTarget.FromRootHost(_rootHost, 0.0F)
-                Dim integration = Privarex.UI.Layout.DRAVOLIOSizeLayoutIntegrationGateway.FromTheme(target.ThemeContext, Nothing)
+                Dim integration = Privarex.UI.Layout.DRAVOLIOSizeLayoutIntegrationGateway.FromTheme(target.ThemeContext)
                 Dim measureContext As New DRAVOLIOLayoutMeasureContext(
                 New SkiaSharp.SKSize(target.ViewportLogical.Width, target.ViewportLogical.Height),
                 integration,
@@ -284,7 +284,7 @@ Namespace Composition
             Try
                 _rootHost.EnsureThemeContextForComposition()
                 Dim target As DRAVOLIOLayoutApplyTarget = DRAVOLIOLayoutApplyTarget.FromRootHost(_rootHost, 0.0F)
-                Dim integration = Privarex.UI.Layout.DRAVOLIOSizeLayoutIntegrationGateway.FromTheme(target.ThemeContext, Nothing)
+                Dim integration = Privarex.UI.Layout.DRAVOLIOSizeLayoutIntegrationGateway.FromTheme(target.ThemeContext)
                 Dim arrangeContext As New DRAVOLIOLayoutArrangeContext(
                 target.ViewportLogical,
                 integration,

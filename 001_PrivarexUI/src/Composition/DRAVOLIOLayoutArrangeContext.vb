@@ -47,7 +47,7 @@ Namespace Composition
                        Optional themeContext As DRAVOLIOThemeContext = Nothing,
                        Optional diagnostics As DRAVOLIOLayoutDiagnosticBag = Nothing,
                        Optional scrollOffsetResolver As Func(Of String, Single) = Nothing)
-            Me.New(boundsLogical, DRAVOLIOSizeLayoutIntegrationGateway.FromTheme(themeContext, Nothing), diagnostics, scrollOffsetResolver)
+            Me.New(boundsLogical, DRAVOLIOSizeLayoutIntegrationGateway.FromTheme(themeContext), diagnostics, scrollOffsetResolver)
         End Sub
 
         Friend Sub New(boundsLogical As SkiaSharp.SKRect,

@@ -47,7 +47,7 @@ Namespace Composition
                        Optional themeContext As DRAVOLIOThemeContext = Nothing,
                        Optional diagnostics As DRAVOLIOLayoutDiagnosticBag = Nothing)
             ' A theme-only caller still gets a full integration context built from that theme.
-            Me.New(availableSize, DRAVOLIOSizeLayoutIntegrationGateway.FromTheme(themeContext, Nothing), diagnostics)
+            Me.New(availableSize, DRAVOLIOSizeLayoutIntegrationGateway.FromTheme(themeContext), diagnostics)
         End Sub
 
         Friend Sub New(availableSize As SkiaSharp.SKSize,

@@ -287,7 +287,7 @@ Namespace Composition
 
             ' Without a caller context there are no diagnostics, so errors raised inside a nested
             ' node are not recorded.
-            Dim measureContext As DRAVOLIOLayoutMeasureContext = If(context, New DRAVOLIOLayoutMeasureContext(available, Nothing, Nothing))
+            Dim measureContext As DRAVOLIOLayoutMeasureContext = If(context, New DRAVOLIOLayoutMeasureContext(available, CType(Nothing, DRAVOLIOSizeLayoutIntegrationContext), Nothing))
             If item.Node IsNot Nothing Then
                 ' The nested node gets a fresh context for the current available size and keeps
                 ' the integration and diagnostics.
@@ -309,7 +309,7 @@ Namespace Composition
         Protected Shared Function ChildMinimumSize(item As DRAVOLIOLayoutItem, available As SKSize, context As DRAVOLIOLayoutMeasureContext) As SKSize
             If item Is Nothing Then Return SKSize.Empty
 
-            Dim measureContext As DRAVOLIOLayoutMeasureContext = If(context, New DRAVOLIOLayoutMeasureContext(available, Nothing, Nothing))
+            Dim measureContext As DRAVOLIOLayoutMeasureContext = If(context, New DRAVOLIOLayoutMeasureContext(available, CType(Nothing, DRAVOLIOSizeLayoutIntegrationContext), Nothing))
             ' A nested node reports a zero minimum, so an allocation can shrink it to nothing.
             If item.Node IsNot Nothing Then Return SKSize.Empty
             If item.Control IsNot Nothing Then Return DRAVOLIOControlLayoutMeasurer.MeasureMin(item.Control, available, measureContext)
@@ -342,7 +342,7 @@ Namespace Composition
             If item.Node IsNot Nothing Then Return Nothing
             If item.Control Is Nothing Then Return Nothing
 
-            Dim measureContext As DRAVOLIOLayoutMeasureContext = If(context, New DRAVOLIOLayoutMeasureContext(available, Nothing, Nothing))
+            Dim measureContext As DRAVOLIOLayoutMeasureContext = If(context, New DRAVOLIOLayoutMeasureContext(available, CType(Nothing, DRAVOLIOSizeLayoutIntegrationContext), Nothing))
             Return DRAVOLIOIntrinsicSizeRegistry.Resolve(item.Control, item.Control.SizeIntent, measureContext.ToSizeContext(available))
         End Function
 
@@ -396,7 +396,7 @@ Namespace Composition
             ' With empty bounds no placement is produced at all, not even a zero-size one.
             If item Is Nothing OrElse result Is Nothing OrElse bounds.IsEmpty Then Return
 
-            Dim arrangeContext As DRAVOLIOLayoutArrangeContext = If(context, New DRAVOLIOLayoutArrangeContext(bounds, Nothing, Nothing, Nothing))
+            Dim arrangeContext As DRAVOLIOLayoutArrangeContext = If(context, New DRAVOLIOLayoutArrangeContext(bounds, CType(Nothing, DRAVOLIOSizeLayoutIntegrationContext), Nothing, Nothing))
 
             If item.Node IsNot Nothing Then
                 ' The nested node lays out inside these bounds, and its placements are appended to

@@ -21,7 +21,7 @@ Namespace Composition
         Public Overrides Function Measure(context As DRAVOLIOLayoutMeasureContext) As SKSize
             ' A null context is measured as zero available space instead of throwing.
             If context Is Nothing Then
-                context = New DRAVOLIOLayoutMeasureContext(SKSize.Empty, Nothing, Nothing)
+                context = New DRAVOLIOLayoutMeasureContext(SKSize.Empty, CType(Nothing, DRAVOLIOSizeLayoutIntegrationContext), Nothing)
             End If
 
             ValidateCommon(context, NameOf(DRAVOLIOVerticalLayoutNode))

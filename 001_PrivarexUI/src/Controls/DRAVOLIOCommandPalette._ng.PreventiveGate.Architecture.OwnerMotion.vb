@@ -299,9 +299,9 @@ Namespace Controls
             ' and shortcut show for modes at or below Compact, and category and description for
             ' modes at or below Regular. Reordering the enum changes what is visible.
             Dim compactVisible As Boolean = resolvedProfile.Mode <= DRAVOLIOResponsiveLayoutMode.Compact
-            Dim regularVisible As Boolean = resolvedProfile.Mode <= DRAVOLIOResponsiveLayoutMode.Regular
+            Dim regularVisible As Boolean = resolvedProfile.Mode <= DRAVOLIOResponsiveLayoutMode.Full
             Dim showShortcut As Boolean = resolvedProfile.Mode <= DRAVOLIOResponsiveLayoutMode.Compact
-            Dim showDescription As Boolean = resolvedProfile.Mode <= DRAVOLIOResponsiveLayoutMode.Regular
+            Dim showDescription As Boolean = resolvedProfile.Mode <= DRAVOLIOResponsiveLayoutMode.Full
 
             Return New DRAVOLIOCommandPaletteLayoutPlan(
                 profile:=resolvedProfile,

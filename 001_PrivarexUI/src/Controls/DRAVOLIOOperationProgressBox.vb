@@ -729,12 +729,12 @@ Namespace Controls
         Friend Shared Function NormalizeSurfaceStrength(value As DRAVOLIOSurfaceStrength) As DRAVOLIOSurfaceStrength
             Select Case value
                 Case DRAVOLIOSurfaceStrength.ThemeDefault,
-                     DRAVOLIOSurfaceStrength.Subtle,
-                     DRAVOLIOSurfaceStrength.Standard,
-                     DRAVOLIOSurfaceStrength.Elevated,
-                     DRAVOLIOSurfaceStrength.Prominent,
-                     DRAVOLIOSurfaceStrength.Strong,
-                     DRAVOLIOSurfaceStrength.Overlay
+                     DRAVOLIOSurfaceStrength.Level1,
+                     DRAVOLIOSurfaceStrength.Level2,
+                     DRAVOLIOSurfaceStrength.Level3,
+                     DRAVOLIOSurfaceStrength.Level4,
+                     DRAVOLIOSurfaceStrength.Level5,
+                     DRAVOLIOSurfaceStrength.Level6
                     Return value
                 Case Else
                     Return DRAVOLIOSurfaceStrength.ThemeDefault

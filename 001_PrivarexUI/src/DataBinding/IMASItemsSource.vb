@@ -11,6 +11,10 @@ Namespace DataBinding
 
         Event Changed As EventHandler(Of DRAVOLIOItemsSourceChangedEventArgs)
 
+        ReadOnly Property Count As Integer
+
+        ReadOnly Property Revision As Integer
+
         ''' <summary>
         ''' Items are addressed by position. GetStableKey returns a string key for the same index.
         ''' </summary>

@@ -183,7 +183,7 @@ Namespace FloatRuntime
             builder.AddAction("Open", "filePicker.open", Nothing, True, "Enter", DRAVOLIODropDownMenuItemIntent.Default)
 
             Select Case entry.EntryType
-                Case FileSystemEntryType.File, FileSystemEntryType.Directory
+                Case FileSystemEntryType.FileItem, FileSystemEntryType.Folder
                     builder.AddAction("Open in Windows", "filePicker.openInWindows", Nothing, canOpenInWindows, "", DRAVOLIODropDownMenuItemIntent.Default)
                     builder.AddSeparator()
                     builder.AddAction("Cut", "filePicker.cut", Nothing, canModifyPhysicalEntry, "Ctrl+X", DRAVOLIODropDownMenuItemIntent.Default)
@@ -273,7 +273,7 @@ Namespace FloatRuntime
             End If
 
             Select Case entry.EntryType
-                Case FileSystemEntryType.File, FileSystemEntryType.Directory
+                Case FileSystemEntryType.FileItem, FileSystemEntryType.Folder
                 Case Else
                     Return False
             End Select

@@ -106,7 +106,7 @@ Friend NotInheritable Class DRAVOLIOFloatControlsContent
     ''' Only the float rectangle is tested, not the controls. Empty areas inside the bounds still
     ''' count as hits.
     ''' </summary>
-    Public Function HitTestFloat(ctx As DRAVOLIOThemeContext, boundsPx As SKRect, ptPx As SKPoint) As Boolean Implements IMASFloatContent.HitTest
+    Public Function HitTestFloat(ctx As DRAVOLIOThemeContext, boundsPx As SKRect, ptPx As SKPoint) As Boolean Implements IMASFloatRoutedInputContent.HitTestFloat
         If _disposed Then
             Return False
         End If
@@ -118,14 +118,14 @@ Friend NotInheritable Class DRAVOLIOFloatControlsContent
         Return boundsPx.Contains(ptPx.X, ptPx.Y)
     End Function
 
-    Public Sub PointerMoveFloat(ctx As DRAVOLIOThemeContext, ptPx As SKPoint) Implements IMASFloatContent.PointerMove
+    Public Sub PointerMoveFloat(ctx As DRAVOLIOThemeContext, ptPx As SKPoint) Implements IMASFloatRoutedInputContent.PointerMoveFloat
         If PointerMoveFloatVisualChanged(ctx, ptPx) Then
             RequestInvalidate()
         End If
     End Sub
 
     Public Function PointerMoveFloatVisualChanged(ctx As DRAVOLIOThemeContext, ptPx As SKPoint) As Boolean _
-        Implements IMASFloatPointerMoveChangeAwareContent.PointerMoveVisualChanged
+        Implements IMASFloatPointerMoveChangeAwareContent.PointerMoveFloatVisualChanged
         If _disposed Then
             Return False
         End If
@@ -165,7 +165,7 @@ Friend NotInheritable Class DRAVOLIOFloatControlsContent
         Return closeInteractionChanged OrElse layerChanged
     End Function
 
-    Public Function PointerDownFloat(ctx As DRAVOLIOThemeContext, ptPx As SKPoint, button As Windows.Forms.MouseButtons) As Boolean Implements IMASFloatRoutedInputContent.PointerDown
+    Public Function PointerDownFloat(ctx As DRAVOLIOThemeContext, ptPx As SKPoint, button As Windows.Forms.MouseButtons) As Boolean Implements IMASFloatRoutedInputContent.PointerDownFloat
         If _disposed Then
             Return False
         End If
@@ -187,7 +187,7 @@ Friend NotInheritable Class DRAVOLIOFloatControlsContent
         Return True
     End Function
 
-    Public Function PointerUpFloat(ctx As DRAVOLIOThemeContext, ptPx As SKPoint, button As Windows.Forms.MouseButtons) As Boolean Implements IMASFloatRoutedInputContent.PointerUp
+    Public Function PointerUpFloat(ctx As DRAVOLIOThemeContext, ptPx As SKPoint, button As Windows.Forms.MouseButtons) As Boolean Implements IMASFloatRoutedInputContent.PointerUpFloat
         If _disposed Then
             Return False
         End If
@@ -218,7 +218,7 @@ Friend NotInheritable Class DRAVOLIOFloatControlsContent
         Return True
     End Function
 
-    Public Function PointerWheelFloat(ctx As DRAVOLIOThemeContext, ptPx As SKPoint, delta As Integer) As Boolean Implements IMASFloatRoutedInputContent.PointerWheel
+    Public Function PointerWheelFloat(ctx As DRAVOLIOThemeContext, ptPx As SKPoint, delta As Integer) As Boolean Implements IMASFloatRoutedInputContent.PointerWheelFloat
         If _disposed Then
             Return False
         End If
@@ -234,7 +234,7 @@ Friend NotInheritable Class DRAVOLIOFloatControlsContent
         Return True
     End Function
 
-    Public Function KeyDownFloat(ctx As DRAVOLIOThemeContext, keyCode As Windows.Forms.Keys) As Boolean Implements IMASFloatRoutedInputContent.KeyDown
+    Public Function KeyDownFloat(ctx As DRAVOLIOThemeContext, keyCode As Windows.Forms.Keys) As Boolean Implements IMASFloatRoutedInputContent.KeyDownFloat
         If _disposed Then
             Return False
         End If
@@ -246,7 +246,7 @@ Friend NotInheritable Class DRAVOLIOFloatControlsContent
         Return _layer.KeyDown(ctx, keyCode)
     End Function
 
-    Public Function KeyUpFloat(ctx As DRAVOLIOThemeContext, keyCode As Windows.Forms.Keys) As Boolean Implements IMASFloatRoutedInputContent.KeyUp
+    Public Function KeyUpFloat(ctx As DRAVOLIOThemeContext, keyCode As Windows.Forms.Keys) As Boolean Implements IMASFloatRoutedInputContent.KeyUpFloat
         If _disposed Then
             Return False
         End If
@@ -258,7 +258,7 @@ Friend NotInheritable Class DRAVOLIOFloatControlsContent
         Return _layer.KeyUp(ctx, keyCode)
     End Function
 
-    Public Function TextInputFloat(ctx As DRAVOLIOThemeContext, text As String) As Boolean Implements IMASFloatRoutedInputContent.TextInput
+    Public Function TextInputFloat(ctx As DRAVOLIOThemeContext, text As String) As Boolean Implements IMASFloatRoutedInputContent.TextInputFloat
         If _disposed Then
             Return False
         End If
@@ -276,7 +276,7 @@ Friend NotInheritable Class DRAVOLIOFloatControlsContent
     End Function
 
     Public Function Win32ImeMessageFloat(ctx As DRAVOLIOThemeContext, hwnd As IntPtr, message As Integer, wParam As IntPtr, lParam As IntPtr) _
-        As Boolean Implements IMASFloatRoutedInputContent.Win32ImeMessage
+        As Boolean Implements IMASFloatRoutedInputContent.Win32ImeMessageFloat
         If _disposed Then
             Return False
         End If

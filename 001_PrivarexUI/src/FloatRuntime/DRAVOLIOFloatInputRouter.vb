@@ -286,7 +286,7 @@ Namespace FloatRuntime
 				' Escape first tries to close the keyboard target when its policy and capabilities
 				' allow it. If there is nothing to close, or Close returns False, the key goes
 				' through normal routing.
-				If escapeCloseHandle IsNot Nothing AndAlso _coordinator.Close(escapeCloseHandle, DRAVOLIOFloatCloseReason.EscapeKey, fromCoordinatorInternalCleanup:=False) Then
+				If escapeCloseHandle IsNot Nothing AndAlso _coordinator.Close(escapeCloseHandle, DRAVOLIOFloatCloseReason.EscapeKey, requestedBySession:=False) Then
 					Return True
 				End If
 			End If
@@ -450,7 +450,7 @@ Namespace FloatRuntime
 				Return False
 			End If
 
-			Return _coordinator.Close(escapeCloseHandle, DRAVOLIOFloatCloseReason.EscapeKey, fromCoordinatorInternalCleanup:=False)
+			Return _coordinator.Close(escapeCloseHandle, DRAVOLIOFloatCloseReason.EscapeKey, requestedBySession:=False)
 		End Function
 
 		''' <summary>
@@ -638,7 +638,7 @@ Namespace FloatRuntime
 			End If
 
 			If work.ShouldClose Then
-				If _coordinator.Close(work.Handle, DRAVOLIOFloatCloseReason.OutsidePointer, fromCoordinatorInternalCleanup:=False) Then
+				If _coordinator.Close(work.Handle, DRAVOLIOFloatCloseReason.OutsidePointer, requestedBySession:=False) Then
 					' Capture is dropped only if it belongs to the closed overlay. A capture held
 					' by another overlay survives the outside close.
 					ReleasePointerCaptureIfSame(work.Handle)

@@ -10,6 +10,7 @@ Namespace FloatRuntime
         Closing
         Closed
         Disposed
+        Created
     End Enum
 
 End Namespace

@@ -253,7 +253,7 @@ Friend NotInheritable Class DRAVOLIOFloatRuntime
         Catch ex As Exception
             DRAVOLIOExceptionSilencer.SwallowDisposeCleanup(
                 ex,
-                note:="DRAVOLIOFloatRuntime.Shutdown",
+                context:="DRAVOLIOFloatRuntime.Shutdown",
                 memberName:=NameOf(Shutdown))
         End Try
     End Sub
@@ -271,7 +271,7 @@ Friend NotInheritable Class DRAVOLIOFloatRuntime
         Catch ex As Exception
             DRAVOLIOExceptionSilencer.SwallowDisposeCleanup(
                 ex,
-                note:="DRAVOLIOFloatRuntime.Dispose.RemoveHostHandler",
+                context:="DRAVOLIOFloatRuntime.Dispose.RemoveHostHandler",
                 memberName:=NameOf(Dispose))
         End Try
 
@@ -280,7 +280,7 @@ Friend NotInheritable Class DRAVOLIOFloatRuntime
         Catch ex As Exception
             DRAVOLIOExceptionSilencer.SwallowDisposeCleanup(
                 ex,
-                note:="DRAVOLIOFloatRuntime.Dispose.Shutdown",
+                context:="DRAVOLIOFloatRuntime.Dispose.Shutdown",
                 memberName:=NameOf(Dispose))
         End Try
 
@@ -301,7 +301,7 @@ Friend NotInheritable Class DRAVOLIOFloatRuntime
         Catch ex As Exception
             DRAVOLIOExceptionSilencer.SwallowDiagnosticOnly(
                 ex,
-                note:="DRAVOLIOFloatRuntime.Invalidated",
+                context:="DRAVOLIOFloatRuntime.Invalidated",
                 memberName:=NameOf(OnHostInvalidated))
         End Try
     End Sub

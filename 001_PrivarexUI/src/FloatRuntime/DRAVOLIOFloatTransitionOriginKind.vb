@@ -10,6 +10,8 @@ Namespace FloatRuntime
         BoundsTopCenter
         BoundsBottomLeft
         BoundsBottomCenter
+        BoundsLeftCenter
+        BoundsRightCenter
         AnchorTopLeft
         AnchorTopCenter
         AnchorBottomLeft

@@ -5,6 +5,7 @@ Namespace FloatRuntime
         ''' <summary>
         ''' The session may be used only between AttachSession and DetachSession.
         ''' </summary>
+        ReadOnly Property Name As String
         Sub AttachSession(session As IMASFloatSession)
         Sub DetachSession()
 

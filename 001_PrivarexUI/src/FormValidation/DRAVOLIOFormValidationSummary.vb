@@ -83,7 +83,7 @@ Namespace FormValidation
 
         Friend ReadOnly Property HasValidationSummary As Boolean
             Get
-                Return FieldCount > 0 AndAlso Status <> DRAVOLIOFormValidationStatus.NotEvaluated
+                Return FieldCount > 0 AndAlso Status <> DRAVOLIOFormValidationStatus.Unknown
             End Get
         End Property
 

@@ -22,59 +22,59 @@ Friend NotInheritable Class DRAVOLIOInteractionStateVisualResolver
 
         ' With no theme or no interaction section the result is Transparent, so no fill is drawn.
         If theme Is Nothing Then Return SKColors.Transparent
-        If theme.Foundation.Interaction Is Nothing Then Return SKColors.Transparent
+        If DRAVOLIOAppThemeContracts.Foundation(theme).Interaction Is Nothing Then Return SKColors.Transparent
 
         ' Only the single winning state is used; see NormalizeVisualState. The disabled fill has
         ' no danger variant.
         Select Case NormalizeVisualState(state)
             Case DRAVOLIOInteractionState.Disabled
-                If theme.Foundation.Interaction.DisabledFill.Enabled Then
-                    Return theme.Foundation.Interaction.DisabledFill.Color
+                If DRAVOLIOAppThemeContracts.Foundation(theme).Interaction.DisabledFill.Enabled Then
+                    Return DRAVOLIOAppThemeContracts.Foundation(theme).Interaction.DisabledFill.Color
                 End If
 
             Case DRAVOLIOInteractionState.Pressed
                 ' Danger picks only the Danger layer. If that layer is disabled the result is
                 ' Transparent, with no fallback to the normal layer.
                 If danger Then
-                    If theme.Foundation.Interaction.DangerPressed.Fill.Enabled Then
-                        Return theme.Foundation.Interaction.DangerPressed.Fill.Color
+                    If DRAVOLIOAppThemeContracts.Foundation(theme).Interaction.DangerPressed.Fill.Enabled Then
+                        Return DRAVOLIOAppThemeContracts.Foundation(theme).Interaction.DangerPressed.Fill.Color
                     End If
                 Else
-                    If theme.Foundation.Interaction.Pressed.Fill.Enabled Then
-                        Return theme.Foundation.Interaction.Pressed.Fill.Color
+                    If DRAVOLIOAppThemeContracts.Foundation(theme).Interaction.Pressed.Fill.Enabled Then
+                        Return DRAVOLIOAppThemeContracts.Foundation(theme).Interaction.Pressed.Fill.Color
                     End If
                 End If
 
             Case DRAVOLIOInteractionState.Selected
                 If danger Then
-                    If theme.Foundation.Interaction.DangerSelected.Fill.Enabled Then
-                        Return theme.Foundation.Interaction.DangerSelected.Fill.Color
+                    If DRAVOLIOAppThemeContracts.Foundation(theme).Interaction.DangerSelected.Fill.Enabled Then
+                        Return DRAVOLIOAppThemeContracts.Foundation(theme).Interaction.DangerSelected.Fill.Color
                     End If
                 Else
-                    If theme.Foundation.Interaction.Selected.Fill.Enabled Then
-                        Return theme.Foundation.Interaction.Selected.Fill.Color
+                    If DRAVOLIOAppThemeContracts.Foundation(theme).Interaction.Selected.Fill.Enabled Then
+                        Return DRAVOLIOAppThemeContracts.Foundation(theme).Interaction.Selected.Fill.Color
                     End If
                 End If
 
             Case DRAVOLIOInteractionState.Focused
                 If danger Then
-                    If theme.Foundation.Interaction.DangerFocused.Fill.Enabled Then
-                        Return theme.Foundation.Interaction.DangerFocused.Fill.Color
+                    If DRAVOLIOAppThemeContracts.Foundation(theme).Interaction.DangerFocused.Fill.Enabled Then
+                        Return DRAVOLIOAppThemeContracts.Foundation(theme).Interaction.DangerFocused.Fill.Color
                     End If
                 Else
-                    If theme.Foundation.Interaction.Focused.Fill.Enabled Then
-                        Return theme.Foundation.Interaction.Focused.Fill.Color
+                    If DRAVOLIOAppThemeContracts.Foundation(theme).Interaction.Focused.Fill.Enabled Then
+                        Return DRAVOLIOAppThemeContracts.Foundation(theme).Interaction.Focused.Fill.Color
                     End If
                 End If
 
             Case DRAVOLIOInteractionState.Hovered
                 If danger Then
-                    If theme.Foundation.Interaction.DangerHover.Fill.Enabled Then
-                        Return theme.Foundation.Interaction.DangerHover.Fill.Color
+                    If DRAVOLIOAppThemeContracts.Foundation(theme).Interaction.DangerHover.Fill.Enabled Then
+                        Return DRAVOLIOAppThemeContracts.Foundation(theme).Interaction.DangerHover.Fill.Color
                     End If
                 Else
-                    If theme.Foundation.Interaction.Hover.Fill.Enabled Then
-                        Return theme.Foundation.Interaction.Hover.Fill.Color
+                    If DRAVOLIOAppThemeContracts.Foundation(theme).Interaction.Hover.Fill.Enabled Then
+                        Return DRAVOLIOAppThemeContracts.Foundation(theme).Interaction.Hover.Fill.Color
                     End If
                 End If
         End Select
@@ -90,51 +90,51 @@ Friend NotInheritable Class DRAVOLIOInteractionStateVisualResolver
         Optional ByVal danger As Boolean = False) As SKColor
 
         If theme Is Nothing Then Return SKColors.Transparent
-        If theme.Foundation.Interaction Is Nothing Then Return SKColors.Transparent
+        If DRAVOLIOAppThemeContracts.Foundation(theme).Interaction Is Nothing Then Return SKColors.Transparent
 
         ' There is no Disabled case, so a disabled control always gets a Transparent ring.
         Select Case NormalizeVisualState(state)
             Case DRAVOLIOInteractionState.Pressed
                 If danger Then
-                    If theme.Foundation.Interaction.DangerPressed.Ring.Enabled Then
-                        Return theme.Foundation.Interaction.DangerPressed.Ring.Color
+                    If DRAVOLIOAppThemeContracts.Foundation(theme).Interaction.DangerPressed.Ring.Enabled Then
+                        Return DRAVOLIOAppThemeContracts.Foundation(theme).Interaction.DangerPressed.Ring.Color
                     End If
                 Else
-                    If theme.Foundation.Interaction.Pressed.Ring.Enabled Then
-                        Return theme.Foundation.Interaction.Pressed.Ring.Color
+                    If DRAVOLIOAppThemeContracts.Foundation(theme).Interaction.Pressed.Ring.Enabled Then
+                        Return DRAVOLIOAppThemeContracts.Foundation(theme).Interaction.Pressed.Ring.Color
                     End If
                 End If
 
             Case DRAVOLIOInteractionState.Selected
                 If danger Then
-                    If theme.Foundation.Interaction.DangerSelected.Ring.Enabled Then
-                        Return theme.Foundation.Interaction.DangerSelected.Ring.Color
+                    If DRAVOLIOAppThemeContracts.Foundation(theme).Interaction.DangerSelected.Ring.Enabled Then
+                        Return DRAVOLIOAppThemeContracts.Foundation(theme).Interaction.DangerSelected.Ring.Color
                     End If
                 Else
-                    If theme.Foundation.Interaction.Selected.Ring.Enabled Then
-                        Return theme.Foundation.Interaction.Selected.Ring.Color
+                    If DRAVOLIOAppThemeContracts.Foundation(theme).Interaction.Selected.Ring.Enabled Then
+                        Return DRAVOLIOAppThemeContracts.Foundation(theme).Interaction.Selected.Ring.Color
                     End If
                 End If
 
             Case DRAVOLIOInteractionState.Focused
                 If danger Then
-                    If theme.Foundation.Interaction.DangerFocused.Ring.Enabled Then
-                        Return theme.Foundation.Interaction.DangerFocused.Ring.Color
+                    If DRAVOLIOAppThemeContracts.Foundation(theme).Interaction.DangerFocused.Ring.Enabled Then
+                        Return DRAVOLIOAppThemeContracts.Foundation(theme).Interaction.DangerFocused.Ring.Color
                     End If
                 Else
-                    If theme.Foundation.Interaction.Focused.Ring.Enabled Then
-                        Return theme.Foundation.Interaction.Focused.Ring.Color
+                    If DRAVOLIOAppThemeContracts.Foundation(theme).Interaction.Focused.Ring.Enabled Then
+                        Return DRAVOLIOAppThemeContracts.Foundation(theme).Interaction.Focused.Ring.Color
                     End If
                 End If
 
             Case DRAVOLIOInteractionState.Hovered
                 If danger Then
-                    If theme.Foundation.Interaction.DangerHover.Ring.Enabled Then
-                        Return theme.Foundation.Interaction.DangerHover.Ring.Color
+                    If DRAVOLIOAppThemeContracts.Foundation(theme).Interaction.DangerHover.Ring.Enabled Then
+                        Return DRAVOLIOAppThemeContracts.Foundation(theme).Interaction.DangerHover.Ring.Color
                     End If
                 Else
-                    If theme.Foundation.Interaction.Hover.Ring.Enabled Then
-                        Return theme.Foundation.Interaction.Hover.Ring.Color
+                    If DRAVOLIOAppThemeContracts.Foundation(theme).Interaction.Hover.Ring.Enabled Then
+                        Return DRAVOLIOAppThemeContracts.Foundation(theme).Interaction.Hover.Ring.Color
                     End If
                 End If
         End Select

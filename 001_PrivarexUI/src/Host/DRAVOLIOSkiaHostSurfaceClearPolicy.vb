@@ -89,7 +89,7 @@ Friend NotInheritable Class DRAVOLIOSkiaHostSurfaceClearPolicy
 
     Friend Shared Function ToDrawingColor(color As SKColor) As Color
         Dim opaque As SKColor = NormalizeOpaque(color)
-        Return Color.FromArgb(opaque.Alpha, opaque.Red, opaque.Green, opaque.Blue)
+        Return System.Drawing.Color.FromArgb(opaque.Alpha, opaque.Red, opaque.Green, opaque.Blue)
     End Function
 
     ''' <summary>

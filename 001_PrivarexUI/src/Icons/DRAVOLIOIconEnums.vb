@@ -124,6 +124,7 @@ Namespace Icons
         ''' Undo is 80, so editing can add up to 89 before it collides with RotateLeft at 90.
         ''' </summary>
         Undo
+        Close
 
         ' Media & transforms
         RotateLeft = 90

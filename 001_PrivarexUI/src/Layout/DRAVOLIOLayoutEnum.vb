@@ -422,6 +422,10 @@ Namespace Layout
         Medium
         Large
         Spacious
+        ''' <summary>
+        ''' The default page spacing, the same value as Medium.
+        ''' </summary>
+        [Default] = Medium
     End Enum
 
     ''' <summary>

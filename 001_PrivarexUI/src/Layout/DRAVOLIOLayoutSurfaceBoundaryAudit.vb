@@ -34,7 +34,7 @@ Namespace Layout
                     Dim metrics As DRAVOLIOLayoutSurfaceMetrics = DRAVOLIOLayoutSurfaceResolver.Resolve(role, DRAVOLIOControlDensity.[Default])
                     If metrics Is Nothing Then
                         hasValidSurfaceMetrics = False
-                    ElseIf role <> DRAVOLIOLayoutSurfaceRole.None Then
+                    ElseIf role <> DRAVOLIOLayoutSurfaceRole.Unknown Then
                         If HasInvalidInset(metrics.ContentInset) OrElse HasInvalidInset(metrics.VisualOverflowInset) Then
                             hasValidSurfaceMetrics = False
                         End If
@@ -48,7 +48,7 @@ Namespace Layout
                 hasValidSurfaceMetrics = False
             End If
 
-            ' All eight roles must be present. Extra roles, such as None, neither help nor hurt
+            ' All eight roles must be present. Extra roles, such as Unknown, neither help nor hurt
             ' coverage.
             Dim hasCompleteRoleCoverage As Boolean =
                 resolvedRoles.Contains(DRAVOLIOLayoutSurfaceRole.Dialog) AndAlso

@@ -158,8 +158,8 @@ Namespace Layout
         End Function
 
         ''' <summary>
-        ''' Adds one item whose status depends only on the expected flags: Implemented when every
-        ''' expected surface is present, Missing otherwise. Surfaces present beyond the expected set
+        ''' Adds one item whose status depends only on the expected flags: Migrated when every
+        ''' expected surface is present, PendingMigration otherwise. Surfaces present beyond the expected set
         ''' never affect the status.
         ''' </summary>
         Private Shared Sub AddControl(ByVal items As IList(Of DRAVOLIOSizeLayoutMigrationAuditItem),
@@ -170,13 +170,13 @@ Namespace Layout
             Dim ls_Missing = MissingSurfaces(expected, ls_Actual)
             ' Example: expected IntrinsicSize Or ScrollContent Or CompositionLayoutParticipant,
             ' with actual IntrinsicSize Or CompositionLayoutParticipant, leaves ScrollContent
-            ' missing, so the item is Missing and its note names ScrollContent.
+            ' missing, so the item is PendingMigration and its note names ScrollContent.
             Dim ls_Status = If(ls_Missing = DRAVOLIOSizeLayoutMigrationAuditSurface.None,
-                              DRAVOLIOSizeLayoutMigrationAuditStatus.Implemented,
-                              DRAVOLIOSizeLayoutMigrationAuditStatus.Missing)
-            ' The Missing note is built from the enum's ToString of the missing bits, so renaming
+                              DRAVOLIOSizeLayoutMigrationAuditStatus.Migrated,
+                              DRAVOLIOSizeLayoutMigrationAuditStatus.PendingMigration)
+            ' The PendingMigration note is built from the enum's ToString of the missing bits, so renaming
             ' an enum member changes the report text.
-            Dim ls_Note = If(ls_Status = DRAVOLIOSizeLayoutMigrationAuditStatus.Implemented,
+            Dim ls_Note = If(ls_Status = DRAVOLIOSizeLayoutMigrationAuditStatus.Migrated,
                              "Expected DRAVOLIOSize/DRAVOLIOLayout contracts are present.",
                              "Missing expected surfaces: " & ls_Missing.ToString())
 

@@ -1,49 +1,5 @@
 Imports Privarex.UI.Localization
 
-#Region "DRAVOLIOLocalizationDirectionContractResolution"
-
-Namespace Localization
-
-    ''' <summary>
-    ''' Represents one resolved right-to-left and layout-direction decision derived from the active UI culture.
-    ''' </summary>
-    Friend NotInheritable Class DRAVOLIOLocalizationDirectionContractResolution
-
-        #Region "Constructors"
-
-        Friend Sub New(ByVal cultureName As String, ByVal textDirection As DRAVOLIOLocalizationTextDirection, ByVal layoutFlow As DRAVOLIOLocalizationLayoutFlow, ByVal contentTextDirection As DRAVOLIOLocalizationTextDirection, ByVal mirrorsHorizontalKeyboardNavigation As Boolean, ByVal mirrorsTabOrder As Boolean)
-            Me.CultureName = cultureName
-            Me.TextDirection = textDirection
-            Me.LayoutFlow = layoutFlow
-            Me.ContentTextDirection = contentTextDirection
-            Me.MirrorsHorizontalKeyboardNavigation = mirrorsHorizontalKeyboardNavigation
-            Me.MirrorsTabOrder = mirrorsTabOrder
-        End Sub
-
-        #End Region
-
-        #Region "Properties"
-
-        Friend ReadOnly Property CultureName() As String
-
-        Friend ReadOnly Property ContentTextDirection() As DRAVOLIOLocalizationTextDirection
-
-        Friend ReadOnly Property LayoutFlow() As DRAVOLIOLocalizationLayoutFlow
-
-        Friend ReadOnly Property MirrorsHorizontalKeyboardNavigation() As Boolean
-
-        Friend ReadOnly Property MirrorsTabOrder() As Boolean
-
-        Friend ReadOnly Property TextDirection() As DRAVOLIOLocalizationTextDirection
-
-        #End Region
-
-    End Class
-
-End Namespace
-
-#End Region
-
 #Region "DRAVOLIOLocalizationDirectionContract"
 
 Namespace Localization
@@ -107,7 +63,7 @@ Namespace Localization
         End Function
 
         ''' <summary>
-        ''' Left and Right map to JumpStart and JumpEnd, and are swapped under Mirrored layout.
+        ''' Left and Right map to PreviousLogicalItem and NextLogicalItem, and are swapped under Mirrored layout.
         ''' Every other key returns None.
         ''' </summary>
         Friend Shared Function ResolveHorizontalNavigation(ByVal layoutFlow As DRAVOLIOLocalizationLayoutFlow, ByVal keyCode As Keys) As DRAVOLIOLocalizationKeyboardNavigationIntent
@@ -116,9 +72,9 @@ Namespace Localization
 
             Select Case keyCode
                 Case Keys.Left
-                    Return If(mirrorsHorizontal, DRAVOLIOLocalizationKeyboardNavigationIntent.JumpEnd, DRAVOLIOLocalizationKeyboardNavigationIntent.JumpStart)
+                    Return If(mirrorsHorizontal, DRAVOLIOLocalizationKeyboardNavigationIntent.NextLogicalItem, DRAVOLIOLocalizationKeyboardNavigationIntent.PreviousLogicalItem)
                 Case Keys.Right
-                    Return If(mirrorsHorizontal, DRAVOLIOLocalizationKeyboardNavigationIntent.JumpStart, DRAVOLIOLocalizationKeyboardNavigationIntent.JumpEnd)
+                    Return If(mirrorsHorizontal, DRAVOLIOLocalizationKeyboardNavigationIntent.PreviousLogicalItem, DRAVOLIOLocalizationKeyboardNavigationIntent.NextLogicalItem)
                 Case Else
                     Return DRAVOLIOLocalizationKeyboardNavigationIntent.None
             End Select

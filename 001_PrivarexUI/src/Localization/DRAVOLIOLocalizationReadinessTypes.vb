@@ -41,23 +41,4 @@ Namespace Localization
         NextLogicalItem
     End Enum
 
-    ''' <summary>
-    ''' None is 0, so an unassigned code means no diagnostic.
-    ''' </summary>
-    Friend Enum DRAVOLIOLocalizationRtlResolutionDiagnosticCode
-        None
-        UnsupportedRtlCultureFallback
-        InvalidCultureFallback
-        RuntimeRtlResolutionException
-    End Enum
-
-    ''' <summary>
-    ''' The values rise with severity, from Info at 0 to Error at 2.
-    ''' </summary>
-    Friend Enum DRAVOLIOLocalizationRuntimeOwnershipFindingSeverity
-        Info
-        Warning
-        [Error]
-    End Enum
-
 End Namespace

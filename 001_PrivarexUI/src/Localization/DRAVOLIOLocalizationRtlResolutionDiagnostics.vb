@@ -31,6 +31,21 @@ Namespace Localization
         ''' </summary>
         MixedContentDirectionWithMirroredLayout = 3
 
+        ''' <summary>
+        ''' A right-to-left culture the catalog does not support fell back to a supported culture.
+        ''' </summary>
+        UnsupportedRtlCultureFallback = 4
+
+        ''' <summary>
+        ''' An invalid culture name fell back to the default product culture.
+        ''' </summary>
+        InvalidCultureFallback = 5
+
+        ''' <summary>
+        ''' Resolving the right-to-left direction threw and a safe fallback was used.
+        ''' </summary>
+        RuntimeRtlResolutionException = 6
+
     End Enum
 
 End Namespace

@@ -170,35 +170,35 @@ Namespace Motion
             Get
                 ' The predicate checks for Nothing before reading the member, because AndAlso
                 ' short-circuits.
-                Return Bindings.Count(Function(binding) binding IsNot Nothing AndAlso binding.IsDeclaredOnly)
+                Return Enumerable.Count(Bindings, Function(binding) binding IsNot Nothing AndAlso binding.IsDeclaredOnly)
             End Get
         End Property
 
         Friend ReadOnly Property RuntimeProvenConsumerCount As Integer
             Get
                 ' Skips Nothing entries, like the other filtered counts.
-                Return Bindings.Count(Function(binding) binding IsNot Nothing AndAlso binding.IsRuntimeProven)
+                Return Enumerable.Count(Bindings, Function(binding) binding IsNot Nothing AndAlso binding.IsRuntimeProven)
             End Get
         End Property
 
         Friend ReadOnly Property TimelineRunnerConsumerCount As Integer
             Get
                 ' Skips Nothing entries, like the other filtered counts.
-                Return Bindings.Count(Function(binding) binding IsNot Nothing AndAlso binding.UsesTimelineRunner)
+                Return Enumerable.Count(Bindings, Function(binding) binding IsNot Nothing AndAlso binding.UsesTimelineRunner)
             End Get
         End Property
 
         Friend ReadOnly Property FrameConsumerCount As Integer
             Get
                 ' Skips Nothing entries, like the other filtered counts.
-                Return Bindings.Count(Function(binding) binding IsNot Nothing AndAlso binding.ConsumesFrameClock)
+                Return Enumerable.Count(Bindings, Function(binding) binding IsNot Nothing AndAlso binding.ConsumesFrameClock)
             End Get
         End Property
 
         Friend ReadOnly Property FloatRuntimeInheritedConsumerCount As Integer
             Get
                 ' Skips Nothing entries, like the other filtered counts.
-                Return Bindings.Count(Function(binding) binding IsNot Nothing AndAlso binding.IsFloatRuntimeInherited)
+                Return Enumerable.Count(Bindings, Function(binding) binding IsNot Nothing AndAlso binding.IsFloatRuntimeInherited)
             End Get
         End Property
 

@@ -68,6 +68,9 @@ Namespace Output
         ''' <summary>Represents the OutputCapabilityCatalog member.</summary>
         OutputCapabilityCatalog
 
+        ''' <summary>A generic document; no exporter handles it, so requests for it are answered Unsupported.</summary>
+        Document
+
     End Enum
 
     ''' <summary>

@@ -113,10 +113,10 @@ Friend NotInheritable Class DRAVOLIOPerformanceReleaseCertificationManifest
     End Function
 
     Private Shared Function ResolveStatus(decision As DRAVOLIOPerformanceCommercialReadinessDecision) As DRAVOLIOPerformanceReleaseCertificationStatus
-        ' Order matters here. Unknown is checked first, then the regression blocker, then evidence
+        ' Order matters here. IncompleteEvidence is checked first, then the regression blocker, then evidence
         ' completeness, so a decision that is both blocked and incomplete reports
         ' BlockedByRegression. Required remediation still certifies, but with monitoring.
-        If decision.Status = DRAVOLIOPerformanceCommercialReadinessStatus.Unknown Then
+        If decision.Status = DRAVOLIOPerformanceCommercialReadinessStatus.IncompleteEvidence Then
             Return DRAVOLIOPerformanceReleaseCertificationStatus.IncompleteEvidence
         End If
         If decision.HasRegressionBlocker Then

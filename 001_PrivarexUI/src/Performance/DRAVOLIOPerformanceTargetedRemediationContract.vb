@@ -108,10 +108,10 @@ Friend NotInheritable Class DRAVOLIOPerformanceTargetedRemediationContract
 
     Friend ReadOnly Property IsEvidenceComplete As Boolean
         Get
-            ' An Unknown kind or a blank pressure, cause or owner system fails every status. This
+            ' A Generic (unassigned) kind or a blank pressure, cause or owner system fails every status. This
             ' includes NotRequired, whose factory fills those three with fixed text.
-            If ScenarioKind = DRAVOLIOPerformanceScenarioKind.Unknown Then Return False
-            If ConsumerKind = DRAVOLIOPerformanceConsumerKind.Unknown Then Return False
+            If ScenarioKind = DRAVOLIOPerformanceScenarioKind.Generic Then Return False
+            If ConsumerKind = DRAVOLIOPerformanceConsumerKind.Generic Then Return False
             If Not HasText(MeasuredPressure) Then Return False
             If Not HasText(RootCause) Then Return False
             If Not HasText(ChangedOwnerSystem) Then Return False

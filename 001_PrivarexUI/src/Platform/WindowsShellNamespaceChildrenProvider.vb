@@ -126,7 +126,7 @@ Namespace Platform
                     lResults.Add(New FileSystemEntry() With {
                     .Name = lName,
                     .FullPath = lPath,
-                    .EntryType = If(lIsFolder, FileSystemEntryType.Folder, FileSystemEntryType.Unknown)})
+                    .EntryType = If(lIsFolder, FileSystemEntryType.Folder, FileSystemEntryType.FileItem)})
 
                 Next
 

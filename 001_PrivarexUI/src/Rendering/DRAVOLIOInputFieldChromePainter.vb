@@ -227,7 +227,7 @@ Namespace Rendering
                 dpi,
                 radius,
                 1.0F,
-                Privarex.UI.Theming.DRAVOLIOEffectBlend.Replace,
+                3,
                 DRAVOLIOSurfaceFrameStrength.Level3
             ) Then
                     ' The shader is disposed in Finally so it is released even if the paint or

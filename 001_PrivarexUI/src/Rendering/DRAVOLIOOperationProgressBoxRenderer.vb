@@ -178,7 +178,7 @@ Namespace Rendering
             isBorder As Boolean
         ) As Integer
 
-            If value <> DRAVOLIOSurfaceStrength.Auto Then
+            If value <> DRAVOLIOSurfaceStrength.ThemeDefault Then
                 Return ClampStrength(CInt(value))
             End If
 

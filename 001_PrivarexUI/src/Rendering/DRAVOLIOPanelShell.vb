@@ -40,12 +40,12 @@ Friend NotInheritable Class DRAVOLIOPanelShellResolvedStyle
 
         Dim palette As Privarex.UI.Theming.IMASPanelShellTheme = Privarex.UI.Theming.DRAVOLIOAppThemeContracts.Families(ctx.Theme).PanelShell
 
-        ' A Default strength takes the palette's default. Any other value passes straight through
+        ' A ThemeDefault strength takes the palette's default. Any other value passes straight through
         ' here and is clamped by the constructor.
-        Dim borderStrengthLevel = CInt(If(spec.BorderStrength = DRAVOLIOPanelShellStrength.Default,
+        Dim borderStrengthLevel = CInt(If(spec.BorderStrength = DRAVOLIOPanelShellStrength.ThemeDefault,
                                            ClampStrength(palette.Chrome.DefaultBorderStrength),
                                            spec.BorderStrength))
-        Dim surfaceStrengthLevel = CInt(If(spec.SurfaceStrength = DRAVOLIOPanelShellStrength.Default,
+        Dim surfaceStrengthLevel = CInt(If(spec.SurfaceStrength = DRAVOLIOPanelShellStrength.ThemeDefault,
                                             ClampStrength(palette.Chrome.DefaultSurfaceStrength),
                                             spec.SurfaceStrength))
         ' An explicit style object wins. The registry key is looked up only when that object is

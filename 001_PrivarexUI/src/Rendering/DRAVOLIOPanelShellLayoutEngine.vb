@@ -123,7 +123,7 @@ Friend NotInheritable Class DRAVOLIOPanelShellLayoutEngine
 
         Select Case header.Layout
             Case DRAVOLIOPanelShellHeaderLayout.TitleSubtitle,
-                 DRAVOLIOPanelShellHeaderLayout.SubtitleTitle
+                 DRAVOLIOPanelShellHeaderLayout.IconTitleSubtitle
                 ' Example at dpi 1 with 56 px of text height: title 26.88, subtitle 19.04, pair
                 ' 45.92 px tall and centred. The minimums can make the pair taller than the
                 ' header. Both layouts get the same rectangles here.

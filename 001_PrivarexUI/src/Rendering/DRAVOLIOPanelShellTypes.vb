@@ -60,6 +60,10 @@ Namespace Rendering
         InputField
         Chip
         Bar
+        Fill
+        Border
+        InnerStroke
+        LabelPlate
     End Enum
 
     ''' <summary>

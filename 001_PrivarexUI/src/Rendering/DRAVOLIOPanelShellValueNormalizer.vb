@@ -25,9 +25,9 @@ Namespace Rendering
         ''' </summary>
         Friend Shared Function NormalizeDensity(value As DRAVOLIOPanelShellDensity) As DRAVOLIOPanelShellDensity
             Select Case value
-                Case DRAVOLIOPanelShellDensity.Dense,
+                Case DRAVOLIOPanelShellDensity.Compact,
                      DRAVOLIOPanelShellDensity.Normal,
-                     DRAVOLIOPanelShellDensity.Relaxed
+                     DRAVOLIOPanelShellDensity.Comfortable
                     Return value
                 Case Else
                     Return DRAVOLIOPanelShellDensity.Normal
@@ -38,10 +38,10 @@ Namespace Rendering
             Select Case value
                 Case DRAVOLIOPanelShellHeaderSize.None,
                      DRAVOLIOPanelShellHeaderSize.Thin,
-                     DRAVOLIOPanelShellHeaderSize.Small,
+                     DRAVOLIOPanelShellHeaderSize.Compact,
                      DRAVOLIOPanelShellHeaderSize.Normal,
-                     DRAVOLIOPanelShellHeaderSize.Large,
-                     DRAVOLIOPanelShellHeaderSize.ExtraLarge
+                     DRAVOLIOPanelShellHeaderSize.Comfortable,
+                     DRAVOLIOPanelShellHeaderSize.Hero
                     Return value
                 Case Else
                     Return DRAVOLIOPanelShellHeaderSize.Normal
@@ -49,17 +49,17 @@ Namespace Rendering
         End Function
 
         ''' <summary>
-        ''' Unknown strengths fall back to ThemeDefault, not None.
+        ''' Unknown strengths fall back to ThemeDefault.
         ''' </summary>
         Friend Shared Function NormalizeStrength(value As DRAVOLIOPanelShellStrength) As DRAVOLIOPanelShellStrength
             Select Case value
                 Case DRAVOLIOPanelShellStrength.ThemeDefault,
-                     DRAVOLIOPanelShellStrength.None,
-                     DRAVOLIOPanelShellStrength.VeryLight,
-                     DRAVOLIOPanelShellStrength.Light,
-                     DRAVOLIOPanelShellStrength.Normal,
-                     DRAVOLIOPanelShellStrength.Strong,
-                     DRAVOLIOPanelShellStrength.VeryStrong
+                     DRAVOLIOPanelShellStrength.Level1,
+                     DRAVOLIOPanelShellStrength.Level2,
+                     DRAVOLIOPanelShellStrength.Level3,
+                     DRAVOLIOPanelShellStrength.Level4,
+                     DRAVOLIOPanelShellStrength.Level5,
+                     DRAVOLIOPanelShellStrength.Level6
                     Return value
                 Case Else
                     Return DRAVOLIOPanelShellStrength.ThemeDefault

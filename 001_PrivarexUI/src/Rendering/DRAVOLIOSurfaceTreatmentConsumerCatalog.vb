@@ -204,7 +204,7 @@ Friend NotInheritable Class DRAVOLIOSurfaceTreatmentConsumerCatalog
     ''' True for None and for every treatment consumer, including FloatingOverlaySurface.
     ''' </summary>
     Friend Shared Function ExcludesInteractiveControlConsumer(consumerKind As DRAVOLIOSurfaceTreatmentConsumerKind) As Boolean
-        Return consumerKind = DRAVOLIOSurfaceTreatmentConsumerKind.None OrElse
+        Return consumerKind = DRAVOLIOSurfaceTreatmentConsumerKind.Unknown OrElse
                IsSurfaceTreatmentConsumer(consumerKind)
     End Function
 

@@ -165,7 +165,7 @@ Namespace Rendering
             ' ShowImage with a null Image falls through, and because the mode is not ShowFallback,
             ' nothing is drawn. Other modes also draw nothing.
             If iconSpec.Mode = MessageBoxCompanyIconMode.ShowImage AndAlso iconSpec.Image IsNot Nothing Then
-                canvas.DrawImage(iconSpec.Image, rectPx, Nothing)
+                canvas.DrawImage(iconSpec.Image, rectPx)
                 Return
             End If
 

@@ -223,9 +223,9 @@ Namespace Rendering
         Private Shared Function ResolveStrengthLevel(value As DRAVOLIOSurfaceStrength,
                                                      surfaceTheme As DRAVOLIOSurfaceThemeProfile,
                                                      isBorder As Boolean) As Integer
-            ' Explicit strengths are clamped to 1..6. Inherit takes the theme's default for border
+            ' Explicit strengths are clamped to 1..6. ThemeDefault takes the theme's default for border
             ' or surface, and with no theme it falls back to level 3.
-            If value <> DRAVOLIOSurfaceStrength.Inherit Then Return ClampStrength(CInt(value))
+            If value <> DRAVOLIOSurfaceStrength.ThemeDefault Then Return ClampStrength(CInt(value))
             If surfaceTheme IsNot Nothing Then
                 Return If(isBorder, ClampStrength(surfaceTheme.Chrome.DefaultBorderStrengthLevel),
                        ClampStrength(surfaceTheme.Chrome.DefaultSurfaceStrengthLevel))

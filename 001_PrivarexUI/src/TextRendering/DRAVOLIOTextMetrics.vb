@@ -116,10 +116,10 @@ Namespace TextRendering
                     resolvedTextSize = 13.0F
                 End If
 
-                Using font As New SKFont(resolvedTypeface, resolvedTextSize)
+                Using font As New SKPaint() With {.Typeface = resolvedTypeface, .TextSize = resolvedTextSize}
                     ' Measures with the font alone; a negative or non-finite result is reported as
                     ' 0.
-                    Return SanitizeNonNegative(font.MeasureText(text, CType(Nothing, SKPaint)))
+                    Return SanitizeNonNegative(font.MeasureText(text))
                 End Using
             Catch ex As Exception
                 DRAVOLIOExceptionSilencer.SwallowTextShapingFallback(

@@ -174,7 +174,7 @@ Namespace Theming
         ''' Maps a preset to seven ramp colours in constructor order Soft, Mid, Strong, Deep,
         ''' ActiveText, MutedText, Indicator.
         ''' </summary>
-        Private Shared Function ResolveMenuBarRamp(preset As DRAVOLIOSignatureMenuBarPalettePreset) As MenuBarRamp
+        Friend Shared Function ResolveMenuBarRamp(preset As DRAVOLIOSignatureMenuBarPalettePreset) As MenuBarRamp
             Select Case preset
                 Case DRAVOLIOSignatureMenuBarPalettePreset.GreenOcean
                     Return New MenuBarRamp(
@@ -211,7 +211,7 @@ Namespace Theming
         ''' <summary>
         ''' Immutable value holder: every field is ReadOnly and set once in the constructor.
         ''' </summary>
-        Private Structure MenuBarRamp
+        Friend Structure MenuBarRamp
             Friend ReadOnly Soft As SKColor
             Friend ReadOnly Mid As SKColor
             Friend ReadOnly Strong As SKColor

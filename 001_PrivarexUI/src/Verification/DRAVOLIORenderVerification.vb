@@ -129,12 +129,12 @@ Namespace Verification
                            "",
                            0)
 
-            ' Compare mode is used only when every scenario already has a baseline. A single
-            ' missing baseline switches the whole run to Capture. An empty or null target list
-            ' also yields Capture.
+            ' CompareOnly is used only when every scenario already has a baseline. A single
+            ' missing baseline switches the whole run to CreateMissing. An empty or null target list
+            ' also yields CreateMissing.
             Dim mode As DRAVOLIORenderBaselineMode = If(AllBaselinesExist(targets, store),
-                                                   DRAVOLIORenderBaselineMode.Compare,
-                                                   DRAVOLIORenderBaselineMode.Capture)
+                                                   DRAVOLIORenderBaselineMode.CompareOnly,
+                                                   DRAVOLIORenderBaselineMode.CreateMissing)
             Dim options As New DRAVOLIORenderVerificationOptions(mode, DRAVOLIORenderDiffSettings.Strict)
             ' Runner progress is remapped into the 5–87 percent band. Difference artifacts use
             ' 87–96, and the final report uses 100.
@@ -498,7 +498,7 @@ Namespace Verification
                 Next
             Next
 
-            ' A catalog with no scenarios returns False, which forces Capture mode.
+            ' A catalog with no scenarios returns False, which forces CreateMissing mode.
             Return sawScenario
         End Function
 

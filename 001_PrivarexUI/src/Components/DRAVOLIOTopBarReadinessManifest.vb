@@ -1,0 +1,26 @@
+Namespace Components
+    ''' <summary>
+    ''' Immutable readiness record; the status is fixed at construction and never changes
+    ''' afterward.
+    ''' </summary>
+    Friend NotInheritable Class DRAVOLIOTopBarReadinessManifest
+        Friend ReadOnly Property Status As DRAVOLIOTopBarReadinessStatus
+
+        Friend Sub New(status As DRAVOLIOTopBarReadinessStatus)
+            Me.Status = status
+        End Sub
+
+        Friend ReadOnly Property IsReady As Boolean
+            Get
+                Return Status = DRAVOLIOTopBarReadinessStatus.Ready
+            End Get
+        End Property
+
+        ''' <summary>
+        ''' Returns a new instance on each call, with status Ready.
+        ''' </summary>
+        Friend Shared Function CreateCurrent() As DRAVOLIOTopBarReadinessManifest
+            Return New DRAVOLIOTopBarReadinessManifest(DRAVOLIOTopBarReadinessStatus.Ready)
+        End Function
+    End Class
+End Namespace

@@ -1,0 +1,46 @@
+Option Explicit On
+Option Strict On
+
+Imports System.Collections.ObjectModel
+
+Namespace Layout
+
+    ''' <summary>
+    ''' Result of the layout surface boundary audit: the status, the facts it was built from and
+    ''' the roles that resolved.
+    ''' </summary>
+    Friend NotInheritable Class DRAVOLIOLayoutSurfaceBoundaryReport
+
+        Friend Sub New(status As DRAVOLIOLayoutSurfaceBoundaryStatus,
+                       hasNeutralLayoutSurfaceRole As Boolean,
+                       hasNoRenderingSurfaceRoleDependency As Boolean,
+                       hasCompleteRoleCoverage As Boolean,
+                       hasValidSurfaceMetrics As Boolean,
+                       resolvedRoles As IEnumerable(Of DRAVOLIOLayoutSurfaceRole),
+                       summary As String)
+            Me.Status = status
+            Me.HasNeutralLayoutSurfaceRole = hasNeutralLayoutSurfaceRole
+            Me.HasNoRenderingSurfaceRoleDependency = hasNoRenderingSurfaceRoleDependency
+            Me.HasCompleteRoleCoverage = hasCompleteRoleCoverage
+            Me.HasValidSurfaceMetrics = hasValidSurfaceMetrics
+            Me.ResolvedRoles = New ReadOnlyCollection(Of DRAVOLIOLayoutSurfaceRole)(If(resolvedRoles, Enumerable.Empty(Of DRAVOLIOLayoutSurfaceRole)()).ToList())
+            Me.Summary = If(summary, String.Empty)
+        End Sub
+
+        Friend ReadOnly Property Status As DRAVOLIOLayoutSurfaceBoundaryStatus
+        Friend ReadOnly Property HasNeutralLayoutSurfaceRole As Boolean
+        Friend ReadOnly Property HasNoRenderingSurfaceRoleDependency As Boolean
+        Friend ReadOnly Property HasCompleteRoleCoverage As Boolean
+        Friend ReadOnly Property HasValidSurfaceMetrics As Boolean
+        Friend ReadOnly Property ResolvedRoles As ReadOnlyCollection(Of DRAVOLIOLayoutSurfaceRole)
+        Friend ReadOnly Property Summary As String
+
+        Friend ReadOnly Property IsComplete As Boolean
+            Get
+                Return Status = DRAVOLIOLayoutSurfaceBoundaryStatus.Complete
+            End Get
+        End Property
+
+    End Class
+
+End Namespace

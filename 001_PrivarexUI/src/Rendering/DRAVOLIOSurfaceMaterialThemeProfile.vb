@@ -1,0 +1,42 @@
+Option Strict On
+Option Explicit On
+
+Imports SkiaSharp
+
+Namespace Rendering
+
+    ''' <summary>
+    ''' Material colours of a surface, all taken from the frame: gradient stops, wash, cold tint,
+    ''' accent, line, glow, edge and shadow.
+    ''' </summary>
+    Friend NotInheritable Class DRAVOLIOSurfaceMaterialThemeProfile
+
+        Friend Sub New(top As SKColor, mid As SKColor, bottom As SKColor,
+                       wash As SKColor, coldTint As SKColor, accent As SKColor, line As SKColor,
+                       glow As SKColor, edge As SKColor, shadowBase As SKColor)
+            Me.Top = top
+            Me.Mid = mid
+            Me.Bottom = bottom
+            Me.Wash = wash
+            Me.ColdTint = coldTint
+            Me.Accent = accent
+            Me.Line = line
+            Me.Glow = glow
+            Me.Edge = edge
+            Me.ShadowBase = shadowBase
+        End Sub
+
+        Friend ReadOnly Property Top As SKColor
+        Friend ReadOnly Property Mid As SKColor
+        Friend ReadOnly Property Bottom As SKColor
+        Friend ReadOnly Property Wash As SKColor
+        Friend ReadOnly Property ColdTint As SKColor
+        Friend ReadOnly Property Accent As SKColor
+        Friend ReadOnly Property Line As SKColor
+        Friend ReadOnly Property Glow As SKColor
+        Friend ReadOnly Property Edge As SKColor
+        Friend ReadOnly Property ShadowBase As SKColor
+
+    End Class
+
+End Namespace

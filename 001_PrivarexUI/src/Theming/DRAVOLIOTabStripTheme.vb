@@ -1,0 +1,46 @@
+Option Strict On
+Option Explicit On
+
+Imports SkiaSharp
+
+Namespace Theming
+    ''' <summary>
+    ''' Tab strip fill, wash and inner gloss, and rim colour.
+    ''' </summary>
+    Friend NotInheritable Class DRAVOLIOTabStripTheme
+
+        Friend Sub New(fillTop As SKColor,
+                       fillBottom As SKColor,
+                       washColor As SKColor,
+                       washAlpha As Byte,
+                       innerGlossColor As SKColor,
+                       innerGlossAlpha As Byte,
+                       innerGlossFadeT As Single,
+                       innerInsetMul As Single,
+                       innerRadMul As Single,
+                       rimColor As SKColor)
+            _FillTop = fillTop
+            _FillBottom = fillBottom
+            _WashColor = washColor
+            _WashAlpha = washAlpha
+            _InnerGlossColor = innerGlossColor
+            _InnerGlossAlpha = innerGlossAlpha
+            _InnerGlossFadeT = innerGlossFadeT
+            _InnerInsetMul = innerInsetMul
+            _InnerRadMul = innerRadMul
+            _RimColor = rimColor
+        End Sub
+
+        Friend ReadOnly Property FillTop As SKColor
+        Friend ReadOnly Property FillBottom As SKColor
+        Friend ReadOnly Property WashColor As SKColor
+        Friend ReadOnly Property WashAlpha As Byte
+        Friend ReadOnly Property InnerGlossColor As SKColor
+        Friend ReadOnly Property InnerGlossAlpha As Byte
+        Friend ReadOnly Property InnerGlossFadeT As Single
+        Friend ReadOnly Property InnerInsetMul As Single
+        Friend ReadOnly Property InnerRadMul As Single
+        Friend ReadOnly Property RimColor As SKColor
+
+    End Class
+End Namespace
