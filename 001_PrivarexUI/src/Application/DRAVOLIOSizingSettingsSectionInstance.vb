@@ -165,7 +165,7 @@ Namespace Application
             End If
 
             presentation.SectionIntro(_sectionTitle, _sectionSubtitle)
-            Dim builder As DRAVOLIOApplicationSplitPaneLayoutBuilder = presentation.BeginNarrativeControlInspectionSplit(_statusLabel)
+            Dim builder As DRAVOLIOApplicationSplitPaneLayoutBuilder = presentation.BeginNarrativeControlInspectionSplit(_statusLabel, Nothing, Nothing)
             builder.AddSurface(_profilePicker)
             builder.AddSurface(_resetButton, DRAVOLIOApplicationSettingsLayoutPolicy.DefaultActionIntent())
 

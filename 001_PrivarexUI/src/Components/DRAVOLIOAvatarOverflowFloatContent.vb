@@ -408,7 +408,7 @@ Namespace Components
         End Sub
 
         Public Function HitTestFloat(ctx As DRAVOLIOThemeContext, boundsPx As SKRect, ptPx As SKPoint) As Boolean _
-        Implements IMASFloatRenderableContent.HitTestFloat
+        Implements IMASFloatRoutedInputContent.HitTestFloat
 
             ' Hit testing uses the bounds the host passes in, not the snapped _boundsPx.
             Return boundsPx.Contains(ptPx.X, ptPx.Y)

@@ -327,7 +327,7 @@ Public NotInheritable Class DRAVOLIOCalendarView
                 canvas, ctx, headerText, titleRect, dpi,
                 Values.DRAVOLIOTypography.DRAVOLIOTextStyle.Secondary,
                 DRAVOLIOCalendarViewPolicy.ResolvePrimaryTextColor(ctx),
-                Values.TypographyTextPrimitives.TextAlign.Start,
+                Values.TypographyTextPrimitives.TextAlign.Left,
                 False, New SKColor(), 0.6F, CByte(18), CByte(0), 0.75F, New SKColor(), New SKColor()
             )
         End If

@@ -412,7 +412,7 @@ Friend NotInheritable Class DRAVOLIOChartControlReadinessManifest
         ' Only the status and ConsumesChartFoundation depend on the snapshot. The other flags are
         ' fixed at True, so IsReady here equals isReady.
         Return New DRAVOLIOChartControlReadinessManifest(
-            If(isReady, DRAVOLIOChartControlReadinessStatus.Ready, DRAVOLIOChartControlReadinessStatus.FoundationMissing),
+            If(isReady, DRAVOLIOChartControlReadinessStatus.Ready, DRAVOLIOChartControlReadinessStatus.MissingFoundation),
             True,
             isReady,
             True,

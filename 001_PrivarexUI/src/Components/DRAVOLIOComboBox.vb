@@ -521,7 +521,7 @@ Public NotInheritable Class DRAVOLIOComboBox
         ' or degenerate provider falls through to the runtime services.
         If Not SurfaceSizeProvider Is Nothing Then
             Try
-                Dim provided As SKSizeI = SurfaceSizeProvider()
+                Dim provided As SKSizeI = SurfaceSizeProvider.Invoke()
                 If provided.Width > 1 AndAlso provided.Height > 1 Then Return provided
             Catch ex As Exception
                 DRAVOLIOExceptionSilencer.SwallowInputBoundary(ex, NameOf(DRAVOLIOComboBox) & ".SurfaceSizeProvider", NameOf(ResolveSurfaceSizePx), "D:\My Work Space\Visual Basic\Privarex\Privarex.UI\Component\Inputs\ComboBox\DRAVOLIOComboBox.Helpers.vb", 118)

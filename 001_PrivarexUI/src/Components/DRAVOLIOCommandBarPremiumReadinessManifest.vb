@@ -46,13 +46,13 @@ Namespace Components
         End Property
 
         Friend Shared Function CreateDefault(ByVal profile As DRAVOLIOCommandBarPremiumProfile) As DRAVOLIOCommandBarPremiumReadinessManifest
-            ' A null profile, or one that fails the density or material check, yields Blocked. The
+            ' A null profile, or one that fails the density or material check, yields MissingPremiumProfile. The
             ' other flags are always True here, so the profile alone decides IsReady for a default
             ' manifest.
             Dim hasPremiumProfile As Boolean = profile IsNot Nothing AndAlso profile.ReadyForPremiumCommandBar
             Dim readinessStatus As DRAVOLIOCommandBarPremiumReadinessStatus = If(hasPremiumProfile,
                 DRAVOLIOCommandBarPremiumReadinessStatus.Ready,
-                DRAVOLIOCommandBarPremiumReadinessStatus.Blocked)
+                DRAVOLIOCommandBarPremiumReadinessStatus.MissingPremiumProfile)
             Return New DRAVOLIOCommandBarPremiumReadinessManifest(
                 readinessStatus,
                 True,

@@ -265,8 +265,8 @@ Namespace Components
                 New SKSize(920.0F, Single.PositiveInfinity),
                 intent,
                 sizeContext,
-                widthIsContentDriven:=True,
-                heightIsContentDriven:=True,
+                canGrowWidth:=True,
+                canGrowHeight:=True,
                 padding:=padding)
         End Function
 

@@ -446,7 +446,7 @@ Namespace Components
         Private Shared Function NormalizeSummaryFooterMode(value As DRAVOLIODataGridSummaryFooterMode) As DRAVOLIODataGridSummaryFooterMode
             Select Case value
                 Case DRAVOLIODataGridSummaryFooterMode.Automatic,
-                     DRAVOLIODataGridSummaryFooterMode.Enabled,
+                     DRAVOLIODataGridSummaryFooterMode.Always,
                      DRAVOLIODataGridSummaryFooterMode.Disabled
                     Return value
                 Case Else

@@ -65,9 +65,9 @@ Namespace Controls
             ' treated as logical DIPs.
             Dim integration = DRAVOLIOSizeLayoutIntegrationGateway.Create(
                                        themeContext:=Nothing,
-                                       profileService:=DRAVOLIORuntimeSizeProfileService.Current,
-                                       rootScale:=1.0F,
-                                       measurementService:=Nothing)
+                                       sizeProfile:=DRAVOLIORuntimeSizeProfileService.Current,
+                                       dpiScale:=1.0F,
+                                       textMeasurer:=Nothing)
             Return New DRAVOLIOAccordionLayoutPlan(
                        DRAVOLIOResponsiveLayoutResolver.FromLogicalSize(
                                 integration,

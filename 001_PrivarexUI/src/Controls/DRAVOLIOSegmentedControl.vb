@@ -444,7 +444,9 @@ Namespace Controls
                 Dim TextMeasure As Layout.DRAVOLIOTextMeasureResult = Layout.DRAVOLIOLayoutTextMeasureGateway.Measure(
                     context.IntegrationContext,
                     SegmentItem.Label,
-                    Values.DRAVOLIOTypography.DRAVOLIOTextStyle.Button)
+                    Values.DRAVOLIOTypography.DRAVOLIOTextStyle.Button,
+                    Single.PositiveInfinity,
+                    False)
 
                 TotalSegmentTextWidth += Math.Max(0.0F, TextMeasure.Size.Width)
                 MaximumSegmentTextHeight = Math.Max(MaximumSegmentTextHeight, Math.Max(0.0F, TextMeasure.Size.Height))

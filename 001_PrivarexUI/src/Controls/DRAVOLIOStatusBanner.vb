@@ -280,15 +280,15 @@ Namespace Controls
                 New SKSize(Single.PositiveInfinity, Single.PositiveInfinity),
                 intent,
                 normalizedContext,
-                stretchWidth:=True,
-                stretchHeight:=False,
+                canGrowWidth:=True,
+                canGrowHeight:=False,
                 padding:=padding)
         End Function
 
         Private Function MeasureText(context As DRAVOLIOSizeContext, text As String, style As DRAVOLIOTextStyle) As SKSize
             ' Empty text is measured as a single space, so an empty title or message still
             ' reserves one line of its style instead of zero height.
-            Return DRAVOLIOLayoutTextMeasureGateway.Measure(context?.IntegrationContext, If(String.IsNullOrEmpty(text), " ", text), style).Size
+            Return DRAVOLIOLayoutTextMeasureGateway.Measure(context?.IntegrationContext, If(String.IsNullOrEmpty(text), " ", text), style, Single.PositiveInfinity, False).Size
         End Function
 
         Private Function ResolveLeadingContentReserve() As Single

@@ -533,7 +533,7 @@ Namespace Controls
 
             Dim align = If(center,
                            TypographyTextPrimitives.TextAlign.Center,
-                           TypographyTextPrimitives.TextAlign.Start)
+                           TypographyTextPrimitives.TextAlign.Left)
             ' The title line is 20 logical pixels tall, scaled by dpi. The description line below
             ' it is 17.
             Dim titleRect = New SKRect(rect.Left, rect.Top, rect.Right, rect.Top + (20.0F * dpi))

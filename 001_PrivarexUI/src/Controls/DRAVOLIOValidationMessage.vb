@@ -133,7 +133,7 @@ Namespace Controls
 
     Private Function MeasureText(ByVal context As DRAVOLIOSizeContext, ByVal maxTextWidth As Single) As SKSize
       ' Empty text is measured as one space so the height is still one line, not zero.
-      Return DRAVOLIOLayoutTextMeasureGateway.Measure(If(context Is Nothing, Nothing, context.IntegrationContext), If(String.IsNullOrEmpty(_text), " ", _text), DRAVOLIOTextStyle.Small, Math.Max(12.0F, maxTextWidth)).Size
+      Return DRAVOLIOLayoutTextMeasureGateway.Measure(If(context Is Nothing, Nothing, context.IntegrationContext), If(String.IsNullOrEmpty(_text), " ", _text), DRAVOLIOTextStyle.Small, Math.Max(12.0F, maxTextWidth), True).Size
     End Function
 
     Private Function ResolveMeasureTextWidth(ByVal context As DRAVOLIOSizeContext) As Single

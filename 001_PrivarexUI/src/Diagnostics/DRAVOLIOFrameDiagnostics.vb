@@ -7,7 +7,8 @@ Namespace Diagnostics
     ''' <summary>
     ''' Per-process counters of the host's frame pipeline: frames and their render stages (handed
     ''' on to the performance system), invalidation requests and how the scheduler coalesced them,
-    ''' input routes, native-control syncs and top-bar cache use. Every member is thread-safe.
+    ''' input routes and native-control syncs; top-bar cache use goes to the performance system. Every
+    ''' member is thread-safe.
     ''' </summary>
     Friend NotInheritable Class DRAVOLIOFrameDiagnostics
 
@@ -23,8 +24,6 @@ Namespace Diagnostics
         Private Shared _inputRoutesHandled As Long
         Private Shared _nativeControlSyncsExecuted As Long
         Private Shared _nativeControlSyncsSkipped As Long
-        Private Shared _topBarCacheHits As Long
-        Private Shared _topBarCacheMisses As Long
 
         Private Sub New()
         End Sub
@@ -97,11 +96,11 @@ Namespace Diagnostics
         End Sub
 
         Friend Shared Sub RecordTopBarStaticCacheHit()
-            Interlocked.Increment(_topBarCacheHits)
+            DRAVOLIOPerformanceSystem.RecordCacheHit(DRAVOLIOPerformanceCacheKind.TopBarStatic)
         End Sub
 
         Friend Shared Sub RecordTopBarStaticCacheMiss()
-            Interlocked.Increment(_topBarCacheMisses)
+            DRAVOLIOPerformanceSystem.RecordCacheMiss(DRAVOLIOPerformanceCacheKind.TopBarStatic)
         End Sub
 
     End Class

@@ -167,7 +167,7 @@ Friend NotInheritable Class DRAVOLIOFileExplorerFloatRequestBuilder
         End If
 
         If options.ConfigureExplorer IsNot Nothing Then
-            options.ConfigureExplorer(explorer)
+            options.ConfigureExplorer.Invoke(explorer)
         End If
 
         Return explorer

@@ -171,12 +171,12 @@ Namespace FloatRuntime
                 Return
             End If
 
-            Dim canOpenInWindows As Boolean = CanOpenInWindows(entry)
+            Dim openInWindowsEnabled As Boolean = CanOpenInWindows(entry)
             ' Copy path needs only a non-empty path, not an existing one, so it stays enabled for
             ' an entry that is missing on disk.
             Dim hasCopyablePath As Boolean = ResolveEntryPath(entry).Length > 0
             Dim hasExistingPhysicalEntry As Boolean = ResolveExistingPhysicalPath(entry).Length > 0
-            Dim canModifyPhysicalEntry As Boolean = CanModifyPhysicalEntry(entry)
+            Dim modifyEnabled As Boolean = CanModifyPhysicalEntry(entry)
             Dim canOpenProperties As Boolean = ResolveExistingPhysicalPath(entry).Length > 0
 
             ' Open is always enabled, whatever the entry type or its state on disk.
@@ -184,18 +184,18 @@ Namespace FloatRuntime
 
             Select Case entry.EntryType
                 Case FileSystemEntryType.FileItem, FileSystemEntryType.Folder
-                    builder.AddAction("Open in Windows", "filePicker.openInWindows", Nothing, canOpenInWindows, "", DRAVOLIODropDownMenuItemIntent.Default)
+                    builder.AddAction("Open in Windows", "filePicker.openInWindows", Nothing, openInWindowsEnabled, "", DRAVOLIODropDownMenuItemIntent.Default)
                     builder.AddSeparator()
-                    builder.AddAction("Cut", "filePicker.cut", Nothing, canModifyPhysicalEntry, "Ctrl+X", DRAVOLIODropDownMenuItemIntent.Default)
+                    builder.AddAction("Cut", "filePicker.cut", Nothing, modifyEnabled, "Ctrl+X", DRAVOLIODropDownMenuItemIntent.Default)
                     builder.AddAction("Copy", "filePicker.copy", Nothing, hasExistingPhysicalEntry, "Ctrl+C", DRAVOLIODropDownMenuItemIntent.Default)
                     builder.AddAction("Copy path", "filePicker.copyPath", Nothing, hasCopyablePath, "", DRAVOLIODropDownMenuItemIntent.Default)
                     builder.AddSeparator()
-                    builder.AddAction("Rename", "filePicker.rename", Nothing, canModifyPhysicalEntry, "F2", DRAVOLIODropDownMenuItemIntent.Default)
-                    builder.AddDangerAction("Delete", "filePicker.delete", Nothing, canModifyPhysicalEntry, "Del")
+                    builder.AddAction("Rename", "filePicker.rename", Nothing, modifyEnabled, "F2", DRAVOLIODropDownMenuItemIntent.Default)
+                    builder.AddDangerAction("Delete", "filePicker.delete", Nothing, modifyEnabled, "Del")
                     builder.AddSeparator()
                     builder.AddAction("Properties", "filePicker.properties", Nothing, canOpenProperties, "", DRAVOLIODropDownMenuItemIntent.Default)
                 Case FileSystemEntryType.Drive
-                    builder.AddAction("Open in Windows", "filePicker.openInWindows", Nothing, canOpenInWindows, "", DRAVOLIODropDownMenuItemIntent.Default)
+                    builder.AddAction("Open in Windows", "filePicker.openInWindows", Nothing, openInWindowsEnabled, "", DRAVOLIODropDownMenuItemIntent.Default)
                     builder.AddSeparator()
                     builder.AddAction("Copy path", "filePicker.copyPath", Nothing, hasCopyablePath, "", DRAVOLIODropDownMenuItemIntent.Default)
                     builder.AddSeparator()
@@ -203,7 +203,7 @@ Namespace FloatRuntime
                 ' Other entry types show only the items that can work, with no disabled ones.
                 ' "Open" is always added first, so a separator never starts the menu.
                 Case Else
-                    If canOpenInWindows Then
+                    If openInWindowsEnabled Then
                         builder.AddAction("Open in Windows", "filePicker.openInWindows", Nothing, True, "", DRAVOLIODropDownMenuItemIntent.Default)
                     End If
 

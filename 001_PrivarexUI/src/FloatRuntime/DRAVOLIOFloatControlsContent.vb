@@ -314,7 +314,7 @@ Friend NotInheritable Class DRAVOLIOFloatControlsContent
         Dim hitTarget As DRAVOLIOPanelShellHitTarget = panelResult.HitTest(ptPx)
         If hitTarget = DRAVOLIOPanelShellHitTarget.CloseButton AndAlso hostedContent.PanelShellCloseEnabled Then
             _panelShellClosePressed = True
-            hostedContent.SetPanelShellCloseButtonInteraction(isHovered:=True, isPressed:=True)
+            hostedContent.SetPanelShellCloseButtonInteraction(isHover:=True, isPressed:=True)
             RequestInvalidate()
             Return True
         End If
@@ -356,7 +356,7 @@ Friend NotInheritable Class DRAVOLIOFloatControlsContent
         Dim panelResult As DRAVOLIOPanelShellResult = hostedContent.LastPanelShellResult
         If panelResult Is Nothing OrElse Not hostedContent.PanelShellCloseEnabled Then
             Dim hadInteraction As Boolean = _panelShellCloseHovered OrElse _panelShellClosePressed
-            hostedContent.SetPanelShellCloseButtonInteraction(isHovered:=False, isPressed:=False)
+            hostedContent.SetPanelShellCloseButtonInteraction(isHover:=False, isPressed:=False)
             _panelShellCloseHovered = False
             _panelShellClosePressed = False
             Return hadInteraction
@@ -367,7 +367,7 @@ Friend NotInheritable Class DRAVOLIOFloatControlsContent
         Dim changed As Boolean = _panelShellCloseHovered <> isHovered OrElse _panelShellClosePressed <> isPressed
         _panelShellCloseHovered = isHovered
         _panelShellClosePressed = isPressed
-        hostedContent.SetPanelShellCloseButtonInteraction(isHovered:=isHovered, isPressed:=isPressed)
+        hostedContent.SetPanelShellCloseButtonInteraction(isHover:=isHovered, isPressed:=isPressed)
         Return changed
     End Function
 
@@ -390,7 +390,7 @@ Friend NotInheritable Class DRAVOLIOFloatControlsContent
         End If
 
         _panelShellClosePressed = False
-        hostedContent.SetPanelShellCloseButtonInteraction(isHovered:=isClickRelease, isPressed:=False)
+        hostedContent.SetPanelShellCloseButtonInteraction(isHover:=isClickRelease, isPressed:=False)
         RequestInvalidate()
         If Not isClickRelease Then
             Return True
@@ -426,7 +426,7 @@ Friend NotInheritable Class DRAVOLIOFloatControlsContent
 
         Dim hostedContent As IMASPanelShellHostedContent = Nothing
         If TryGetPanelShellHostedContent(hostedContent) AndAlso hostedContent IsNot Nothing Then
-            hostedContent.SetPanelShellCloseButtonInteraction(isHovered:=False, isPressed:=False)
+            hostedContent.SetPanelShellCloseButtonInteraction(isHover:=False, isPressed:=False)
         End If
     End Sub
 

@@ -55,8 +55,12 @@ Friend NotInheritable Class DRAVOLIOFloatHost
         End Get
     End Property
 
+    ''' <summary>
+    ''' Repaints only when the area actually changes, since the host sets it on every frame.
+    ''' </summary>
     Friend Sub SetAvailableBoundsPx(availableBoundsPx As SKRect)
         SyncLock _gate
+            If _availableBoundsPx = availableBoundsPx Then Return
             _availableBoundsPx = availableBoundsPx
         End SyncLock
         RequestInvalidate()

@@ -101,7 +101,7 @@ Namespace FloatRuntime
             End If
             ' Caller content is built before the toolbar and footer buttons are added to the host.
             If options.ContentBuilder IsNot Nothing Then
-                options.ContentBuilder(New DRAVOLIOPanelShellContentHost(floatHost, scrollableAreaPx), ToRelativeSizeLogical(rootHost, contentAreaPx))
+                options.ContentBuilder.Invoke(New DRAVOLIOPanelShellContentHost(floatHost, scrollableAreaPx), ToRelativeSizeLogical(rootHost, contentAreaPx))
             End If
 
             If sectionsLayout.HasToolbar Then
@@ -422,10 +422,10 @@ Namespace FloatRuntime
                                              If session IsNot Nothing Then
                                                  session.Accept(result)
                                              ElseIf options.Completed IsNot Nothing Then
-                                                 options.Completed(result)
+                                                 options.Completed.Invoke(result)
                                              End If
                                          ElseIf notifyCompletedWhenNonClosing AndAlso options.Completed IsNot Nothing Then
-                                             options.Completed(result)
+                                             options.Completed.Invoke(result)
                                          End If
                                      End Sub
 
@@ -617,7 +617,7 @@ Namespace FloatRuntime
             If result Is Nothing Then
                 result = DRAVOLIOApplicationPanelResult.Cancel(options.UserState)
             End If
-            options.Completed(result)
+            options.Completed.Invoke(result)
         End Sub
 
         ''' <summary>

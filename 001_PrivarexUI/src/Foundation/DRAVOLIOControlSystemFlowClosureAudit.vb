@@ -255,8 +255,8 @@ Friend NotInheritable Class DRAVOLIOControlSystemFlowClosureAudit
         Dim summaryReadiness As DRAVOLIOFormValidationSummaryReadinessManifest = DRAVOLIOFormValidationSummaryReadinessManifest.CreateDefault()
         ' Theme closure is judged from the default readiness manifests of two controls. Both must
         ' pass and expose the official surface.
-        Dim closed As Boolean = layoutReadiness.Status = DRAVOLIOControlReadinessStatus.Passed AndAlso
-                                summaryReadiness.Status = DRAVOLIOControlReadinessStatus.Passed AndAlso
+        Dim closed As Boolean = layoutReadiness.Status = DRAVOLIOAppLayoutReadinessStatus.Ready AndAlso
+                                summaryReadiness.Status = DRAVOLIOFormValidationSummaryReadinessStatus.Ready AndAlso
                                 layoutReadiness.HasOfficialSurface AndAlso
                                 summaryReadiness.HasOfficialSurface
         Return CreateClosedEntry("Theme/Surface System",

@@ -18,7 +18,7 @@ Namespace Icons
                     Return DRAVOLIOIconResult.FromDravolioIcon(DRAVOLIOIconKind.File)
                 Case DRAVOLIOIconObjectKind.Drive
                     Return DRAVOLIOIconResult.FromDravolioIcon(DRAVOLIOIconKind.Drive)
-                Case DRAVOLIOIconObjectKind.Computer, DRAVOLIOIconObjectKind.Network, DRAVOLIOIconObjectKind.ControlPanel
+                Case DRAVOLIOIconObjectKind.Computer, DRAVOLIOIconObjectKind.ThisPc, DRAVOLIOIconObjectKind.Network, DRAVOLIOIconObjectKind.ControlPanel
                     Return DRAVOLIOIconResult.FromDravolioIcon(DRAVOLIOIconKind.Computer)
                 Case DRAVOLIOIconObjectKind.RecycleBin
                     Return DRAVOLIOIconResult.FromDravolioIcon(DRAVOLIOIconKind.Delete)
@@ -27,7 +27,7 @@ Namespace Icons
                 Case DRAVOLIOIconObjectKind.Unknown
                     Return DRAVOLIOIconResult.None()
                 Case Else
-                    ' Folder, Special, Desktop, Documents, Downloads.
+                    ' Folder, Special, Desktop, Documents, Downloads, CloudDrive.
                     Return DRAVOLIOIconResult.FromDravolioIcon(DRAVOLIOIconKind.Folder)
             End Select
         End Function

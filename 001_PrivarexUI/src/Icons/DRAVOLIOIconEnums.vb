@@ -59,6 +59,9 @@ Namespace Icons
         Desktop
         Documents
         Downloads
+
+        ThisPc
+        CloudDrive
     End Enum
 
     ''' <summary>

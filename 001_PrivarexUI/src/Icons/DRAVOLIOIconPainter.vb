@@ -105,11 +105,12 @@ Namespace Icons
         End Sub
 
         ''' <summary>
-        ''' Keeps the stroke at least one device pixel wide, so small icons do not fade out.
+        ''' Keeps the stroke at least one device pixel (dpi is the scale, 1 at 96 DPI) wide, so small
+        ''' icons do not fade out.
         ''' </summary>
         Private Shared Function ResolveStrokeUnits(scale As Single, dpi As Single) As Single
             If scale <= 0.0F Then Return StrokeUnits
-            Dim minUnits As Single = Math.Max(1.0F, dpi / 96.0F) / scale
+            Dim minUnits As Single = Math.Max(1.0F, If(Single.IsNaN(dpi), 1.0F, dpi)) / scale
             Return Math.Max(StrokeUnits, Math.Min(minUnits, 3.0F))
         End Function
 

@@ -446,8 +446,8 @@ Namespace Layout
         Friend Shared Function Measure(ByVal context As DRAVOLIOSizeLayoutIntegrationContext,
                                         ByVal text As String,
                                         ByVal style As Values.DRAVOLIOTypography.DRAVOLIOTextStyle,
-                                        ByVal maxWidth As Single,
-                                        ByVal allowWrap As Boolean) As DRAVOLIOTextMeasureResult
+                                        Optional ByVal maxWidth As Single = Single.PositiveInfinity,
+                                        Optional ByVal allowWrap As Boolean = False) As DRAVOLIOTextMeasureResult
             ' A missing context falls back to Empty, which gives the estimate path and never a
             ' null reference.
             Dim resolvedContext As DRAVOLIOSizeLayoutIntegrationContext = If(context,

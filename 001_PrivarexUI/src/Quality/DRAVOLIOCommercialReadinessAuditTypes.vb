@@ -61,6 +61,7 @@ Namespace Quality
     Friend Enum DRAVOLIOQualityEvidenceCertificationKind
         DeclaredOnly
         GateCertified
+        EvidenceCertified
     End Enum
 
     ''' <summary>

@@ -13,9 +13,9 @@ Namespace Quality
       ''' Null text becomes empty and all text is trimmed. Severity is stored as given, so a value
       ''' that is neither Error nor Warning makes both IsError and IsWarning false.
       ''' </summary>
-      Friend Sub New(componentId As String, evidenceKey As String, severity As DRAVOLIOCommercialReadinessFindingSeverity, message As String)
-         Me.ComponentId = Normalize(componentId)
-         Me.EvidenceKey = Normalize(evidenceKey)
+      Friend Sub New(subsystem As String, checkName As String, severity As DRAVOLIOCommercialReadinessFindingSeverity, message As String)
+         Me.ComponentId = Normalize(subsystem)
+         Me.EvidenceKey = Normalize(checkName)
          Me.Severity = severity
          Me.Message = Normalize(message)
       End Sub

@@ -138,7 +138,7 @@ Namespace Quality
          Get
             ' This uses the full evidence bar, so a record declared ProductionReady but missing
             ' evidence is not counted here.
-            Return Me._records.Count(Function(item) item IsNot Nothing AndAlso item.IsCommercialProductionReady)
+            Return Me._records.Where(Function(item) item IsNot Nothing AndAlso item.IsCommercialProductionReady).Count()
          End Get
       End Property
 
@@ -146,7 +146,7 @@ Namespace Quality
          Get
             ' This counts the declared CompactPreview stage only, whatever the evidence.
             ' ProductionReadyCount plus PreviewCount need not equal Count.
-            Return Me._records.Count(Function(item) item IsNot Nothing AndAlso item.Stage = DRAVOLIOCommercialReadinessStage.CompactPreview)
+            Return Me._records.Where(Function(item) item IsNot Nothing AndAlso item.Stage = DRAVOLIOCommercialReadinessStage.CompactPreview).Count()
          End Get
       End Property
 
@@ -189,7 +189,7 @@ Namespace Quality
       ''' This counts by declared stage only and ignores whether the evidence supports it.
       ''' </summary>
       Friend Function CountByStage(stage As DRAVOLIOCommercialReadinessStage) As Integer
-         Return Me._records.Count(Function(item) item IsNot Nothing AndAlso item.Stage = stage)
+         Return Me._records.Where(Function(item) item IsNot Nothing AndAlso item.Stage = stage).Count()
       End Function
    End Class
 
@@ -387,7 +387,7 @@ Namespace Quality
          End If
 
          Try
-            Return Architecture.DRAVOLIOArchitectureQuery.FindByType(componentType) IsNot Nothing
+            Return Architecture.DRAVOLIOArchitectureRuntime.GetDescriptor(componentType) IsNot Nothing
          Catch ex As Exception
             Diagnostics.DRAVOLIOExceptionSilencer.SwallowDiagnosticOnly(ex, NameOf(DRAVOLIOCommercialReadinessMatrixBuilder) & "." & NameOf(HasArchitectureRegistration), NameOf(HasArchitectureRegistration), "D:\My Work Space\Visual Basic\Privarex\Privarex.UI\DRAVOLIOSystem\Quality\CommercialReadiness\DRAVOLIOCommercialReadinessMatrixBuilder.vb", 121)
             Return False

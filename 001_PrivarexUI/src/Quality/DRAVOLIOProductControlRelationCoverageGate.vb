@@ -92,7 +92,7 @@ Namespace Quality
                 Return False
             End If
 
-            Dim outgoing As IReadOnlyList(Of DRAVOLIOComponentRelation) =
+            Dim outgoing As IReadOnlyList(Of DRAVOLIOComponentRelationDeclaration) =
                 graph.GetOutgoing(componentType)
 
             ' A relation in either direction counts as coverage. A null list is treated as empty.
@@ -100,7 +100,7 @@ Namespace Quality
                 Return True
             End If
 
-            Dim incoming As IReadOnlyList(Of DRAVOLIOComponentRelation) =
+            Dim incoming As IReadOnlyList(Of DRAVOLIOComponentRelationDeclaration) =
                 graph.GetIncoming(componentType)
 
             Return incoming IsNot Nothing AndAlso incoming.Count > 0
@@ -117,7 +117,7 @@ Namespace Quality
                 Return True
             End If
 
-            For Each relation As DRAVOLIOComponentRelation In graph.MissingEndpointRelations
+            For Each relation As DRAVOLIOComponentRelationDeclaration In graph.MissingEndpointRelations
 
                 If relation Is Nothing Then
                     Continue For

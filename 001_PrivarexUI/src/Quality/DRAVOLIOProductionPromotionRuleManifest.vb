@@ -24,12 +24,12 @@ Namespace Quality
             Me.DisplayName = If(displayName, String.Empty).Trim()
             Me.PromotionBlockerSummary = If(promotionBlockerSummary, String.Empty).Trim()
 
-            ' Drops UnknownRequirement and repeated entries but keeps first-seen order. For
+            ' Drops Unknown and repeated entries but keeps first-seen order. For
             ' example, {A, Unknown, A, B} becomes {A, B}.
             Dim safeRequirements As New List(Of DRAVOLIOProductionPromotionRequirement)()
             If requirements IsNot Nothing Then
                 For Each requirement In requirements
-                    If requirement = DRAVOLIOProductionPromotionRequirement.UnknownRequirement Then Continue For
+                    If requirement = DRAVOLIOProductionPromotionRequirement.Unknown Then Continue For
                     If safeRequirements.Contains(requirement) Then Continue For
                     safeRequirements.Add(requirement)
                 Next
@@ -53,7 +53,7 @@ Namespace Quality
         End Property
 
         ''' <summary>
-        ''' All three parts are needed. A requirements list made only of UnknownRequirement entries
+        ''' All three parts are needed. A requirements list made only of Unknown entries
         ''' ends up empty and fails here.
         ''' </summary>
         Friend ReadOnly Property IsStructurallyValid As Boolean

@@ -94,7 +94,7 @@ Friend NotInheritable Class DRAVOLIORuntimeDiagnosticsFailureChannelGate
         AddHandler DRAVOLIORuntimeFaultChannel.FaultRecorded, handler
         Try
             DRAVOLIORuntimeFaultChannel.Publish(New DRAVOLIORuntimeFaultRecord(
-                occurredAt:=Privarex.UI.Timing.DRAVOLIOTimeProvider.UtcNowOffset(),
+                timestampUtc:=Privarex.UI.Timing.DRAVOLIOTimeProvider.UtcNowOffset(),
                 severity:=DRAVOLIOExceptionSeverity.Recoverable,
                 category:=DRAVOLIOExceptionHandlingCategory.DiagnosticOnly,
                 context:=SubscriberTriggerContext,

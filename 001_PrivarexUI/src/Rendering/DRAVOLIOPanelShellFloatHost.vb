@@ -82,9 +82,9 @@ Namespace Rendering
             End Set
         End Property
 
-        Public Property PanelShellDragEnabled As Boolean = True
+        Public Property PanelShellDragEnabled As Boolean = True Implements IMASPanelShellHostedContent.PanelShellDragEnabled
 
-        Public Property PanelShellCloseEnabled As Boolean = True
+        Public Property PanelShellCloseEnabled As Boolean = True Implements IMASPanelShellHostedContent.PanelShellCloseEnabled
 
         Friend Property VisualPadPx As Single = 0.0F
 
@@ -92,7 +92,7 @@ Namespace Rendering
 
         Friend Property ScrollbarEdgeInsetPx As Single = 6.0F
 
-        Friend ReadOnly Property LastPanelShellResult As DRAVOLIOPanelShellResult
+        Friend ReadOnly Property LastPanelShellResult As DRAVOLIOPanelShellResult Implements IMASPanelShellHostedContent.LastPanelShellResult
             Get
                 Return _lastPanelShellResult
             End Get

@@ -341,6 +341,9 @@ Namespace Rendering
     Friend Interface IMASPanelShellHostedContent
         Sub SetPanelShellCloseButtonInteraction(ByVal isHover As Boolean, ByVal isPressed As Boolean)
         Function RequestPanelShellClose() As Boolean
+        ReadOnly Property LastPanelShellResult As DRAVOLIOPanelShellResult
+        ReadOnly Property PanelShellDragEnabled As Boolean
+        ReadOnly Property PanelShellCloseEnabled As Boolean
     End Interface
 
     ''' <summary>

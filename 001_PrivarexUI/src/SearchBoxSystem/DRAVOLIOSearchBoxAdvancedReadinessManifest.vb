@@ -1,7 +1,7 @@
 Namespace SearchBoxSystem
     ''' <summary>
-    ''' Immutable readiness record; the status is fixed at construction and never changes
-    ''' afterward.
+    ''' Immutable readiness record of the advanced search box, built by
+    ''' DRAVOLIOSearchBoxAdvancedState.CreateReadinessManifest.
     ''' </summary>
     Friend NotInheritable Class DRAVOLIOSearchBoxAdvancedReadinessManifest
         Friend ReadOnly Property Status As DRAVOLIOSearchBoxAdvancedReadinessStatus
@@ -10,17 +10,10 @@ Namespace SearchBoxSystem
             Me.Status = status
         End Sub
 
-        Friend ReadOnly Property IsReady As Boolean
+        Friend ReadOnly Property ReadyForAdvancedSearchBox As Boolean
             Get
                 Return Status = DRAVOLIOSearchBoxAdvancedReadinessStatus.Ready
             End Get
         End Property
-
-        ''' <summary>
-        ''' Returns a new instance on each call, with status Ready.
-        ''' </summary>
-        Friend Shared Function CreateCurrent() As DRAVOLIOSearchBoxAdvancedReadinessManifest
-            Return New DRAVOLIOSearchBoxAdvancedReadinessManifest(DRAVOLIOSearchBoxAdvancedReadinessStatus.Ready)
-        End Function
     End Class
 End Namespace

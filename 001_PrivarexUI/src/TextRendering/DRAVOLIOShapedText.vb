@@ -273,7 +273,7 @@ Namespace TextRendering
                 shapePaint.TextAlign = SKTextAlign.Left
                 Using shaper As New SKShaper(shapePaint.Typeface)
                     Dim result As SKShaper.Result = shaper.Shape(piece.Text, shapePaint)
-                    run = New ShapedRun(result, shapePaint)
+                    run = New ShapedRun(result, shapePaint, piece.Text)
                 End Using
             End Using
             _runCache.Add(key, run)
@@ -450,15 +450,30 @@ Namespace TextRendering
             Private ReadOnly _fontPaint As SKPaint
             Private _blob As SKTextBlob
 
-            Friend Sub New(result As SKShaper.Result, shapePaint As SKPaint)
+            ''' <summary>
+            ''' The shaper reports clusters as UTF-8 byte offsets into text; they are stored as
+            ''' character indices.
+            ''' </summary>
+            Friend Sub New(result As SKShaper.Result, shapePaint As SKPaint, text As String)
                 Dim count As Integer = If(result Is Nothing OrElse result.Codepoints Is Nothing, 0, result.Codepoints.Length)
+                Dim charIndexByByteOffset As New Dictionary(Of Long, Integer)()
+                Dim byteOffset As Long = 0
+                Dim index As Integer = 0
+                While index < text.Length
+                    charIndexByByteOffset(byteOffset) = index
+                    Dim unitLength As Integer = If(Char.IsHighSurrogate(text(index)) AndAlso index + 1 < text.Length AndAlso Char.IsLowSurrogate(text(index + 1)), 2, 1)
+                    byteOffset += System.Text.Encoding.UTF8.GetByteCount(text.ToCharArray(index, unitLength))
+                    index += unitLength
+                End While
+
                 Glyphs = New UShort(count - 1) {}
                 Points = New SKPoint(count - 1) {}
                 Clusters = New Integer(count - 1) {}
                 For i As Integer = 0 To count - 1
                     Glyphs(i) = CUShort(result.Codepoints(i) And &HFFFFUI)
                     Points(i) = result.Points(i)
-                    Clusters(i) = CInt(Math.Min(result.Clusters(i), CUInt(Integer.MaxValue)))
+                    Dim charIndex As Integer
+                    Clusters(i) = If(charIndexByByteOffset.TryGetValue(CLng(result.Clusters(i)), charIndex), charIndex, -1)
                 Next
                 Width = If(result Is Nothing, 0.0F, Math.Max(0.0F, result.Width))
                 _fontPaint = New SKPaint() With {

@@ -56,13 +56,13 @@ Namespace ThemeStudio
         Friend ReadOnly Property ErrorCount As Integer
             Get
                 ' Null findings are skipped rather than counted.
-                Return Findings.Count(Function(finding) finding IsNot Nothing AndAlso finding.Severity = DRAVOLIOThemeStudioReadinessSeverity.Error)
+                Return Findings.Where(Function(finding) finding IsNot Nothing AndAlso finding.Severity = DRAVOLIOThemeStudioReadinessSeverity.Error).Count()
             End Get
         End Property
 
         Friend ReadOnly Property WarningCount As Integer
             Get
-                Return Findings.Count(Function(finding) finding IsNot Nothing AndAlso finding.Severity = DRAVOLIOThemeStudioReadinessSeverity.Warning)
+                Return Findings.Where(Function(finding) finding IsNot Nothing AndAlso finding.Severity = DRAVOLIOThemeStudioReadinessSeverity.Warning).Count()
             End Get
         End Property
 
@@ -121,7 +121,7 @@ Namespace ThemeStudio
 
             ' Fails when no entry is current and also when two or more are. Null entries are
             ' ignored.
-            If snapshot.Themes.Count(Function(theme) theme IsNot Nothing AndAlso theme.IsCurrent) <> 1 Then
+            If snapshot.Themes.Where(Function(theme) theme IsNot Nothing AndAlso theme.IsCurrent).Count() <> 1 Then
                 findings.Add(New DRAVOLIOThemeStudioReadinessFinding(
                     "DRAVOLIOThemeStudio.InvalidCurrentTheme",
                     "Exactly one Theme Studio theme entry must be marked as current.",
@@ -144,7 +144,7 @@ Namespace ThemeStudio
 
             ' This is in addition to the five-profile minimum: at least two profiles must have
             ' native assignments.
-            If snapshot.MaterialProfiles.Count(Function(profile) profile IsNot Nothing AndAlso profile.HasNativeAssignments) < 2 Then
+            If snapshot.MaterialProfiles.Where(Function(profile) profile IsNot Nothing AndAlso profile.HasNativeAssignments).Count() < 2 Then
                 findings.Add(New DRAVOLIOThemeStudioReadinessFinding(
                     "DRAVOLIOSurfaceDesigner.MissingNativeMaterialProfiles",
                     "Surface Designer must expose native/identity-preserving material profiles without dissolving them into theme colors.",
@@ -182,7 +182,7 @@ Namespace ThemeStudio
 
             ' Failed ratios only produce a warning, so they change neither ErrorCount nor
             ' readiness. Null checks are not counted.
-            Dim failedContrasts = snapshot.ContrastChecks.Count(Function(check) check IsNot Nothing AndAlso Not check.Passes)
+            Dim failedContrasts = snapshot.ContrastChecks.Where(Function(check) check IsNot Nothing AndAlso Not check.Passes).Count()
             If failedContrasts > 0 Then
                 findings.Add(New DRAVOLIOThemeStudioReadinessFinding(
                     "DRAVOLIOThemeStudio.ContrastWarning",

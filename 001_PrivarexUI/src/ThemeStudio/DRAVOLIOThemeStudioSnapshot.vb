@@ -105,7 +105,7 @@ Friend NotInheritable Class DRAVOLIOThemeStudioSnapshot
                    AndAlso RoleCount >= 8 _
                    AndAlso VisualStyleCount >= 1 _
                    AndAlso ContrastCheckCount >= ThemeCount * 3 _
-                   AndAlso Themes.Count(Function(theme) theme IsNot Nothing AndAlso theme.IsCurrent AndAlso theme.Id = CurrentThemeId) = 1 _
+                   AndAlso Themes.Where(Function(theme) theme IsNot Nothing AndAlso theme.IsCurrent AndAlso theme.Id = CurrentThemeId).Count() = 1 _
                    AndAlso Themes.All(Function(theme) theme IsNot Nothing AndAlso theme.Id.Length > 0 AndAlso theme.DisplayName.Length > 0 AndAlso theme.FoundationGroupCount > 0 AndAlso theme.FamilyGroupCount > 0) _
                    AndAlso Materials.All(Function(material) material IsNot Nothing AndAlso material.Id.Length > 0 AndAlso material.DisplayName.Length > 0) _
                    AndAlso MaterialProfiles.All(Function(profile) profile IsNot Nothing AndAlso profile.Id.Length > 0 AndAlso profile.DisplayName.Length > 0 AndAlso profile.AssignmentCount > 0 AndAlso profile.Assignments.All(Function(assignment) assignment IsNot Nothing AndAlso assignment.SlotName.Length > 0 AndAlso assignment.MaterialId.Length > 0 AndAlso assignment.MaterialDisplayName.Length > 0)) _

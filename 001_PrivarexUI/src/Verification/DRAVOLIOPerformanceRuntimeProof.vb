@@ -267,11 +267,11 @@ Namespace Verification
                     Return False
                 End If
 
-                If entry.ScenarioKind = DRAVOLIOPerformanceScenarioKind.None Then
+                If entry.ScenarioKind = DRAVOLIOPerformanceScenarioKind.Generic Then
                     Return False
                 End If
 
-                If entry.ConsumerKind = DRAVOLIOPerformanceConsumerKind.None Then
+                If entry.ConsumerKind = DRAVOLIOPerformanceConsumerKind.Generic Then
                     Return False
                 End If
 

@@ -985,7 +985,7 @@ Namespace Verification
                                            elementCount.ToString(CultureInfo.InvariantCulture),
                                            "registered descriptors",
                                            If(_elementCoverage Is Nothing, String.Empty, _elementCoverage.BlockingCount.ToString(CultureInfo.InvariantCulture) & " blocking"),
-                                           If(_elementCoverage IsNot Nothing AndAlso _elementCoverage.BlockingCount > 0, DRAVOLIOToastTone.Warning, DRAVOLIOToastTone.Secondary))
+                                           If(_elementCoverage IsNot Nothing AndAlso _elementCoverage.BlockingCount > 0, DRAVOLIOToastTone.Warning, DRAVOLIOToastTone.Neutral))
             End If
 
             If _snapshotMetric IsNot Nothing Then
@@ -1009,7 +1009,7 @@ Namespace Verification
                                         failedCount.ToString(CultureInfo.InvariantCulture),
                                         "baseline differences",
                                         changedComponentCount.ToString(CultureInfo.InvariantCulture) & " changed components",
-                                        If(failedCount > 0 OrElse changedComponentCount > 0, DRAVOLIOToastTone.Danger, DRAVOLIOToastTone.Primary))
+                                        If(failedCount > 0 OrElse changedComponentCount > 0, DRAVOLIOToastTone.Danger, DRAVOLIOToastTone.Info))
             End If
 
         End Sub

@@ -18,11 +18,13 @@ Namespace Verification
                 findings.Add(New DRAVOLIORenderVerificationFinding("store-missing", "No baseline store was supplied.", DRAVOLIORenderVerificationFindingSeverity.Error))
             End If
 
+            Dim targetCount As Integer = 0
             Dim scenarioCount As Integer = 0
             Dim ids As New HashSet(Of String)(StringComparer.OrdinalIgnoreCase)
             If targets IsNot Nothing Then
                 For Each target As DRAVOLIORenderVerificationTarget In targets
                     If target Is Nothing Then Continue For
+                    targetCount += 1
                     If target.ScenarioCount = 0 Then
                         findings.Add(New DRAVOLIORenderVerificationFinding("target-empty", "Target '" & target.Id & "' has no scenarios.", DRAVOLIORenderVerificationFindingSeverity.Warning))
                     End If
@@ -40,7 +42,7 @@ Namespace Verification
             If scenarioCount = 0 Then
                 findings.Add(New DRAVOLIORenderVerificationFinding("scenarios-missing", "No render-verification scenario was supplied.", DRAVOLIORenderVerificationFindingSeverity.Error))
             End If
-            Return New DRAVOLIORenderVerificationReport(findings)
+            Return New DRAVOLIORenderVerificationReport(targetCount, scenarioCount, findings)
         End Function
 
     End Class

@@ -12,9 +12,17 @@ Namespace Verification
 
         Private ReadOnly _findings As ReadOnlyCollection(Of DRAVOLIORenderVerificationFinding)
 
-        Friend Sub New(findings As IEnumerable(Of DRAVOLIORenderVerificationFinding))
+        Friend Sub New(targetCount As Integer, scenarioCount As Integer, findings As IEnumerable(Of DRAVOLIORenderVerificationFinding))
+            Me.TargetCount = Math.Max(0, targetCount)
+            Me.ScenarioCount = Math.Max(0, scenarioCount)
             _findings = New ReadOnlyCollection(Of DRAVOLIORenderVerificationFinding)(If(findings, Array.Empty(Of DRAVOLIORenderVerificationFinding)()).Where(Function(finding) finding IsNot Nothing).ToList())
         End Sub
+
+        ''' <summary>Non-null targets evaluated.</summary>
+        Friend ReadOnly Property TargetCount As Integer
+
+        ''' <summary>Scenarios of those targets.</summary>
+        Friend ReadOnly Property ScenarioCount As Integer
 
         Friend ReadOnly Property Findings As IReadOnlyList(Of DRAVOLIORenderVerificationFinding)
             Get
@@ -24,7 +32,7 @@ Namespace Verification
 
         Friend ReadOnly Property ErrorCount As Integer
             Get
-                Return _findings.Count(Function(finding) finding.IsBlocking)
+                Return _findings.Where(Function(finding) finding.IsBlocking).Count()
             End Get
         End Property
 

@@ -51,25 +51,25 @@ Namespace Verification
         ''' </summary>
         Friend ReadOnly Property MatchedScenarioCount As Integer
             Get
-                Return _diffs.Count(Function(diff) diff.Outcome = DRAVOLIORenderVerificationOutcome.Passed)
+                Return _diffs.Where(Function(diff) diff.Outcome = DRAVOLIORenderVerificationOutcome.Passed).Count()
             End Get
         End Property
 
         Friend ReadOnly Property SeededScenarioCount As Integer
             Get
-                Return _diffs.Count(Function(diff) diff.Outcome = DRAVOLIORenderVerificationOutcome.BaselineSeeded)
+                Return _diffs.Where(Function(diff) diff.Outcome = DRAVOLIORenderVerificationOutcome.BaselineSeeded).Count()
             End Get
         End Property
 
         Friend ReadOnly Property FailedScenarioCount As Integer
             Get
-                Return _diffs.Count(Function(diff) diff.Outcome = DRAVOLIORenderVerificationOutcome.Failed)
+                Return _diffs.Where(Function(diff) diff.Outcome = DRAVOLIORenderVerificationOutcome.Failed).Count()
             End Get
         End Property
 
         Friend ReadOnly Property InvalidScenarioCount As Integer
             Get
-                Return _diffs.Count(Function(diff) diff.Outcome = DRAVOLIORenderVerificationOutcome.Invalid)
+                Return _diffs.Where(Function(diff) diff.Outcome = DRAVOLIORenderVerificationOutcome.Invalid).Count()
             End Get
         End Property
 

@@ -79,7 +79,7 @@ Namespace Verification
         End Property
 
         Private Function CountOutcome(outcome As DRAVOLIORenderVerificationOutcome) As Integer
-            Return _entries.Count(Function(entry) entry.Outcome = outcome)
+            Return _entries.Where(Function(entry) entry.Outcome = outcome).Count()
         End Function
 
     End Class

@@ -58,7 +58,7 @@ Namespace Verification
                     DRAVOLIOSurfaceTreatmentConsumerCatalog.IsPublicSurfaceGateway(consumerKind),
                     hasCatalogScenario:=scenario IsNot Nothing,
                     hasRegisteredCaptureScene:=scenario IsNot Nothing AndAlso DRAVOLIORenderVerificationShowcaseCapture.HasRegisteredScene(componentKey),
-                    hasMaterialResolution:=hasResolvedMaterial))
+                    hasExplicitMaterialResolution:=hasResolvedMaterial))
             Next
 
             Dim status = ResolveStatus(entries, gatewayManifest)

@@ -64,7 +64,7 @@ Friend NotInheritable Class DRAVOLIOLargeDataWindowingReport
     ''' </summary>
     Friend ReadOnly Property SharedControllerSurfaceCount As Integer
         Get
-            Return _bindings.Count(Function(binding) binding.IsSharedControllerSurface)
+            Return _bindings.Where(Function(binding) binding.IsSharedControllerSurface).Count()
         End Get
     End Property
 
@@ -73,7 +73,7 @@ Friend NotInheritable Class DRAVOLIOLargeDataWindowingReport
     ''' </summary>
     Friend ReadOnly Property DomainSpecificWindowingSurfaceCount As Integer
         Get
-            Return _bindings.Count(Function(binding) binding.IsDomainSpecificWindowingSurface)
+            Return _bindings.Where(Function(binding) binding.IsDomainSpecificWindowingSurface).Count()
         End Get
     End Property
 
@@ -84,7 +84,7 @@ Friend NotInheritable Class DRAVOLIOLargeDataWindowingReport
         Get
             ' Contains uses exact, case-sensitive string equality, so a binding id must match a
             ' proved id character for character.
-            Return _bindings.Count(Function(binding) binding.IsSharedControllerSurface AndAlso _provedSurfaceIds.Contains(binding.Id))
+            Return _bindings.Where(Function(binding) binding.IsSharedControllerSurface AndAlso _provedSurfaceIds.Contains(binding.Id)).Count()
         End Get
     End Property
 
@@ -93,7 +93,7 @@ Friend NotInheritable Class DRAVOLIOLargeDataWindowingReport
     ''' </summary>
     Friend ReadOnly Property ProvedDomainSpecificWindowingSurfaceCount As Integer
         Get
-            Return _bindings.Count(Function(binding) binding.IsDomainSpecificWindowingSurface AndAlso _provedSurfaceIds.Contains(binding.Id))
+            Return _bindings.Where(Function(binding) binding.IsDomainSpecificWindowingSurface AndAlso _provedSurfaceIds.Contains(binding.Id)).Count()
         End Get
     End Property
 

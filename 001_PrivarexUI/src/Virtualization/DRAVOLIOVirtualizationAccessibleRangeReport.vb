@@ -175,17 +175,17 @@ Namespace Virtualization
         ''' </summary>
         Friend ReadOnly Property ActiveAccessibleRangeProofCount As Integer
             Get
-                Return _bindings.Count(Function(binding) binding IsNot Nothing AndAlso
+                Return _bindings.Where(Function(binding) binding IsNot Nothing AndAlso
                     Not binding.IsComposed AndAlso
-                    _provedConsumerIds.Contains(binding.ConsumerId))
+                    _provedConsumerIds.Contains(binding.ConsumerId)).Count()
             End Get
         End Property
 
         Friend ReadOnly Property ComposedAccessibleRangeProofCount As Integer
             Get
-                Return _bindings.Count(Function(binding) binding IsNot Nothing AndAlso
+                Return _bindings.Where(Function(binding) binding IsNot Nothing AndAlso
                     binding.IsComposed AndAlso
-                    _provedConsumerIds.Contains(binding.ConsumerId))
+                    _provedConsumerIds.Contains(binding.ConsumerId)).Count()
             End Get
         End Property
 

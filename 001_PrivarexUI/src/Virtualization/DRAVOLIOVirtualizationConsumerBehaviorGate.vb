@@ -129,16 +129,16 @@ Namespace Virtualization
 
             ' Stage is looked up by id across all bindings, so an id is counted under every stage
             ' that any binding with that id has.
-            Dim activeProofCount = provedIds.Count(
+            Dim activeProofCount = provedIds.Where(
                 Function(id) safeBindings.Any(
                     Function(binding) binding.Id = id AndAlso
                         binding.Stage =
-                        DRAVOLIOVirtualizationIntegrationStage.ActiveSharedControllerConsumer))
-            Dim composedProofCount = provedIds.Count(
+                        DRAVOLIOVirtualizationIntegrationStage.ActiveSharedControllerConsumer)).Count()
+            Dim composedProofCount = provedIds.Where(
                 Function(id) safeBindings.Any(
                     Function(binding) binding.Id = id AndAlso
                         binding.Stage =
-                        DRAVOLIOVirtualizationIntegrationStage.ComposedSharedControllerConsumer))
+                        DRAVOLIOVirtualizationIntegrationStage.ComposedSharedControllerConsumer)).Count()
 
             If activeProofCount < RequiredActiveSharedControllerProofs Then
                 findings.Add(New DRAVOLIOVirtualizationReadinessFinding(
@@ -416,7 +416,7 @@ Namespace Virtualization
 
             Dim plan = coordinator.PrepareGridPlan(
                 ctx, itemCount, columns, rowExtent, viewport, 0.0F,
-                itemRevision:=1, layoutRevision:=1)
+                itemCollectionRevision:=1, layoutRevision:=1)
             If AssertBoundedPlan(
                 binding.Id, "tile-initial", plan, rowBudget, findings) Then
                 ' For tiles, SparseMeasurement is credited from the bounded initial plan alone;
@@ -464,7 +464,7 @@ Namespace Virtualization
             Dim scrollPlan = coordinator.PrepareGridPlan(
                 ctx, itemCount, columns, rowExtent, viewport,
                 If(scrollRequest Is Nothing, 0.0F, scrollRequest.TargetOffsetPx),
-                itemRevision:=1, layoutRevision:=1)
+                itemCollectionRevision:=1, layoutRevision:=1)
             If Not AssertBoundedPlan(
                 binding.Id, "tile-scroll", scrollPlan, rowBudget, findings) Then
                 succeeded = False
@@ -487,7 +487,7 @@ Namespace Virtualization
             ' tiles; there is no lease reuse step.
             Dim emptyPlan = coordinator.PrepareGridPlan(
                 ctx, itemCount, columns, rowExtent, New SKRect(0, 0, 500, 0),
-                0.0F, itemRevision:=1, layoutRevision:=1)
+                0.0F, itemCollectionRevision:=1, layoutRevision:=1)
             If emptyPlan Is Nothing OrElse Not emptyPlan.IsEmpty Then
                 findings.Add(New DRAVOLIOVirtualizationReadinessFinding(
                     RecyclingCode,

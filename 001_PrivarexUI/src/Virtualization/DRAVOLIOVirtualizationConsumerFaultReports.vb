@@ -170,17 +170,17 @@ Namespace Virtualization
         ''' </summary>
         Private Shared Function NormalizeCode(diagnosticCode As DRAVOLIOVirtualizationConsumerDiagnosticCode) As DRAVOLIOVirtualizationConsumerDiagnosticCode
             Select Case diagnosticCode
-                Case DRAVOLIOVirtualizationConsumerDiagnosticCode.HitTestFallback,
-                     DRAVOLIOVirtualizationConsumerDiagnosticCode.ExtentSourceFallback,
-                     DRAVOLIOVirtualizationConsumerDiagnosticCode.AnchorResolutionFallback,
-                     DRAVOLIOVirtualizationConsumerDiagnosticCode.ItemRunCoalescingFallback,
-                     DRAVOLIOVirtualizationConsumerDiagnosticCode.VirtualWindowFallback,
-                     DRAVOLIOVirtualizationConsumerDiagnosticCode.GroupMetadataFallback,
-                     DRAVOLIOVirtualizationConsumerDiagnosticCode.FloatingOverlayCleanupFallback,
-                     DRAVOLIOVirtualizationConsumerDiagnosticCode.FocusCleanupFallback,
-                     DRAVOLIOVirtualizationConsumerDiagnosticCode.MeasuredExtentFallback,
-                     DRAVOLIOVirtualizationConsumerDiagnosticCode.DetachedControllerFallback,
-                     DRAVOLIOVirtualizationConsumerDiagnosticCode.DetachedRendererFallback
+                Case DRAVOLIOVirtualizationConsumerDiagnosticCode.TileBoxPointerMoveFallback,
+                     DRAVOLIOVirtualizationConsumerDiagnosticCode.TileBoxPointerDownFallback,
+                     DRAVOLIOVirtualizationConsumerDiagnosticCode.TileBoxPointerUpFallback,
+                     DRAVOLIOVirtualizationConsumerDiagnosticCode.TileBoxWheelFallback,
+                     DRAVOLIOVirtualizationConsumerDiagnosticCode.TileBoxPointerLeaveFallback,
+                     DRAVOLIOVirtualizationConsumerDiagnosticCode.TileBoxPointerCancelFallback,
+                     DRAVOLIOVirtualizationConsumerDiagnosticCode.DropDownContextProviderFallback,
+                     DRAVOLIOVirtualizationConsumerDiagnosticCode.DropDownScrollFactoryFallback,
+                     DRAVOLIOVirtualizationConsumerDiagnosticCode.DropDownInvalidateFallback,
+                     DRAVOLIOVirtualizationConsumerDiagnosticCode.DropDownRestoreScrollOffsetFallback,
+                     DRAVOLIOVirtualizationConsumerDiagnosticCode.DropDownEnsureSelectedVisibleFallback
                     Return diagnosticCode
                 Case Else
                     Return DRAVOLIOVirtualizationConsumerDiagnosticCode.None

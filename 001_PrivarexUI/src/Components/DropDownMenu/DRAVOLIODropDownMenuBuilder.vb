@@ -73,7 +73,7 @@ Namespace Components.DropDownMenu
             Return Me
         End Function
 
-        Friend Function Build() As DRAVOLIODropDownMenuModel
+        Public Function Build() As DRAVOLIODropDownMenuModel
             Dim root = DRAVOLIODropDownMenuNode.Root()
             root.Children.AddRange(_root.Children)
             Return New DRAVOLIODropDownMenuModel(root)
