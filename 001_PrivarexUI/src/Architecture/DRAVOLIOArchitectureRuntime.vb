@@ -143,6 +143,17 @@ Namespace Architecture
         End Function
 
         ''' <summary>
+        ''' As CreateRenderScopeForComponent(Of TComponent), for a component type known only at run time.
+        ''' </summary>
+        Friend Shared Function CreateRenderScopeForComponent(rendererName As String,
+                                                             contract As DRAVOLIOResolvedComponentContract,
+                                                             componentType As Type,
+                                                             ParamArray declaredLayers() As DRAVOLIORenderLayer) As DRAVOLIOContractRenderScope
+            DRAVOLIORendererContractGuard.ValidateRendererContractForComponent(rendererName, contract, componentType, declaredLayers)
+            Return New DRAVOLIOContractRenderScope(rendererName, contract, declaredLayers)
+        End Function
+
+        ''' <summary>
         ''' Runs the architecture validator once. Any Error issue throws, listing every error; the
         ''' next call then validates again.
         ''' </summary>

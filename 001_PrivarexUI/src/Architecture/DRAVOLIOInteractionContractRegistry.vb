@@ -28,7 +28,7 @@ Namespace Architecture
                     Return role <> DRAVOLIOInteractionRole.Floating AndAlso role <> DRAVOLIOInteractionRole.Passive
                 Case DRAVOLIOInteractionState.Pressed
                     Select Case role
-                        Case DRAVOLIOInteractionRole.Button, DRAVOLIOInteractionRole.Selectable, DRAVOLIOInteractionRole.Menu,
+                        Case DRAVOLIOInteractionRole.Button, DRAVOLIOInteractionRole.Input, DRAVOLIOInteractionRole.Selectable, DRAVOLIOInteractionRole.Menu,
                              DRAVOLIOInteractionRole.Scrollable, DRAVOLIOInteractionRole.Draggable, DRAVOLIOInteractionRole.Composite
                             Return True
                     End Select

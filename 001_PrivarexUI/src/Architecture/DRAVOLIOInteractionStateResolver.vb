@@ -109,6 +109,7 @@ Namespace Architecture
 
                 Case DRAVOLIOInteractionRole.Input
                     Return DRAVOLIOInteractionState.Hovered Or
+                           DRAVOLIOInteractionState.Pressed Or
                            DRAVOLIOInteractionState.Focused Or
                            DRAVOLIOInteractionState.Editing
 

@@ -20,6 +20,7 @@ Namespace Architecture
             Select Case fam
                 Case CommonEnums.SurfaceFamily.Input,
                      CommonEnums.SurfaceFamily.TextBox,
+                     CommonEnums.SurfaceFamily.ComboBox,
                      CommonEnums.SurfaceFamily.Card,
                      CommonEnums.SurfaceFamily.TopBar,
                      CommonEnums.SurfaceFamily.SelectorItem,

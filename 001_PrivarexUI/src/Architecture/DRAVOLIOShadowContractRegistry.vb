@@ -132,6 +132,10 @@ Friend NotInheritable Class DRAVOLIOShadowContractRegistry
         Select Case fam
             Case CommonEnums.SurfaceFamily.Tooltip,
                  CommonEnums.SurfaceFamily.Toast,
+                 CommonEnums.SurfaceFamily.Menu,
+                 CommonEnums.SurfaceFamily.ContextMenu,
+                 CommonEnums.SurfaceFamily.DropDownMenu,
+                 CommonEnums.SurfaceFamily.DropDown,
                  CommonEnums.SurfaceFamily.MenuSurface,
                  CommonEnums.SurfaceFamily.Popup,
                  CommonEnums.SurfaceFamily.Flyout

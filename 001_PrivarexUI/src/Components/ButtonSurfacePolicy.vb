@@ -404,9 +404,9 @@ Namespace Components
 
             contract.AssertConsumable()
 
-            ' The resolver supplies the starting overlay for danger or content intent. Its alpha
+            ' The resolver supplies the starting overlay for danger or normal intent. Its alpha
             ' is what RecolorPreserveAlpha keeps in the next step.
-            Dim resolver = DRAVOLIOInteractionResolver.Build(contract, state, app, If(intent = DRAVOLIOButtonIntent.Danger, DRAVOLIOVisualInteractionIntent.Danger, DRAVOLIOVisualInteractionIntent.Content))
+            Dim resolver = DRAVOLIOInteractionResolver.Build(contract, state, app, If(intent = DRAVOLIOButtonIntent.Danger, DRAVOLIOVisualInteractionIntent.Danger, DRAVOLIOVisualInteractionIntent.Normal))
             Dim interactionTheme = ResolveInteractionTheme(ctx, personality, intent)
 
             ' Theme colours replace only RGB here. The danger and personality passes run

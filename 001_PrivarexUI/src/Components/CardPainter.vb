@@ -43,7 +43,7 @@ Namespace Components
             dpi = PixelSnap.SafeDpi(dpi)
 
             Dim surface As IMASFoundationSurfaceTheme = Nothing
-            If ctx.Theme IsNot Nothing Then surface = ctx.Theme.Foundation.Surface
+            If ctx.Theme IsNot Nothing Then surface = ctx.SurfaceTheme
 
             ' The shadow is painted first so the surface covers it. Without a theme surface, no
             ' shadow is drawn.

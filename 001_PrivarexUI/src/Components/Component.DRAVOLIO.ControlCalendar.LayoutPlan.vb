@@ -92,12 +92,12 @@ Namespace Components
 			Dim showHeader As Boolean = resolvedProfile.Mode <> DRAVOLIOResponsiveLayoutMode.Collapsed
 			' The width test applies in any mode, including Collapsed, where the header is hidden
 			' anyway.
-			Dim showHeaderTitle As Boolean = resolvedProfile.Mode = DRAVOLIOResponsiveLayoutMode.Comfortable OrElse
+			Dim showHeaderTitle As Boolean = resolvedProfile.Mode = DRAVOLIOResponsiveLayoutMode.Full OrElse
 											  resolvedProfile.Mode = DRAVOLIOResponsiveLayoutMode.Dense OrElse
 											  resolvedProfile.AvailableSizeDip.Width >= 230.0F
 			Dim showWeekdays As Boolean = resolvedProfile.Mode <> DRAVOLIOResponsiveLayoutMode.Collapsed
-			' Full weekday labels appear only in Comfortable mode.
-			Dim useShortWeekdayLabels As Boolean = resolvedProfile.Mode <> DRAVOLIOResponsiveLayoutMode.Comfortable
+			' Full weekday labels appear only in Full mode.
+			Dim useShortWeekdayLabels As Boolean = resolvedProfile.Mode <> DRAVOLIOResponsiveLayoutMode.Full
 
 			' At dpi 1.5 with all scales at 1, this gives padding 27, header 69, weekday row 39,
 			' gap 9, cell radius 18 and nav button 45 px. In Collapsed mode the header and weekday

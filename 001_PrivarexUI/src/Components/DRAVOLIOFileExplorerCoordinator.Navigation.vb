@@ -315,7 +315,7 @@ Friend NotInheritable Class DRAVOLIOFileExplorerCoordinator
 
         ' A root without a location kind gets one from IsFolder. Only a folder root can become the
         ' current folder.
-        If root.LocationKind = DRAVOLIOFileExplorerLocationKind.None Then
+        If root.LocationKind = DRAVOLIOFileExplorerLocationKind.Unknown Then
             root.LocationKind = If(root.IsFolder, DRAVOLIOFileExplorerLocationKind.Folder, DRAVOLIOFileExplorerLocationKind.FileItem)
         End If
 
@@ -1128,8 +1128,7 @@ Friend NotInheritable Class DRAVOLIOFileExplorerCoordinator
         If item Is Nothing Then Return False
 
         Select Case item.IconKind
-            Case DRAVOLIOIconObjectKind.QuickAccess,
-                 DRAVOLIOIconObjectKind.Desktop,
+            Case DRAVOLIOIconObjectKind.Desktop,
                  DRAVOLIOIconObjectKind.Documents,
                  DRAVOLIOIconObjectKind.Downloads
                 Return True

@@ -578,11 +578,10 @@ Partial Public NotInheritable Class DRAVOLIOFileExplorerView
             Return False
         End If
 
-        ' Only file-system and network-share items can be modified. Every other location kind is
-        ' refused.
+        ' Only folders and files can be modified. Every other location kind is refused.
         Select Case item.LocationKind
-            Case DRAVOLIOFileExplorerLocationKind.FileSystem,
-                 DRAVOLIOFileExplorerLocationKind.NetworkShare
+            Case DRAVOLIOFileExplorerLocationKind.Folder,
+                 DRAVOLIOFileExplorerLocationKind.FileItem
             Case Else
                 Return False
         End Select

@@ -1156,20 +1156,20 @@ Partial Public NotInheritable Class DRAVOLIOFileExplorerView
 
 #Region "Panel Shell Hosting"
 
-    Friend ReadOnly Property LastPanelShellResult As DRAVOLIOPanelShellResult
+    Friend ReadOnly Property LastPanelShellResult As DRAVOLIOPanelShellResult Implements IMASPanelShellHostedContent.LastPanelShellResult
         Get
             Return _lastShellResult
         End Get
     End Property
 
-    Friend ReadOnly Property PanelShellDragEnabled As Boolean
+    Friend ReadOnly Property PanelShellDragEnabled As Boolean Implements IMASPanelShellHostedContent.PanelShellDragEnabled
         Get
             ' The shell can always be dragged.
             Return True
         End Get
     End Property
 
-    Friend ReadOnly Property PanelShellCloseEnabled As Boolean
+    Friend ReadOnly Property PanelShellCloseEnabled As Boolean Implements IMASPanelShellHostedContent.PanelShellCloseEnabled
         Get
             Return _showPanelShellCloseButton
         End Get

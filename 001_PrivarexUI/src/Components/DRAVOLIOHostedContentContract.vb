@@ -49,10 +49,10 @@ Namespace Components
         Friend ReadOnly Property IsStructurallyValid As Boolean
             Get
                 ' Child name and type are not required, so a slot with no hosted child still
-                ' counts as valid. Only the owner, the key and a kind other than None are needed.
+                ' counts as valid. Only the owner, the key and a kind other than Unknown are needed.
                 Return OwnerComponentId.Length > 0 AndAlso
                        SlotKey.Length > 0 AndAlso
-                       SlotKind <> DRAVOLIOHostedContentSlotKind.None AndAlso
+                       SlotKind <> DRAVOLIOHostedContentSlotKind.Unknown AndAlso
                        LifecycleGeneration >= 0
             End Get
         End Property

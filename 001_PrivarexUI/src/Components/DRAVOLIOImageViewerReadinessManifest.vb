@@ -129,7 +129,7 @@ Namespace Components
             ' These are cheap descriptor comparisons, so they run before the registry, shadow and
             ' layout measurements. Any mismatch returns False without saying which field failed.
             If descriptor Is Nothing Then Return False
-            If descriptor.Category <> Architecture.DRAVOLIOComponentCategory.Media Then Return False
+            If descriptor.Category <> Architecture.DRAVOLIOComponentCategory.Control Then Return False
             ' ControlKind is nullable. A missing value fails here, before .Value is read on the
             ' next line.
             If Not descriptor.ControlKind.HasValue Then Return False
@@ -138,7 +138,7 @@ Namespace Components
             If descriptor.MaterialRole <> Architecture.DRAVOLIOMaterialRole.Panel Then Return False
             If descriptor.InteractionRole <> Architecture.DRAVOLIOInteractionRole.Composite Then Return False
             If descriptor.ShadowRole <> Architecture.DRAVOLIOShadowRole.Floating Then Return False
-            If descriptor.RadiusRole <> Architecture.DRAVOLIORadiusRole.Card Then Return False
+            If descriptor.RadiusRole <> Architecture.DRAVOLIORadiusRole.SurfaceFamily Then Return False
             If descriptor.TypographyRole <> Architecture.DRAVOLIOTypographyRole.Body Then Return False
             If descriptor.ThemeSurfaceRole <> Architecture.PrivarexUISurfaceRole.Panel Then Return False
             If descriptor.ThemeColorRole <> Architecture.PrivarexUIColorRole.TextBody Then Return False

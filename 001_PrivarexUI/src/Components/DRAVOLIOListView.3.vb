@@ -159,15 +159,15 @@ Namespace Components
             If _chromeMode = DRAVOLIOListViewChromeMode.Transparent Then Return
 
             Dim theme As IMASAppTheme = ctx.Theme
-            ' A theme without a frame surface family draws no container at all, not even the Card
+            ' A theme without a frame surface family draws no container at all, not even the Standalone
             ' shadow.
             If theme Is Nothing OrElse DRAVOLIOAppThemeContracts.Families(theme).FrameSurface Is Nothing Then Return
             Dim surfaceTheme As IMASFrameSurfaceTheme = DRAVOLIOAppThemeContracts.Families(theme).FrameSurface
             Dim foundationTheme As IMASFoundationSurfaceTheme = DRAVOLIOAppThemeContracts.Foundation(theme).Surface
 
             ' The shadow is drawn before the surface so the surface covers its inner part; only
-            ' Card mode gets one.
-            If _chromeMode = DRAVOLIOListViewChromeMode.Card AndAlso foundationTheme IsNot Nothing Then
+            ' Standalone mode gets one.
+            If _chromeMode = DRAVOLIOListViewChromeMode.Standalone AndAlso foundationTheme IsNot Nothing Then
                 _shadow.DrawLayeredShadow(canvas, _lastHostRectPx, _contract, dpi, foundationTheme)
             End If
 

@@ -76,7 +76,7 @@ Namespace Components
 
         Friend Shared Function SupportsSharedLinearController(mode As DRAVOLIOListViewMode) As Boolean
             Return mode = DRAVOLIOListViewMode.List OrElse
-                   mode = DRAVOLIOListViewMode.Default OrElse
+                   mode = DRAVOLIOListViewMode.Details OrElse
                    mode = DRAVOLIOListViewMode.Tiles
         End Function
 

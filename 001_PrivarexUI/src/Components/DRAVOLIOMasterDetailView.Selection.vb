@@ -28,7 +28,7 @@ Namespace Components
             _selectionMotionProgress = 0.0F
             _hasSelectionMotion = True
 
-            Dim transitionPlan As DRAVOLIOMotionTransitionPlan = DRAVOLIOMotionSystem.CreateTransitionPlan(DRAVOLIOMotionTokenId.RowSelectionMove)
+            Dim transitionPlan As DRAVOLIOMotionTransitionPlan = DRAVOLIOMotionSystem.CreateTransitionPlan(DRAVOLIOMotionTokenId.RowSelectionMove, 0.0F, 1.0F)
             ' When the motion plan says not to animate, the completion runs at once so the state
             ' matches a finished animation.
             If Not transitionPlan.ShouldAnimate Then

@@ -163,7 +163,7 @@ Namespace Components
                 End Select
             End If
 
-            If normalizedTone = DRAVOLIOToastTone.Default AndAlso ctx IsNot Nothing AndAlso ctx.BrandTheme IsNot Nothing Then
+            If normalizedTone = DRAVOLIOToastTone.Neutral AndAlso ctx IsNot Nothing AndAlso ctx.BrandTheme IsNot Nothing Then
                 Return ctx.BrandTheme.BrandPrimary
             End If
 

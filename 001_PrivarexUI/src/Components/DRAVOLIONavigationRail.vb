@@ -344,7 +344,7 @@ Namespace Components
                                                       dpi)
 
             If bounds.Width <= 1.0F OrElse bounds.Height <= 1.0F Then Return
-            Dim responsiveResult As DRAVOLIOResponsiveLayoutResult = DRAVOLIOResponsiveLayoutResolver.FromTheme(ctx,
+            Dim responsiveResult As DRAVOLIOResponsiveLayoutProfile = DRAVOLIOResponsiveLayoutResolver.FromTheme(ctx,
                                                                                                       bounds,
                                                                                                       SizeIntent,
                                                                                                       DRAVOLIONavigationRailLayoutPlan.Thresholds)

@@ -68,7 +68,7 @@ Namespace Components
             Return New DRAVOLIOPropertyGridReadinessManifest(
                 status:=If(implementedObjectEditing,
                            DRAVOLIOPropertyGridReadinessStatus.Ready,
-                           DRAVOLIOPropertyGridReadinessStatus.NeedsTesting),
+                           DRAVOLIOPropertyGridReadinessStatus.MissingFoundation),
                 hasPublicControl:=True,
                 hasObjectInspectionFoundation:=implementedObjectEditing,
                 hasEditCommitFoundation:=implementedObjectEditing,

@@ -50,7 +50,7 @@ Namespace Components
             Get
                 Return Version > 0 AndAlso
                        OwnerKey.Length > 0 AndAlso
-                       Kind <> DRAVOLIORouteShellBoundaryKind.None AndAlso
+                       Kind <> DRAVOLIORouteShellBoundaryKind.Unknown AndAlso
                        EvidenceKey.Length > 0 AndAlso
                        BoundaryNote.Length > 0
             End Get

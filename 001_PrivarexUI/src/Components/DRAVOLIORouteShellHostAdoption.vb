@@ -65,7 +65,7 @@ Namespace Components
                 Return Version > 0 AndAlso
                        OwnerKey.Length > 0 AndAlso
                        EvidenceKey.Length > 0 AndAlso
-                       BoundaryKind <> DRAVOLIORouteShellBoundaryKind.None AndAlso
+                       BoundaryKind <> DRAVOLIORouteShellBoundaryKind.Unknown AndAlso
                        Note.Length > 0
             End Get
         End Property

@@ -78,12 +78,12 @@ Namespace Components
 
         Friend ReadOnly Property IsStructurallyValid As Boolean
             Get
-                ' Needs non-empty owner, evidence, name and note, and a kind other than None.
+                ' Needs non-empty owner, evidence, name and note, and a kind other than Unknown.
                 Return Version > 0 AndAlso
                        OwnerKey.Length > 0 AndAlso
                        EvidenceKey.Length > 0 AndAlso
                        SampleName.Length > 0 AndAlso
-                       BoundaryKind <> DRAVOLIORouteShellBoundaryKind.None AndAlso
+                       BoundaryKind <> DRAVOLIORouteShellBoundaryKind.Unknown AndAlso
                        Note.Length > 0
             End Get
         End Property

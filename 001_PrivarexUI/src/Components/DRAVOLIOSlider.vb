@@ -226,11 +226,9 @@ Namespace Components
                 New SKSize(preferred.Width * 2.0F, preferred.Height),
                 intent,
                 sizeContext,
-                interactive:=True,
-                content:=False,
-                padding:=padding,
-                margin:=DRAVOLIOLayoutInset.Empty,
-                safeArea:=DRAVOLIOLayoutInset.Empty)
+                canGrowWidth:=True,
+                canGrowHeight:=False,
+                padding:=padding)
         End Function
 
         Private Shared Function CreateSizeContext(

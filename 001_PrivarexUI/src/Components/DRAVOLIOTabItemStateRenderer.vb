@@ -146,7 +146,7 @@ Namespace Components
         End Sub
 
         ''' <summary>
-        ''' Normal and Enabled get no overlay. States that ToDRAVOLIOState does not list also map to
+        ''' None and Enabled get no overlay. States that ToDRAVOLIOState does not list also map to
         ''' Enabled, so they draw nothing here.
         ''' </summary>
         Private Shared Sub DrawStateOverlay(canvas As SKCanvas,
@@ -155,7 +155,7 @@ Namespace Components
                                             env As DRAVOLIOTabRenderEnv)
             Dim state As DRAVOLIOInteractionState = ToDRAVOLIOState(st)
 
-            If state = DRAVOLIOInteractionState.Enabled OrElse state = DRAVOLIOInteractionState.Normal Then
+            If state = DRAVOLIOInteractionState.Enabled OrElse state = DRAVOLIOInteractionState.None Then
                 Return
             End If
 

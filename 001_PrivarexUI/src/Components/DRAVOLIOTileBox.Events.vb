@@ -1,5 +1,6 @@
 Imports System
 Imports SkiaSharp
+Imports Privarex.UI.Controls
 
 Namespace Components
 Partial Public NotInheritable Class DRAVOLIOTileBox

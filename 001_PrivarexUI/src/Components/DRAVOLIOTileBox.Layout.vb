@@ -1,4 +1,5 @@
 Imports SkiaSharp
+Imports Privarex.UI.Controls
 Imports Privarex.UI.Composition
 Imports Privarex.UI.Layout
 Imports Privarex.UI.Motion

@@ -1,4 +1,5 @@
 Imports SkiaSharp
+Imports Privarex.UI.Controls
 Imports Privarex.UI.Layout
 
 Namespace Components

@@ -78,7 +78,7 @@ Namespace Components
             Select Case value
                 Case DRAVOLIOTimelineItemState.Normal,
                      DRAVOLIOTimelineItemState.Current,
-                     DRAVOLIOTimelineItemState.Future,
+                     DRAVOLIOTimelineItemState.Warning,
                      DRAVOLIOTimelineItemState.Completed,
                      DRAVOLIOTimelineItemState.Disabled,
                      DRAVOLIOTimelineItemState.Error : Return value

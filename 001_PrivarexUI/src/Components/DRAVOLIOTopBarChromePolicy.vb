@@ -7,13 +7,6 @@ Imports SkiaSharp
 Imports Privarex.UI.FloatRuntime
 
 Namespace Components
-    Friend Enum DRAVOLIOTopBarWindowCommand
-
-        Minimize
-        ToggleMaximizeRestore
-        CloseWindow
-    End Enum
-
     Friend NotInheritable Class DRAVOLIOTopBarChromePolicy
         Private Sub New()
             MyBase.New()
@@ -55,6 +48,27 @@ Namespace Components
             initialRectPx,
             dpi
         )
+        End Function
+
+        ''' <summary>
+        ''' A null title counts as empty; surrounding spaces are dropped.
+        ''' </summary>
+        Friend Shared Function NormalizeTitle(value As String) As String
+            Return If(value, String.Empty).Trim()
+        End Function
+
+        ''' <summary>
+        ''' Stores material keys by the shared rule: blanks become "" (the current default).
+        ''' </summary>
+        Friend Shared Function NormalizeSurfaceMaterial(value As String) As String
+            Return Rendering.DRAVOLIOSurfaceTreatmentMaterialKeyNormalizer.NormalizeForStorage(value)
+        End Function
+
+        ''' <summary>
+        ''' Any dpi below 1, NaN or infinity becomes 1.
+        ''' </summary>
+        Friend Shared Function NormalizeDpi(dpi As Single) As Single
+            Return General.PixelSnap.SafeDpi(dpi)
         End Function
     End Class
 End Namespace

@@ -153,7 +153,7 @@ Namespace Components
                 Return
             End If
 
-            Dim frame As Theming.IMASFrameSurfaceTheme = theme.Surfaces.FrameSurface
+            Dim frame As Theming.IMASFrameSurfaceTheme = Theming.DRAVOLIOAppThemeContracts.Families(theme).FrameSurface
 
             If frame Is Nothing Then
                 Return

@@ -1,6 +1,7 @@
 Imports SkiaSharp
 Imports Privarex.UI.Architecture
 Imports Privarex.UI.Controls
+Imports Privarex.UI.Components.Internal.SelectorItem
 Imports Privarex.UI.Diagnostics
 Imports Privarex.UI.General
 Imports Privarex.UI.Icons

@@ -232,7 +232,7 @@ Namespace Components
                 End Select
             Else
                 ' When there is no fill tint, the chip base colours are nudged by fixed weights.
-                ' Disabled, Enabled and Undefined fall to Case Else and keep the base colours
+                ' Disabled, Enabled and None fall to Case Else and keep the base colours
                 ' unchanged.
                 Select Case st
                     Case DRAVOLIOInteractionState.Hovered
@@ -409,7 +409,7 @@ Namespace Components
                         outerWidthSc = 1.0F + 0.08F * interactionStrength
                         innerWidthSc = 0.84F + 0.06F * interactionStrength
                 End Select
-            ElseIf st = DRAVOLIOInteractionState.Undefined OrElse st = DRAVOLIOInteractionState.Enabled Then
+            ElseIf st = DRAVOLIOInteractionState.None OrElse st = DRAVOLIOInteractionState.Enabled Then
                 outerRim = ColorMath.Mix(outerRim, env.Surface.BorderOuter, 0.28F)
                 innerRim = ColorMath.Mix(innerRim, env.Surface.BorderInner, 0.22F)
                 outerA = CByte(78)
@@ -459,10 +459,10 @@ Namespace Components
         Private Shared Function BuildOverlaySpec(st As DRAVOLIOInteractionState,
                                          env As SelectorItemRenderEnv) As DRAVOLIOVisualInteractionOverlaySpec
 
-            ' Returns Nothing when there is no theme or the state is idle (Enabled or Undefined).
+            ' Returns Nothing when there is no theme or the state is idle (Enabled or None).
             ' The layer check below is reached only for interactive states.
             If env.AppTheme Is Nothing Then Return Nothing
-            If st = DRAVOLIOInteractionState.Enabled OrElse st = DRAVOLIOInteractionState.Undefined Then Return Nothing
+            If st = DRAVOLIOInteractionState.Enabled OrElse st = DRAVOLIOInteractionState.None Then Return Nothing
             _scope.RequireAnyLayer(DRAVOLIORenderLayer.Hover,
                    DRAVOLIORenderLayer.Pressed)
             Return DRAVOLIOInteractionResolver.Build(_contract, st, env.AppTheme, DRAVOLIOVisualInteractionIntent.Normal)

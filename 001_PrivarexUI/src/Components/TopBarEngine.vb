@@ -99,7 +99,7 @@ Namespace Components
                 _menuButtonPainter.TryLoadMenuLottieFromResource(GetType(TopBarEngine).Assembly, "menubutton.json")
             Catch ex As Exception
                 DRAVOLIOExceptionSilencer.SwallowInputBoundary(ex,
-                    methodName:=".ctor")
+                    memberName:=".ctor")
             End Try
         End Sub
 
@@ -148,7 +148,7 @@ Namespace Components
                 _menuButtonPainter.InitializeMenuLottieState(_menuButtonOpen)
             Catch ex As Exception
                 DRAVOLIOExceptionSilencer.SwallowInputBoundary(ex,
-                    methodName:="ConfigureMenuLottie")
+                    memberName:="ConfigureMenuLottie")
             End Try
             SafeInvalidate()
         End Sub
@@ -392,8 +392,8 @@ Namespace Components
             If frameClock Is Nothing Then
                 DRAVOLIOExceptionSilencer.SwallowDiagnosticOnly(
                     New InvalidOperationException("TopBar menu-button Lottie motion requested without a host-scoped DRAVOLIOMotionFrameClock."),
-                    diagnosticKey:="TopBar.MenuButtonMorph.MissingHostFrameClock",
-                    methodName:="StartMenuButtonMotion")
+                    context:="TopBar.MenuButtonMorph.MissingHostFrameClock",
+                    memberName:="StartMenuButtonMotion")
                 _menuButtonPainter.SetMenuLottieProgress(target)
                 SafeInvalidate()
                 Return
@@ -462,8 +462,8 @@ Namespace Components
                 Return _motionFrameClockProvider.TryGetMotionFrameClock()
             Catch ex As Exception
                 DRAVOLIOExceptionSilencer.SwallowDiagnosticOnly(ex,
-                    diagnosticKey:="TopBarEngine.MotionFrameClock",
-                    methodName:="ResolveMotionFrameClock")
+                    context:="TopBarEngine.MotionFrameClock",
+                    memberName:="ResolveMotionFrameClock")
                 Return Nothing
             End Try
         End Function
@@ -473,7 +473,7 @@ Namespace Components
             ' pointer and motion paths never throw because of a repaint.
             Try : _inv?.Invalidate()
             Catch ex As Exception
-                DRAVOLIOExceptionSilencer.SwallowInputBoundary(ex, methodName:="SafeInvalidate")
+                DRAVOLIOExceptionSilencer.SwallowInputBoundary(ex, memberName:="SafeInvalidate")
             End Try
         End Sub
 
@@ -489,10 +489,10 @@ Namespace Components
             _disposed = True
             ' Each disposal has its own Try block, so one failure does not skip the rest.
             Try : _menuButtonPainter.Dispose() : Catch ex As Exception
-                DRAVOLIOExceptionSilencer.SwallowDisposeCleanup(ex, methodName:="Dispose")
+                DRAVOLIOExceptionSilencer.SwallowDisposeCleanup(ex, memberName:="Dispose")
             End Try
             Try : _painter.Dispose() : Catch ex As Exception
-                DRAVOLIOExceptionSilencer.SwallowDisposeCleanup(ex, methodName:="Dispose")
+                DRAVOLIOExceptionSilencer.SwallowDisposeCleanup(ex, memberName:="Dispose")
             End Try
         End Sub
 
@@ -552,7 +552,7 @@ Namespace Components
                     _stateInitialized = False
                     _currentProgress = 0.0F
                 Catch ex As Exception
-                    DRAVOLIOExceptionSilencer.SwallowInputBoundary(ex, methodName:=NameOf(TryLoadMenuLottieFromResource))
+                    DRAVOLIOExceptionSilencer.SwallowInputBoundary(ex, memberName:=NameOf(TryLoadMenuLottieFromResource))
                     _lottieLoaded = False
                     _stateInitialized = False
                 End Try
@@ -786,16 +786,16 @@ Namespace Components
                 ' Each resource is released in its own Try block, so a failing paint does not keep
                 ' the player from being disposed.
                 Try : _fill.Dispose() : Catch ex As Exception
-                    DRAVOLIOExceptionSilencer.SwallowDisposeCleanup(ex, methodName:=NameOf(Dispose))
+                    DRAVOLIOExceptionSilencer.SwallowDisposeCleanup(ex, memberName:=NameOf(Dispose))
                 End Try
                 Try : _stroke.Dispose() : Catch ex As Exception
-                    DRAVOLIOExceptionSilencer.SwallowDisposeCleanup(ex, methodName:=NameOf(Dispose))
+                    DRAVOLIOExceptionSilencer.SwallowDisposeCleanup(ex, memberName:=NameOf(Dispose))
                 End Try
                 Try : _icon.Dispose() : Catch ex As Exception
-                    DRAVOLIOExceptionSilencer.SwallowDisposeCleanup(ex, methodName:=NameOf(Dispose))
+                    DRAVOLIOExceptionSilencer.SwallowDisposeCleanup(ex, memberName:=NameOf(Dispose))
                 End Try
                 Try : _lottie.Dispose() : Catch ex As Exception
-                    DRAVOLIOExceptionSilencer.SwallowDisposeCleanup(ex, methodName:=NameOf(Dispose))
+                    DRAVOLIOExceptionSilencer.SwallowDisposeCleanup(ex, memberName:=NameOf(Dispose))
                 End Try
             End Sub
         End Class

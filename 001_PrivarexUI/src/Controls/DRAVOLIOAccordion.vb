@@ -652,8 +652,8 @@ Namespace Controls
             Dim plan As DRAVOLIOMotionTransitionPlan =
         DRAVOLIOMotionSystem.CreateTransitionPlan(
             If(opening,
-               DRAVOLIOMotionTokenId.ControlEnter,
-               DRAVOLIOMotionTokenId.DisclosureCollapse),
+               DRAVOLIOMotionTokenId.DisclosureOpen,
+               DRAVOLIOMotionTokenId.DisclosureClose),
             0.0F,
             1.0F)
 

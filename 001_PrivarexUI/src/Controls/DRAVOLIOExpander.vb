@@ -707,7 +707,7 @@ Namespace Controls
 
             Dim timelinePlan As DRAVOLIOMotionTransitionPlan =
                 DRAVOLIOMotionSystem.CreateTransitionPlan(
-                    If(nextExpanded, DRAVOLIOMotionTokenId.ListInsert, DRAVOLIOMotionTokenId.ListRemove),
+                    If(nextExpanded, DRAVOLIOMotionTokenId.ItemAdd, DRAVOLIOMotionTokenId.ItemRemove),
                     fromProgress,
                     toProgress)
             ' When no animation is planned, for example because motion is turned off, the

@@ -29,7 +29,8 @@ Friend NotInheritable Class DRAVOLIOGroupBoxSurfacePolicy
     Friend Shared Function NormalizeSurfaceSource(ByVal value As DRAVOLIOGroupBoxSurfaceSource) As DRAVOLIOGroupBoxSurfaceSource
         Select Case value
             Case DRAVOLIOGroupBoxSurfaceSource.Acrylic,
-                 DRAVOLIOGroupBoxSurfaceSource.CurrentThemeSurface
+                 DRAVOLIOGroupBoxSurfaceSource.Plain,
+                 DRAVOLIOGroupBoxSurfaceSource.TransparentFrame
                 Return value
             Case Else
                 ' Any other value, including an undefined integer cast to the enum, falls back to

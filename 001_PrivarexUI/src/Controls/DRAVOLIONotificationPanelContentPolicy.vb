@@ -35,11 +35,11 @@ Namespace Controls
         ''' </summary>
         Friend Shared Function NormalizeTone(ByVal value As DRAVOLIOToastTone) As DRAVOLIOToastTone
             Select Case value
-                Case DRAVOLIOToastTone.Default,
+                Case DRAVOLIOToastTone.Neutral,
                      DRAVOLIOToastTone.Info,
                      DRAVOLIOToastTone.Success,
                      DRAVOLIOToastTone.Warning,
-                     DRAVOLIOToastTone.Error
+                     DRAVOLIOToastTone.Danger
                     Return value
                 Case Else
                     Return DRAVOLIOToastTone.Info

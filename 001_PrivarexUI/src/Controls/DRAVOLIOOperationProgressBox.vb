@@ -712,7 +712,7 @@ Namespace Controls
         Friend Shared Function NormalizeFrameMode(value As DRAVOLIOProgressBarFrameMode) As DRAVOLIOProgressBarFrameMode
             Select Case value
                 Case DRAVOLIOProgressBarFrameMode.None,
-                     DRAVOLIOProgressBarFrameMode.Solid
+                     DRAVOLIOProgressBarFrameMode.ContainedField
                     Return value
                 Case Else
                     Return DRAVOLIOProgressBarFrameMode.None
@@ -743,8 +743,8 @@ Namespace Controls
 
         Friend Shared Function NormalizeSizeMode(value As DRAVOLIOProgressBarSize) As DRAVOLIOProgressBarSize
             Select Case value
-                Case DRAVOLIOProgressBarSize.Small,
-                     DRAVOLIOProgressBarSize.Medium,
+                Case DRAVOLIOProgressBarSize.Compact,
+                     DRAVOLIOProgressBarSize.Jumbo,
                      DRAVOLIOProgressBarSize.Large,
                      DRAVOLIOProgressBarSize.Default
                     Return value
@@ -756,9 +756,9 @@ Namespace Controls
         Friend Shared Function NormalizeLabelPlacement(value As DRAVOLIOProgressBarLabelPlacement) As DRAVOLIOProgressBarLabelPlacement
             Select Case value
                 Case DRAVOLIOProgressBarLabelPlacement.None,
-                     DRAVOLIOProgressBarLabelPlacement.InsideLeft,
+                     DRAVOLIOProgressBarLabelPlacement.Left,
                      DRAVOLIOProgressBarLabelPlacement.InsideCenter,
-                     DRAVOLIOProgressBarLabelPlacement.InsideRight,
+                     DRAVOLIOProgressBarLabelPlacement.Right,
                      DRAVOLIOProgressBarLabelPlacement.Top,
                      DRAVOLIOProgressBarLabelPlacement.Bottom
                     Return value

@@ -5,6 +5,7 @@ Imports System.ComponentModel
 Imports SkiaSharp
 Imports Privarex.UI.Architecture
 Imports Privarex.UI.Components
+Imports Privarex.UI.Components.Internal.SelectorItem
 Imports Privarex.UI.Composition
 Imports Privarex.UI.Diagnostics
 Imports Privarex.UI.Icons

@@ -120,6 +120,7 @@ Namespace General
         Private Shared Function ResolveFamilyBaseline(ByVal fam As CommonEnums.SurfaceFamily) As InteractionGeometryProfile
             Select Case fam
                 Case CommonEnums.SurfaceFamily.TextBox,
+                     CommonEnums.SurfaceFamily.Input,
                      CommonEnums.SurfaceFamily.ComboBox,
                      CommonEnums.SurfaceFamily.Card,
                      CommonEnums.SurfaceFamily.TopBar,

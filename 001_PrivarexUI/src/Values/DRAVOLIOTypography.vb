@@ -14,6 +14,7 @@ Namespace Values
         Implements IDisposable
 
         Private Const PrimaryFamily As String = "Segoe UI"
+        Private Const MaxSharedPaints As Integer = 1024
 
         Private ReadOnly _dpi As Single
         Private ReadOnly _sync As New Object()
@@ -39,6 +40,10 @@ Namespace Values
 
                 Dim paint As SKPaint = Nothing
                 If Not _sharedPaints.TryGetValue(key, paint) Then
+                    ' Animated colours would grow the cache without end. Past the limit it starts
+                    ' over; dropped paints are not disposed, since a caller may still be drawing
+                    ' with one, and are left to the collector.
+                    If _sharedPaints.Count >= MaxSharedPaints Then _sharedPaints.Clear()
                     paint = BuildPaint(style, color)
                     _sharedPaints(key) = paint
                 End If

@@ -281,8 +281,8 @@ Namespace Components.DropDownMenu
         palette As DRAVOLIOMenuBarPaletteTheme)
 
             If canvas Is Nothing OrElse rect.IsEmpty OrElse rect.Width <= 1.0F OrElse rect.Height <= 1.0F Then Exit Sub
-            ' Disabled rows and rows in the Normal state get no overlay.
-            If rowDisabled OrElse rowState = DRAVOLIOInteractionState.Normal Then Exit Sub
+            ' Disabled rows and rows in the None (idle) state get no overlay.
+            If rowDisabled OrElse rowState = DRAVOLIOInteractionState.None Then Exit Sub
 
             Dim palettePalette As IMASInteractionTheme = DRAVOLIOMenuBarInteractionPaletteFactory.CreateDropDownRowPalette(palette)
             Dim rowInteractionSpec As DRAVOLIOVisualInteractionOverlaySpec = DRAVOLIOInteractionResolver.BuildWithPalette(

@@ -128,7 +128,7 @@ Namespace Components.ListPopup
             If canvas Is Nothing Then Exit Sub
             If appTheme Is Nothing Then Exit Sub
             If Not PixelSnap.HasArea(rowRect, 2.0F) Then Exit Sub
-            If rowState = DRAVOLIOInteractionState.Disabled OrElse rowState = DRAVOLIOInteractionState.Normal Then Exit Sub
+            If rowState = DRAVOLIOInteractionState.Disabled OrElse rowState = DRAVOLIOInteractionState.None Then Exit Sub
 
             Dim fillStrength As Single = ResolveFillStrength(interactionSpec)
             If fillStrength <= 0.0F Then Exit Sub
@@ -152,13 +152,13 @@ Namespace Components.ListPopup
             Dim filmColor As SKColor
             Select Case rowState
                 Case DRAVOLIOInteractionState.Hovered
-                    filmColor = ColorMath.Mix(appTheme.Tokens.Recipe.State.HoverIllumination, appTheme.Tokens.Foundation.Brand.BrandHighlight, 0.16F)
+                    filmColor = ColorMath.Mix(DRAVOLIOAppThemeContracts.Foundation(appTheme).Interaction.Hover.Fill.Color, DRAVOLIOAppThemeContracts.Foundation(appTheme).Brand.BrandHighlight, 0.16F)
                 Case DRAVOLIOInteractionState.Selected
-                    filmColor = ColorMath.Mix(appTheme.Tokens.Recipe.State.ActiveContrast, appTheme.Tokens.Foundation.Brand.BrandHighlight, 0.24F)
+                    filmColor = ColorMath.Mix(DRAVOLIOAppThemeContracts.Foundation(appTheme).Interaction.Selected.Fill.Color, DRAVOLIOAppThemeContracts.Foundation(appTheme).Brand.BrandHighlight, 0.24F)
                 Case DRAVOLIOInteractionState.Pressed
-                    filmColor = ColorMath.Mix(appTheme.Tokens.Foundation.Brand.BrandPrimarySoft, appTheme.Tokens.Foundation.Brand.BrandPrimary, 0.22F)
+                    filmColor = ColorMath.Mix(DRAVOLIOAppThemeContracts.Foundation(appTheme).Brand.BrandPrimarySoft, DRAVOLIOAppThemeContracts.Foundation(appTheme).Brand.BrandPrimary, 0.22F)
                 Case Else
-                    filmColor = ColorMath.Mix(appTheme.Tokens.Foundation.Surface.SurfaceTop, appTheme.Tokens.Foundation.Surface.SurfaceMid, 0.35F)
+                    filmColor = ColorMath.Mix(DRAVOLIOAppThemeContracts.Foundation(appTheme).Surface.SurfaceTop, DRAVOLIOAppThemeContracts.Foundation(appTheme).Surface.SurfaceMid, 0.35F)
             End Select
 
             Using paint As New SKPaint() With {
@@ -186,7 +186,7 @@ Namespace Components.ListPopup
             If borderColor.Alpha <= 0 Then Exit Sub
 
             Dim ringStrength = ResolveRingStrength(interactionSpec)
-            If rowState <> DRAVOLIOInteractionState.Normal AndAlso ringStrength <= 0.0F Then Exit Sub
+            If rowState <> DRAVOLIOInteractionState.None AndAlso ringStrength <= 0.0F Then Exit Sub
 
             Dim strokeWidth As Single = Math.Max(1.0F, PixelSnap.ToPx(0.9F, dpi))
             ' Exits when no drawable stroke geometry can be built for this rect and width.
@@ -197,7 +197,7 @@ Namespace Components.ListPopup
             ' ResolveRowBorderColor already scaled the alpha by opacityScale, so the ring alpha
             ' counts twice. For example, Selected with a ring alpha of 128 gives 69, then 69 ×
             ' 0.502 ≈ 35.
-            If rowState <> DRAVOLIOInteractionState.Normal Then
+            If rowState <> DRAVOLIOInteractionState.None Then
                 alpha = CInt(alpha * ringStrength)
             End If
             alpha = Math.Max(0, Math.Min(255, alpha))
@@ -234,26 +234,26 @@ Namespace Components.ListPopup
             Select Case rowState
                 Case DRAVOLIOInteractionState.Hovered
                     stateBase = ColorMath.Mix(
-                        ColorMath.Mix(appTheme.Tokens.Foundation.Surface.SurfaceTop, appTheme.Tokens.Recipe.State.HoverIllumination, 0.32F),
-                        appTheme.Tokens.Foundation.Brand.BrandHighlight,
+                        ColorMath.Mix(DRAVOLIOAppThemeContracts.Foundation(appTheme).Surface.SurfaceTop, DRAVOLIOAppThemeContracts.Foundation(appTheme).Interaction.Hover.Fill.Color, 0.32F),
+                        DRAVOLIOAppThemeContracts.Foundation(appTheme).Brand.BrandHighlight,
                         0.08F)
 
                 Case DRAVOLIOInteractionState.Selected
                     stateBase = ColorMath.Mix(
-                        ColorMath.Mix(appTheme.Tokens.Foundation.Surface.SurfaceMid, appTheme.Tokens.Recipe.State.ActiveContrast, 0.42F),
-                        appTheme.Tokens.Foundation.Brand.BrandHighlight,
+                        ColorMath.Mix(DRAVOLIOAppThemeContracts.Foundation(appTheme).Surface.SurfaceMid, DRAVOLIOAppThemeContracts.Foundation(appTheme).Interaction.Selected.Fill.Color, 0.42F),
+                        DRAVOLIOAppThemeContracts.Foundation(appTheme).Brand.BrandHighlight,
                         0.14F)
 
                 Case DRAVOLIOInteractionState.Pressed
                     stateBase = ColorMath.Mix(
-                        ColorMath.Mix(appTheme.Tokens.Foundation.Surface.SurfaceMid, appTheme.Tokens.Recipe.State.ActiveContrast, 0.26F),
-                        appTheme.Tokens.Foundation.Brand.BrandPrimary,
+                        ColorMath.Mix(DRAVOLIOAppThemeContracts.Foundation(appTheme).Surface.SurfaceMid, DRAVOLIOAppThemeContracts.Foundation(appTheme).Interaction.Selected.Fill.Color, 0.26F),
+                        DRAVOLIOAppThemeContracts.Foundation(appTheme).Brand.BrandPrimary,
                         0.12F)
 
                 Case DRAVOLIOInteractionState.Disabled
                     stateBase = ColorMath.Mix(
-                        appTheme.Tokens.Foundation.Neutrals.Surface1,
-                        appTheme.Tokens.Foundation.Neutrals.Surface2,
+                        DRAVOLIOAppThemeContracts.Foundation(appTheme).Neutrals.Surface1,
+                        DRAVOLIOAppThemeContracts.Foundation(appTheme).Neutrals.Surface2,
                         0.24F)
 
                 Case Else
@@ -311,8 +311,8 @@ Namespace Components.ListPopup
             Dim opacityScale As Single
 
             stateBase = ColorMath.Mix(
-                ColorMath.Mix(appTheme.Tokens.Foundation.Neutrals.BorderDefault, appTheme.Tokens.Foundation.Surface.BorderOuter, 0.42F),
-                appTheme.Tokens.Foundation.Brand.BrandHighlight,
+                ColorMath.Mix(DRAVOLIOAppThemeContracts.Foundation(appTheme).Neutrals.BorderDefault, DRAVOLIOAppThemeContracts.Foundation(appTheme).Surface.BorderOuter, 0.42F),
+                DRAVOLIOAppThemeContracts.Foundation(appTheme).Brand.BrandHighlight,
                 0.12F)
 
             ' For example, Selected with a ring alpha of 255 gives opacity 0.82, so the alpha is
