@@ -30,6 +30,16 @@ Namespace SkiaSharp.Views.Desktop
                      ControlStyles.ResizeRedraw Or ControlStyles.UserPaint, True)
         End Sub
 
+        ''' <summary>Mono's Control lacks DeviceDpi (.NET 4.7): the display's DPI, 96 before a handle exists.</summary>
+        Public Shadows ReadOnly Property DeviceDpi As Integer
+            Get
+                If Not IsHandleCreated OrElse IsDisposed Then Return 96
+                Using g = CreateGraphics()
+                    Return CInt(Math.Round(g.DpiX))
+                End Using
+            End Get
+        End Property
+
         ''' <summary>Makes this control the target of the GL stand-in's calls.</summary>
         Public Sub MakeCurrent()
             OpenTK.Graphics.OpenGL.GL.CurrentControl = Me

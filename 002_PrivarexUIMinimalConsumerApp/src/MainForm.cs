@@ -37,8 +37,8 @@ namespace Privarex.UI.MinimalConsumerApp
             button.SetSize(DRAVOLIOSize.Default);
 
             var outputLabel = _window.Controls.AddLabel("Output facade not exercised yet.", null);
-            outputLabel.LabelVariant = DRAVOLIOLabelVariant.Muted;
-            outputLabel.TextRole = DRAVOLIOLabelTextRole.Body;
+            outputLabel.LabelVariant = DRAVOLIOLabelVariant.Body;
+            outputLabel.TextRole = DRAVOLIOLabelTextRole.Muted;
             outputLabel.MultiLine = true;
             outputLabel.WordWrap = true;
             outputLabel.WithSize(DRAVOLIOSize.FillWidth);

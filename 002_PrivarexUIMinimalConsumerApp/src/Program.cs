@@ -8,7 +8,7 @@ namespace Privarex.UI.MinimalConsumerApp
         [STAThread]
         private static void Main()
         {
-            Application.Run(new MainForm());
+            System.Windows.Forms.Application.Run(new MainForm());
         }
     }
 }
