@@ -15,6 +15,8 @@ with_display() {
 case "${1:-test}" in
   test)
     build tests/PrivarexUI.Tests.vbproj
+    build 002_PrivarexUIMinimalConsumerApp/src/PrivarexUIMinimalConsumerApp.csproj
+    build 003_part/src/PrivarexUIPackedConsumerProbe.csproj
     (cd tests/bin/Release/net48 && with_display mono "$packages/xunit.runner.console/2.9.3/tools/net48/xunit.console.exe" PrivarexUI.Tests.dll)
     ;;
   app)

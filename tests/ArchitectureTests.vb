@@ -40,7 +40,7 @@ Namespace Tests
         <Fact>
         Public Sub RolesAllowOnlyTheirInteractionStates()
             Assert.True(DRAVOLIOInteractionContractRegistry.AllowsState(DRAVOLIOInteractionRole.Button, DRAVOLIOInteractionState.Pressed))
-            Assert.False(DRAVOLIOInteractionContractRegistry.AllowsState(DRAVOLIOInteractionRole.Button, DRAVOLIOInteractionState.Selected))
+            Assert.False(DRAVOLIOInteractionContractRegistry.AllowsState(DRAVOLIOInteractionRole.Input, DRAVOLIOInteractionState.Selected))
             Assert.True(DRAVOLIOInteractionContractRegistry.AllowsState(DRAVOLIOInteractionRole.Selectable, DRAVOLIOInteractionState.Selected))
             Assert.False(DRAVOLIOInteractionContractRegistry.AllowsState(DRAVOLIOInteractionRole.None, DRAVOLIOInteractionState.Hovered))
             Assert.False(DRAVOLIOInteractionContractRegistry.AllowsState(DRAVOLIOInteractionRole.Floating, DRAVOLIOInteractionState.Hovered))

@@ -34,7 +34,9 @@ Namespace Architecture
                     End Select
                     Return False
                 Case DRAVOLIOInteractionState.Selected
-                    Return role = DRAVOLIOInteractionRole.Selectable OrElse
+                    ' Buttons show Selected too: toggle buttons, and the button surface policy colours it.
+                    Return role = DRAVOLIOInteractionRole.Button OrElse
+                           role = DRAVOLIOInteractionRole.Selectable OrElse
                            role = DRAVOLIOInteractionRole.Menu OrElse
                            role = DRAVOLIOInteractionRole.Composite
                 Case Else

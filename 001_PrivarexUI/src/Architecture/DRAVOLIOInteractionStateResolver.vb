@@ -46,7 +46,7 @@ Namespace Architecture
 
             ' The axes are OR-ed, so overlaps are harmless. For example, Button with
             ' PointerAndKeyboard and Focusable gives
-            ' Visible|Enabled|Disabled|Hovered|Pressed|Focused.
+            ' Visible|Enabled|Disabled|Hovered|Pressed|Selected|Focused.
             states = states Or ResolveInputStates(descriptor)
             states = states Or ResolveFocusStates(descriptor)
             states = states Or ResolveRoleStates(descriptor)
@@ -105,7 +105,8 @@ Namespace Architecture
 
                 Case DRAVOLIOInteractionRole.Button
                     Return DRAVOLIOInteractionState.Hovered Or
-                           DRAVOLIOInteractionState.Pressed
+                           DRAVOLIOInteractionState.Pressed Or
+                           DRAVOLIOInteractionState.Selected
 
                 Case DRAVOLIOInteractionRole.Input
                     Return DRAVOLIOInteractionState.Hovered Or
