@@ -49,6 +49,15 @@ Namespace Tests
         End Sub
 
         <Fact>
+        Public Sub RegisteredCatalogValidatesAndEveryComponentResolves()
+            Dim result = DRAVOLIOArchitectureValidator.Validate()
+            Assert.False(result.HasErrors, String.Join(Environment.NewLine, result.Issues.Select(Function(i) i.ToString())))
+            For Each descriptor In DRAVOLIOComponentRegistry.Components
+                Assert.Same(descriptor, DRAVOLIOArchitectureRuntime.ResolveContractOrThrow(descriptor.ComponentType).Source)
+            Next
+        End Sub
+
+        <Fact>
         Public Sub FailedGateBlocksAndWarningsOnlyMonitor()
             Dim passed = DRAVOLIOQualityGateResult.Passed("a", "A", "Owner", "a", "ok", Nothing)
             Dim warned = DRAVOLIOQualityGateResult.PassedWithWarnings("b", "B", "Owner", "b", 2, "warn", {"w1", "w2"})
