@@ -43,7 +43,7 @@ Namespace Tests
             Assert.False(DRAVOLIOInteractionContractRegistry.AllowsState(DRAVOLIOInteractionRole.Input, DRAVOLIOInteractionState.Selected))
             Assert.True(DRAVOLIOInteractionContractRegistry.AllowsState(DRAVOLIOInteractionRole.Selectable, DRAVOLIOInteractionState.Selected))
             Assert.False(DRAVOLIOInteractionContractRegistry.AllowsState(DRAVOLIOInteractionRole.None, DRAVOLIOInteractionState.Hovered))
-            Assert.False(DRAVOLIOInteractionContractRegistry.AllowsState(DRAVOLIOInteractionRole.Floating, DRAVOLIOInteractionState.Hovered))
+            Assert.False(DRAVOLIOInteractionContractRegistry.AllowsState(DRAVOLIOInteractionRole.Floating, DRAVOLIOInteractionState.Pressed))
             Assert.False(DRAVOLIOInteractionContractRegistry.IsSupported(DRAVOLIOInteractionRole.Button, CommonEnums.SurfaceFamily.None))
             Assert.True(DRAVOLIOInteractionContractRegistry.IsSupported(DRAVOLIOInteractionRole.Passive, CommonEnums.SurfaceFamily.None))
         End Sub
@@ -55,6 +55,25 @@ Namespace Tests
             For Each descriptor In DRAVOLIOComponentRegistry.Components
                 Assert.Same(descriptor, DRAVOLIOArchitectureRuntime.ResolveContractOrThrow(descriptor.ComponentType).Source)
             Next
+        End Sub
+
+        <Fact>
+        Public Sub EveryDeclaredStateBuildsAnOverlayWithTheDefaultTheme()
+            Dim theme = Theming.ThemeManager.CurrentCore
+            Dim failures As New List(Of String)()
+            For Each descriptor In DRAVOLIOComponentRegistry.Components
+                Dim contract = DRAVOLIOArchitectureRuntime.ResolveContractOrThrow(descriptor.ComponentType)
+                For Each state In {DRAVOLIOInteractionState.Hovered, DRAVOLIOInteractionState.Pressed, DRAVOLIOInteractionState.Selected,
+                                   DRAVOLIOInteractionState.Focused, DRAVOLIOInteractionState.Disabled}
+                    If Not contract.InteractionStates.Has(state) Then Continue For
+                    Try
+                        DRAVOLIOInteractionResolver.Build(contract, state, theme)
+                    Catch ex As Exception
+                        failures.Add(descriptor.ComponentType.Name & " " & state.ToString() & ": " & ex.Message)
+                    End Try
+                Next
+            Next
+            Assert.True(failures.Count = 0, String.Join(Environment.NewLine, failures))
         End Sub
 
         <Fact>

@@ -13,8 +13,9 @@ Namespace Architecture
 
         ''' <summary>
         ''' Whether a single visual state (Hovered, Pressed, Selected, Focused or Disabled) is legal
-        ''' for the role. None is never a legal state; role None allows nothing, and Floating
-        ''' content only Disabled. Passive surfaces may still show hover and disabled.
+        ''' for the role. None is never a legal state and role None allows nothing. Every other role
+        ''' may show hover and disabled, all but Passive focus; pressed and selected belong to the
+        ''' roles that can be pressed or selected (floating content neither).
         ''' </summary>
         Friend Shared Function AllowsState(role As DRAVOLIOInteractionRole, state As DRAVOLIOInteractionState) As Boolean
             If role = DRAVOLIOInteractionRole.None Then Return False
@@ -23,9 +24,9 @@ Namespace Architecture
                 Case DRAVOLIOInteractionState.Disabled
                     Return True
                 Case DRAVOLIOInteractionState.Hovered
-                    Return role <> DRAVOLIOInteractionRole.Floating
+                    Return True
                 Case DRAVOLIOInteractionState.Focused
-                    Return role <> DRAVOLIOInteractionRole.Floating AndAlso role <> DRAVOLIOInteractionRole.Passive
+                    Return role <> DRAVOLIOInteractionRole.Passive
                 Case DRAVOLIOInteractionState.Pressed
                     Select Case role
                         Case DRAVOLIOInteractionRole.Button, DRAVOLIOInteractionRole.Input, DRAVOLIOInteractionRole.Selectable, DRAVOLIOInteractionRole.Menu,

@@ -121,6 +121,8 @@ Namespace General
             Select Case fam
                 Case CommonEnums.SurfaceFamily.TextBox,
                      CommonEnums.SurfaceFamily.Input,
+                     CommonEnums.SurfaceFamily.Generic,
+                     CommonEnums.SurfaceFamily.ProgressBar,
                      CommonEnums.SurfaceFamily.ComboBox,
                      CommonEnums.SurfaceFamily.Card,
                      CommonEnums.SurfaceFamily.TopBar,

@@ -6,7 +6,8 @@ Namespace Rendering
     ''' <summary>
     ''' The registered surface materials: one definition (id, names, theme influence) and one
     ''' painter per key. Keys are normalised and compared ignoring case. Public definitions are the
-    ''' ones an application may select; the media and menu materials serve component profiles.
+    ''' reusable ones an application or the surface designer may select; the flat menu-bar material
+    ''' serves the menu bar only.
     ''' </summary>
     Friend NotInheritable Class DRAVOLIOSurfaceMaterialRegistry
 
@@ -21,11 +22,11 @@ Namespace Rendering
             Register("surface.material.crystal-ice", "Crystal ice", "Cool, clear ice tinted by the theme.", True, False, DRAVOLIOSurfaceTreatmentThemeInfluenceMode.ThemeTinted, True, "platform.default", New DRAVOLIOThemedSurfaceMaterial("surface.material.crystal-ice"))
             Register("surface.material.frosted-glass", "Frosted glass", "Light frosted glass over the theme colours.", True, False, DRAVOLIOSurfaceTreatmentThemeInfluenceMode.ThemeTinted, True, "platform.default", New DRAVOLIOThemedSurfaceMaterial("surface.material.frosted-glass"))
             Register("surface.material.warm-paper.native", "Warm paper", "Warm paper with faint ruled lines; keeps its own colours.", True, True, DRAVOLIOSurfaceTreatmentThemeInfluenceMode.IdentityPreserving, True, "platform.default", New DRAVOLIOWarmPaperNativeSurfaceMaterial())
-            Register("surface.material.graphite-chrome", "Graphite chrome", "Dark graphite chrome tinted by the theme.", False, False, DRAVOLIOSurfaceTreatmentThemeInfluenceMode.ThemeTinted, True, "platform.default", New DRAVOLIOThemedSurfaceMaterial("surface.material.graphite-chrome"))
-            Register("surface.material.media-shell", "Media shell", "Media viewer shell.", False, False, DRAVOLIOSurfaceTreatmentThemeInfluenceMode.ThemeTinted, False, "platform.default", New DRAVOLIOThemedSurfaceMaterial("surface.material.media-shell"))
-            Register("surface.material.media-toolbar-glass", "Media toolbar glass", "Glass behind floating media toolbars.", False, False, DRAVOLIOSurfaceTreatmentThemeInfluenceMode.ThemeTinted, False, "platform.default", New DRAVOLIOThemedSurfaceMaterial("surface.material.media-toolbar-glass"))
-            Register("surface.material.media-footer-chrome", "Media footer chrome", "Media viewer footer rail.", False, False, DRAVOLIOSurfaceTreatmentThemeInfluenceMode.ThemeTinted, False, "platform.default", New DRAVOLIOThemedSurfaceMaterial("surface.material.media-footer-chrome"))
-            Register("surface.material.media-command-rail", "Media command rail", "Media viewer command rail.", False, False, DRAVOLIOSurfaceTreatmentThemeInfluenceMode.AccentOnly, False, "platform.default", New DRAVOLIOThemedSurfaceMaterial("surface.material.media-command-rail"))
+            Register("surface.material.graphite-chrome", "Graphite chrome", "Dark graphite chrome tinted by the theme.", True, False, DRAVOLIOSurfaceTreatmentThemeInfluenceMode.ThemeTinted, True, "platform.default", New DRAVOLIOThemedSurfaceMaterial("surface.material.graphite-chrome"))
+            Register("surface.material.media-shell", "Media shell", "Media viewer shell.", True, False, DRAVOLIOSurfaceTreatmentThemeInfluenceMode.ThemeTinted, False, "platform.default", New DRAVOLIOThemedSurfaceMaterial("surface.material.media-shell"))
+            Register("surface.material.media-toolbar-glass", "Media toolbar glass", "Glass behind floating media toolbars.", True, False, DRAVOLIOSurfaceTreatmentThemeInfluenceMode.ThemeTinted, False, "platform.default", New DRAVOLIOThemedSurfaceMaterial("surface.material.media-toolbar-glass"))
+            Register("surface.material.media-footer-chrome", "Media footer chrome", "Media viewer footer rail.", True, False, DRAVOLIOSurfaceTreatmentThemeInfluenceMode.ThemeTinted, False, "platform.default", New DRAVOLIOThemedSurfaceMaterial("surface.material.media-footer-chrome"))
+            Register("surface.material.media-command-rail", "Media command rail", "Media viewer command rail.", True, False, DRAVOLIOSurfaceTreatmentThemeInfluenceMode.AccentOnly, False, "platform.default", New DRAVOLIOThemedSurfaceMaterial("surface.material.media-command-rail"))
             Register("surface.material.menu-bar-flat", "Menu bar flat", "Flat menu bar surface.", False, False, DRAVOLIOSurfaceTreatmentThemeInfluenceMode.ThemeBound, False, "platform.default", New DRAVOLIOThemedSurfaceMaterial("surface.material.menu-bar-flat"))
         End Sub
 
