@@ -56,9 +56,9 @@ Namespace Architecture
 
                     If Not first Then json.Append(","c)
                     first = False
-                    json.Append("{""type"":").Append(JsonString(typeName))
-                    json.Append(",""surfaceFamily"":").Append(JsonString(family))
-                    json.Append(",""findings"":").Append(JsonString(findings.ToString().Trim()))
+                    json.Append("{""type"":").Append(DRAVOLIOArchitectureRuntime.JsonString(typeName))
+                    json.Append(",""surfaceFamily"":").Append(DRAVOLIOArchitectureRuntime.JsonString(family))
+                    json.Append(",""findings"":").Append(DRAVOLIOArchitectureRuntime.JsonString(findings.ToString().Trim()))
                     json.Append("}"c)
                 Next
 
@@ -74,27 +74,6 @@ Namespace Architecture
                 markdownPath = Nothing
                 Return False
             End Try
-        End Function
-
-        Private Shared Function JsonString(value As String) As String
-            If value Is Nothing Then Return "null"
-            Dim sb As New StringBuilder("""")
-            For Each ch As Char In value
-                Select Case ch
-                    Case """"c : sb.Append("\""")
-                    Case "\"c : sb.Append("\\")
-                    Case ControlChars.Cr : sb.Append("\r")
-                    Case ControlChars.Lf : sb.Append("\n")
-                    Case ControlChars.Tab : sb.Append("\t")
-                    Case Else
-                        If AscW(ch) < 32 Then
-                            sb.Append("\u").Append(AscW(ch).ToString("x4", Globalization.CultureInfo.InvariantCulture))
-                        Else
-                            sb.Append(ch)
-                        End If
-                End Select
-            Next
-            Return sb.Append(""""c).ToString()
         End Function
 
     End Class

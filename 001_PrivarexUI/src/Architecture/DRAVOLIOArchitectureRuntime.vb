@@ -247,7 +247,7 @@ Namespace Architecture
             Return sb.ToString()
         End Function
 
-        Private Shared Function JsonString(value As String) As String
+        Friend Shared Function JsonString(value As String) As String
             Dim sb As New StringBuilder("""")
             For Each ch As Char In If(value, String.Empty)
                 Select Case ch

@@ -27,9 +27,12 @@ Namespace Certification
     ''' <summary>
     ''' The outcome of one dead-path audit. Only Error findings block closure.
     ''' </summary>
-    Friend NotInheritable Class DRAVOLIODeadPathClosureReport
+    Friend Class DRAVOLIODeadPathClosureReport
 
-        Friend Sub New(findings As IEnumerable(Of DRAVOLIODeadPathClosureFinding))
+        Private ReadOnly _summaryLabel As String
+
+        Friend Sub New(findings As IEnumerable(Of DRAVOLIODeadPathClosureFinding), Optional summaryLabel As String = "Dead path closure")
+            _summaryLabel = summaryLabel
             Me.Findings = New ReadOnlyCollection(Of DRAVOLIODeadPathClosureFinding)(
                 If(findings, Enumerable.Empty(Of DRAVOLIODeadPathClosureFinding)()).Where(Function(f) f IsNot Nothing).ToList())
         End Sub
@@ -56,7 +59,7 @@ Namespace Certification
 
         Friend ReadOnly Property Summary As String
             Get
-                Return "Dead path closure: " & ErrorCount.ToString(CultureInfo.InvariantCulture) &
+                Return _summaryLabel & ": " & ErrorCount.ToString(CultureInfo.InvariantCulture) &
                     " error(s), " & WarningCount.ToString(CultureInfo.InvariantCulture) &
                     " warning(s), " & Findings.Count.ToString(CultureInfo.InvariantCulture) & " finding(s)."
             End Get
