@@ -12,7 +12,7 @@ Namespace Tests
     ''' </summary>
     Public Class ConsumerAppTests
 
-        Private Shared Sub WithWindow(body As Action(Of DRAVOLIOApplication, DRAVOLIOApplicationWindow))
+        Friend Shared Sub WithWindow(body As Action(Of DRAVOLIOApplication, DRAVOLIOApplicationWindow))
             Using form As New Form() With {.Width = 1000, .Height = 700}
                 Dim app = DRAVOLIOApplication.Create()
                 Dim window = app.CreateWindow(form, DockStyle.Fill, True, True, Nothing)
