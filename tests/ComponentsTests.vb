@@ -133,6 +133,68 @@ Namespace Tests
             Assert.Equal(12, target.Count)
         End Sub
 
+        <Fact>
+        Public Sub DateRangePickerReportsAClampedRangeAndSwapsAReversedPair()
+            ConsumerAppTests.WithWindow(
+                Sub(app, window)
+                    Dim picker = window.Controls.AddDateRangePicker(#3/1/2024#, #3/10/2024#)
+                    Dim changes As Integer = 0
+                    AddHandler picker.RangeChanged, Sub(sender, e) changes += 1
+
+                    picker.MinimumDate = #3/5/2024#
+                    Assert.Equal(#3/5/2024#, picker.StartDate.Value)
+                    Assert.Equal(1, changes)
+
+                    picker.WithRange(#5/10/2024#, #5/1/2024#)
+                    Assert.Equal(#5/1/2024#, picker.StartDate.Value)
+                    Assert.Equal(#5/10/2024#, picker.EndDate.Value)
+                End Sub)
+        End Sub
+
+        <Fact>
+        Public Sub RightDrawerOpensAtTheRightEdgeOfTheWindow()
+            ConsumerAppTests.WithWindow(
+                Sub(app, window)
+                    Dim drawer = window.Controls.CreateDrawer("Details", DRAVOLIODrawerSide.Right)
+                    drawer.Open()
+                    System.Windows.Forms.Application.DoEvents()
+                    Assert.Equal(window.SurfaceSizePx.Width / window.Dpi, drawer.Panel.BoundsLogical.Right, 0)
+                End Sub)
+        End Sub
+
+        <Fact>
+        Public Sub DataGridSelectionFollowsAnEditedRowThatResorts()
+            ConsumerAppTests.WithWindow(
+                Sub(app, window)
+                    Dim grid = window.Controls.AddDataGrid()
+                    grid.AddColumn("name", "Name")
+                    grid.AddColumn("qty", "Quantity")
+                    grid.AddRow("apple", 1)
+                    grid.AddRow("banana", 2)
+                    grid.SortByColumn("qty", DRAVOLIODataGridSortDirection.Ascending)
+                    grid.SelectedRowIndex = 0
+
+                    Assert.True(grid.BeginCellEdit(0, 1))
+                    Assert.True(grid.CommitCellEdit(9))
+                    Assert.Equal("apple", grid.DataView.GetVisibleRow(grid.SelectedRowIndex).GetValue("name"))
+                End Sub)
+        End Sub
+
+        <Fact>
+        Public Sub CommandPaletteListsEveryAddedCommand()
+            ConsumerAppTests.WithWindow(
+                Sub(app, window)
+                    Dim palette = window.Controls.AddCommandPalette("Commands")
+                    palette.AddCommand("file.open", "Open file", Sub() Return)
+                    palette.AddCommand("file.save", "Save file", Sub() Return)
+                    palette.AddCommand("edit.copy", "Copy", Sub() Return)
+
+                    Assert.Equal(3, palette.CommandCount)
+                    palette.Query = "Open"
+                    Assert.Equal("file.open", palette.SelectedCommandId)
+                End Sub)
+        End Sub
+
         Public NotInheritable Class SampleSettings
             <System.ComponentModel.Category("B")>
             Public Property Title As String = "x"

@@ -100,11 +100,12 @@ Namespace Tests
         End Sub
 
         <Fact>
-        Public Sub PdfDocumentRequestIsUnsupported()
+        Public Sub PdfDocumentRequestIsUnsupportedAndReportsItsTarget()
             Using app = DRAVOLIOApplication.Create()
-                Dim result = app.Output.Export(New DRAVOLIOOutputRequest(DRAVOLIOOutputArtifactKind.Document, DRAVOLIOOutputFormat.Pdf, DRAVOLIOOutputTarget.Memory(), Nothing))
+                Dim result = app.Output.Export(New DRAVOLIOOutputRequest(DRAVOLIOOutputArtifactKind.Document, DRAVOLIOOutputFormat.Pdf, DRAVOLIOOutputTarget.File("report.pdf"), Nothing))
                 Assert.Equal(DRAVOLIOOutputOperationStatus.Unsupported, result.Status)
                 Assert.False(result.Succeeded)
+                Assert.Equal(DRAVOLIOOutputTargetKind.File, result.TargetKind)
             End Using
         End Sub
 

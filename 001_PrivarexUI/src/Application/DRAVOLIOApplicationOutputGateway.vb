@@ -69,6 +69,7 @@ Namespace Application
                 Return OutputResult.Unsupported(
                     Privarex.UI.Output.DRAVOLIOOutputArtifactKind.ProductEvidenceBundle,
                     Privarex.UI.Output.DRAVOLIOOutputFormat.Json,
+                    request.Target,
                     Privarex.UI.Output.DRAVOLIOOutputFailureReason.UnsupportedArtifact,
                     "Product evidence bundles are release-evidence artifacts and are not exported through DRAVOLIOApplication.Output.",
                     New String() {"Use the Privarex UI release-evidence pipeline; core SDK output remains capability/readiness/chart/report/visual-capture only."})

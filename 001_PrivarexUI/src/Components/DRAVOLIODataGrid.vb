@@ -2345,7 +2345,9 @@ Namespace Components
             Dim originalValue As Object = _editingOriginalValue
             ' On a rejected value the session stays open with a validation message, so the user
             ' can correct it. Address and original value are kept.
-            If Not _view.TrySetCellValue(address.RowIndex, address.ColumnIndex, value) Then
+            Dim accepted As Boolean
+            RunWithPreservedSelection(Sub() accepted = _view.TrySetCellValue(address.RowIndex, address.ColumnIndex, value))
+            If Not accepted Then
                 If _editSession IsNot Nothing Then
                     _editSession.SetValidationFailure("The cell cannot accept this value.")
                 End If

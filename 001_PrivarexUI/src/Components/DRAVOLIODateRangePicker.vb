@@ -27,6 +27,8 @@ Public NotInheritable Class DRAVOLIODateRangePicker
     Private _minimumDate As DateTime? = Nothing
     Private _maximumDate As DateTime? = Nothing
     Private _synchronizingEndpoints As Boolean
+    Private _committedStart As DateTime?
+    Private _committedEnd As DateTime?
     Private _disposedLocal As Boolean
 
     Public Event RangeChanged As EventHandler
@@ -439,17 +441,22 @@ Public NotInheritable Class DRAVOLIODateRangePicker
     End Sub
 
     Private Sub SetRangeNormalized(startDate As DateTime?, endDate As DateTime?, raiseChanged As Boolean)
-        Dim previousStart = _startPicker.SelectedDate
-        Dim previousEnd = _endPicker.SelectedDate
-        ' Computed before the pickers are written, because the pickers still hold the previous
-        ' values at this point.
+        Dim previousStart = _committedStart
+        Dim previousEnd = _committedEnd
+        ' Compared with the range as last committed, because a picker the user edited already
+        ' holds its new date at this point.
         Dim changed = Not NullableDatesEqual(previousStart, startDate) OrElse Not NullableDatesEqual(previousEnd, endDate)
+        _committedStart = startDate
+        _committedEnd = endDate
 
         ' The flag mutes the two picker change handlers while both dates are written. Without it,
         ' assigning the start would re-enter SetStartDateInternal against the old end date and
         ' could raise RangeChanged twice.
         _synchronizingEndpoints = True
         Try
+            ' The old limits are lifted first, so neither date is clamped to the other's old value.
+            _startPicker.MaximumDate = _maximumDate
+            _endPicker.MinimumDate = _minimumDate
             _startPicker.SelectedDate = startDate
             _endPicker.SelectedDate = endDate
             ' Runs after both dates are assigned because each picker's limit comes from the

@@ -255,7 +255,7 @@ Namespace Controls
                                     Nothing,
                                     NormalizeText(category, String.Empty),
                                     NormalizeText(description, String.Empty))
-            _ownedRegistry.BindCommandPalette(Me, Name, New String() {normalizedCommandId})
+            _ownedRegistry.BindCommandPalette(Me, Name, _ownedRegistry.CreateSnapshot().Commands.Select(Function(entry As DRAVOLIOCommandCatalogEntry) entry.CommandId).ToArray())
 
             RefreshSelectionAfterCommandsChanged()
             RequestSizeLayoutRefreshForSizeAffectingChange("DRAVOLIOCommandPalette.AddCommand")

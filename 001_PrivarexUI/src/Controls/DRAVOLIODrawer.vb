@@ -225,7 +225,8 @@ Namespace Controls
             ' The width is converted from DIP and capped to the viewport. For example, 360 × 1.5 =
             ' 540 px, reduced to 400 on a 400 px wide viewport.
             Dim widthPx As Single = Math.Min(_widthDip * dpi, Math.Max(1.0!, availableBoundsPx.Width))
-            Dim initialBoundsPx As New SKRect(0.0!, 0.0!, widthPx, availableBoundsPx.Height)
+            Dim leftPx As Single = If(ResolveFloatPlacement() = DRAVOLIOFloatPlacement.DockLeft, 0.0!, availableBoundsPx.Width - widthPx)
+            Dim initialBoundsPx As New SKRect(leftPx, 0.0!, leftPx + widthPx, availableBoundsPx.Height)
             Dim request As New DRAVOLIOFloatRequest() With {
                 .FloatKey = "DRAVOLIO.Drawer",
                 .Content = _content,

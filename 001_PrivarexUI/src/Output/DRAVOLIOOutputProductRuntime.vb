@@ -97,15 +97,15 @@ Namespace Output
             If request Is Nothing Then
                 ' With no request there is no kind or format to report, so the failure carries
                 ' PlatformReadinessManifest and Json as fixed values.
-                Return DRAVOLIOOutputResult.Failed(DRAVOLIOOutputArtifactKind.PlatformReadinessManifest, DRAVOLIOOutputFormat.Json, DRAVOLIOOutputFailureReason.InvalidRequest, "Output request was Nothing.", Nothing)
+                Return DRAVOLIOOutputResult.Failed(DRAVOLIOOutputArtifactKind.PlatformReadinessManifest, DRAVOLIOOutputFormat.Json, Nothing, DRAVOLIOOutputFailureReason.InvalidRequest, "Output request was Nothing.", Nothing)
             End If
             ' Target validity is checked before support. An invalid PDF request therefore reports
             ' MissingTarget, not UnsupportedArtifact.
             If Not request.IsValid Then
-                Return DRAVOLIOOutputResult.Failed(request.ArtifactKind, request.Format, DRAVOLIOOutputFailureReason.MissingTarget, "Output request target is missing or invalid.", Nothing)
+                Return DRAVOLIOOutputResult.Failed(request.ArtifactKind, request.Format, request.Target, DRAVOLIOOutputFailureReason.MissingTarget, "Output request target is missing or invalid.", Nothing)
             End If
             If Not IsSupported(request.ArtifactKind, request.Format) Then
-                Return DRAVOLIOOutputResult.Unsupported(request.ArtifactKind, request.Format, ResolveUnsupportedReason(request.ArtifactKind, request.Format), "The requested Output artifact/format is not supported by the current product facade.", New String() {"Requested artifact: " & request.ArtifactKind.ToString(), "Requested format: " & request.Format.ToString()})
+                Return DRAVOLIOOutputResult.Unsupported(request.ArtifactKind, request.Format, request.Target, ResolveUnsupportedReason(request.ArtifactKind, request.Format), "The requested Output artifact/format is not supported by the current product facade.", New String() {"Requested artifact: " & request.ArtifactKind.ToString(), "Requested format: " & request.Format.ToString()})
             End If
             ' Bundle and visual capture must be dispatched before BuildContent. That method
             ' returns empty text for both kinds, which would be reported as FoundationNotReady.
@@ -121,7 +121,7 @@ Namespace Output
                 ' Empty content means the chart or report foundation was not ready, or the kind
                 ' has no text builder.
                 If content.Length = 0 Then
-                    Return DRAVOLIOOutputResult.Failed(request.ArtifactKind, request.Format, DRAVOLIOOutputFailureReason.FoundationNotReady, "The selected Output foundation produced no artifact content.", Nothing)
+                    Return DRAVOLIOOutputResult.Failed(request.ArtifactKind, request.Format, request.Target, DRAVOLIOOutputFailureReason.FoundationNotReady, "The selected Output foundation produced no artifact content.", Nothing)
                 End If
 
                 Dim artifactPath As String = String.Empty
@@ -133,11 +133,11 @@ Namespace Output
 
                 Return DRAVOLIOOutputResult.Success(request.ArtifactKind, request.Format, request.Target.Kind, artifactPath, content, "Output artifact exported successfully.", New String() {"Artifact: " & request.ArtifactKind.ToString(), "Format: " & request.Format.ToString(), "Target: " & request.Target.Kind.ToString()})
             Catch ex As IOException
-                Return DRAVOLIOOutputResult.Failed(request.ArtifactKind, request.Format, DRAVOLIOOutputFailureReason.DestinationWriteFailed, "Output destination write failed.", New String() {If(ex.Message, String.Empty)})
+                Return DRAVOLIOOutputResult.Failed(request.ArtifactKind, request.Format, request.Target, DRAVOLIOOutputFailureReason.DestinationWriteFailed, "Output destination write failed.", New String() {If(ex.Message, String.Empty)})
             Catch ex As UnauthorizedAccessException
-                Return DRAVOLIOOutputResult.Failed(request.ArtifactKind, request.Format, DRAVOLIOOutputFailureReason.DestinationWriteFailed, "Output destination was not writable.", New String() {If(ex.Message, String.Empty)})
+                Return DRAVOLIOOutputResult.Failed(request.ArtifactKind, request.Format, request.Target, DRAVOLIOOutputFailureReason.DestinationWriteFailed, "Output destination was not writable.", New String() {If(ex.Message, String.Empty)})
             Catch ex As Exception
-                Return DRAVOLIOOutputResult.Failed(request.ArtifactKind, request.Format, DRAVOLIOOutputFailureReason.InternalError, "Output export failed before completion.", New String() {If(ex.Message, String.Empty)})
+                Return DRAVOLIOOutputResult.Failed(request.ArtifactKind, request.Format, request.Target, DRAVOLIOOutputFailureReason.InternalError, "Output export failed before completion.", New String() {If(ex.Message, String.Empty)})
             End Try
         End Function
 
@@ -146,7 +146,7 @@ Namespace Output
                 Dim options As DRAVOLIOOutputOptions = If(request.Options, DRAVOLIOOutputOptions.DefaultOptions())
                 Dim contentBytes As Byte() = BuildVisualCapturePng(options)
                 If contentBytes Is Nothing OrElse contentBytes.Length = 0 Then
-                    Return DRAVOLIOOutputResult.Failed(request.ArtifactKind, request.Format, DRAVOLIOOutputFailureReason.OutputEncodingFailed, "The visual-capture route produced no PNG bytes.", Nothing)
+                    Return DRAVOLIOOutputResult.Failed(request.ArtifactKind, request.Format, request.Target, DRAVOLIOOutputFailureReason.OutputEncodingFailed, "The visual-capture route produced no PNG bytes.", Nothing)
                 End If
 
                 Dim artifactPath As String = String.Empty
@@ -156,13 +156,13 @@ Namespace Output
 
                 Return DRAVOLIOOutputResult.SuccessBinary(request.ArtifactKind, request.Format, request.Target.Kind, artifactPath, contentBytes, "Visual capture PNG exported successfully.", New String() {"Artifact: " & request.ArtifactKind.ToString(), "Format: " & request.Format.ToString(), "Scenario: " & ResolveVisualScenarioId(options), "Bytes: " & contentBytes.Length.ToString(CultureInfo.InvariantCulture)})
             Catch ex As InvalidDataException
-                Return DRAVOLIOOutputResult.Failed(request.ArtifactKind, request.Format, DRAVOLIOOutputFailureReason.ScenarioNotFound, "Visual-capture scenario could not be resolved.", New String() {If(ex.Message, String.Empty)})
+                Return DRAVOLIOOutputResult.Failed(request.ArtifactKind, request.Format, request.Target, DRAVOLIOOutputFailureReason.ScenarioNotFound, "Visual-capture scenario could not be resolved.", New String() {If(ex.Message, String.Empty)})
             Catch ex As IOException
-                Return DRAVOLIOOutputResult.Failed(request.ArtifactKind, request.Format, DRAVOLIOOutputFailureReason.DestinationWriteFailed, "Output destination write failed.", New String() {If(ex.Message, String.Empty)})
+                Return DRAVOLIOOutputResult.Failed(request.ArtifactKind, request.Format, request.Target, DRAVOLIOOutputFailureReason.DestinationWriteFailed, "Output destination write failed.", New String() {If(ex.Message, String.Empty)})
             Catch ex As UnauthorizedAccessException
-                Return DRAVOLIOOutputResult.Failed(request.ArtifactKind, request.Format, DRAVOLIOOutputFailureReason.DestinationWriteFailed, "Output destination was not writable.", New String() {If(ex.Message, String.Empty)})
+                Return DRAVOLIOOutputResult.Failed(request.ArtifactKind, request.Format, request.Target, DRAVOLIOOutputFailureReason.DestinationWriteFailed, "Output destination was not writable.", New String() {If(ex.Message, String.Empty)})
             Catch ex As Exception
-                Return DRAVOLIOOutputResult.Failed(request.ArtifactKind, request.Format, DRAVOLIOOutputFailureReason.InternalError, "Visual capture export failed before completion.", New String() {If(ex.Message, String.Empty)})
+                Return DRAVOLIOOutputResult.Failed(request.ArtifactKind, request.Format, request.Target, DRAVOLIOOutputFailureReason.InternalError, "Visual capture export failed before completion.", New String() {If(ex.Message, String.Empty)})
             End Try
         End Function
 
@@ -196,7 +196,7 @@ Namespace Output
                     ' FoundationNotReady.
                     For Each supportingResult As DRAVOLIOOutputResult In supportingResults
                         If supportingResult Is Nothing OrElse Not supportingResult.Succeeded OrElse supportingResult.ArtifactPath.Length = 0 Then
-                            Return DRAVOLIOOutputResult.Failed(DRAVOLIOOutputArtifactKind.ProductEvidenceBundle, DRAVOLIOOutputFormat.Json, DRAVOLIOOutputFailureReason.FoundationNotReady, "The Output evidence bundle could not materialize all supporting artifacts.", CreateBundleFailureDetails(supportingResults))
+                            Return DRAVOLIOOutputResult.Failed(DRAVOLIOOutputArtifactKind.ProductEvidenceBundle, DRAVOLIOOutputFormat.Json, request.Target, DRAVOLIOOutputFailureReason.FoundationNotReady, "The Output evidence bundle could not materialize all supporting artifacts.", CreateBundleFailureDetails(supportingResults))
                         End If
                     Next
                 End If
@@ -205,7 +205,7 @@ Namespace Output
                 ' ResolveArtifactByteCount reads their lengths from disk.
                 Dim manifestContent As String = BuildProductEvidenceBundleManifest(routeName, request.Target, supportingResults, options)
                 If manifestContent.Length = 0 Then
-                    Return DRAVOLIOOutputResult.Failed(DRAVOLIOOutputArtifactKind.ProductEvidenceBundle, DRAVOLIOOutputFormat.Json, DRAVOLIOOutputFailureReason.OutputEncodingFailed, "The Output evidence bundle manifest was empty.", Nothing)
+                    Return DRAVOLIOOutputResult.Failed(DRAVOLIOOutputArtifactKind.ProductEvidenceBundle, DRAVOLIOOutputFormat.Json, request.Target, DRAVOLIOOutputFailureReason.OutputEncodingFailed, "The Output evidence bundle manifest was empty.", Nothing)
                 End If
 
                 Dim artifactPath As String = String.Empty
@@ -217,11 +217,11 @@ Namespace Output
 
                 Return DRAVOLIOOutputResult.Success(DRAVOLIOOutputArtifactKind.ProductEvidenceBundle, DRAVOLIOOutputFormat.Json, request.Target.Kind, artifactPath, manifestContent, "Output evidence bundle manifest exported successfully.", CreateBundleSuccessDetails(request.Target, supportingResults))
             Catch ex As IOException
-                Return DRAVOLIOOutputResult.Failed(DRAVOLIOOutputArtifactKind.ProductEvidenceBundle, DRAVOLIOOutputFormat.Json, DRAVOLIOOutputFailureReason.DestinationWriteFailed, "Output evidence bundle destination write failed.", New String() {If(ex.Message, String.Empty)})
+                Return DRAVOLIOOutputResult.Failed(DRAVOLIOOutputArtifactKind.ProductEvidenceBundle, DRAVOLIOOutputFormat.Json, request.Target, DRAVOLIOOutputFailureReason.DestinationWriteFailed, "Output evidence bundle destination write failed.", New String() {If(ex.Message, String.Empty)})
             Catch ex As UnauthorizedAccessException
-                Return DRAVOLIOOutputResult.Failed(DRAVOLIOOutputArtifactKind.ProductEvidenceBundle, DRAVOLIOOutputFormat.Json, DRAVOLIOOutputFailureReason.DestinationWriteFailed, "Output evidence bundle destination was not writable.", New String() {If(ex.Message, String.Empty)})
+                Return DRAVOLIOOutputResult.Failed(DRAVOLIOOutputArtifactKind.ProductEvidenceBundle, DRAVOLIOOutputFormat.Json, request.Target, DRAVOLIOOutputFailureReason.DestinationWriteFailed, "Output evidence bundle destination was not writable.", New String() {If(ex.Message, String.Empty)})
             Catch ex As Exception
-                Return DRAVOLIOOutputResult.Failed(DRAVOLIOOutputArtifactKind.ProductEvidenceBundle, DRAVOLIOOutputFormat.Json, DRAVOLIOOutputFailureReason.InternalError, "Output evidence bundle export failed before completion.", New String() {If(ex.Message, String.Empty)})
+                Return DRAVOLIOOutputResult.Failed(DRAVOLIOOutputArtifactKind.ProductEvidenceBundle, DRAVOLIOOutputFormat.Json, request.Target, DRAVOLIOOutputFailureReason.InternalError, "Output evidence bundle export failed before completion.", New String() {If(ex.Message, String.Empty)})
             End Try
         End Function
 

@@ -118,12 +118,12 @@ Namespace Output
             Return New DRAVOLIOOutputResult(artifactKind, format, DRAVOLIOOutputOperationStatus.Succeeded, DRAVOLIOOutputFailureReason.None, targetKind, artifactPath, String.Empty, contentBytes, summary, details)
         End Function
 
-        Friend Shared Function Unsupported(artifactKind As DRAVOLIOOutputArtifactKind, format As DRAVOLIOOutputFormat, reason As DRAVOLIOOutputFailureReason, summary As String, details As IEnumerable(Of String)) As DRAVOLIOOutputResult
-            Return New DRAVOLIOOutputResult(artifactKind, format, DRAVOLIOOutputOperationStatus.Unsupported, reason, DRAVOLIOOutputTargetKind.Memory, String.Empty, String.Empty, Nothing, summary, details)
+        Friend Shared Function Unsupported(artifactKind As DRAVOLIOOutputArtifactKind, format As DRAVOLIOOutputFormat, target As DRAVOLIOOutputTarget, reason As DRAVOLIOOutputFailureReason, summary As String, details As IEnumerable(Of String)) As DRAVOLIOOutputResult
+            Return New DRAVOLIOOutputResult(artifactKind, format, DRAVOLIOOutputOperationStatus.Unsupported, reason, If(target Is Nothing, DRAVOLIOOutputTargetKind.Memory, target.Kind), String.Empty, String.Empty, Nothing, summary, details)
         End Function
 
-        Friend Shared Function Failed(artifactKind As DRAVOLIOOutputArtifactKind, format As DRAVOLIOOutputFormat, reason As DRAVOLIOOutputFailureReason, summary As String, details As IEnumerable(Of String)) As DRAVOLIOOutputResult
-            Return New DRAVOLIOOutputResult(artifactKind, format, DRAVOLIOOutputOperationStatus.Failed, reason, DRAVOLIOOutputTargetKind.Memory, String.Empty, String.Empty, Nothing, summary, details)
+        Friend Shared Function Failed(artifactKind As DRAVOLIOOutputArtifactKind, format As DRAVOLIOOutputFormat, target As DRAVOLIOOutputTarget, reason As DRAVOLIOOutputFailureReason, summary As String, details As IEnumerable(Of String)) As DRAVOLIOOutputResult
+            Return New DRAVOLIOOutputResult(artifactKind, format, DRAVOLIOOutputOperationStatus.Failed, reason, If(target Is Nothing, DRAVOLIOOutputTargetKind.Memory, target.Kind), String.Empty, String.Empty, Nothing, summary, details)
         End Function
 
     End Class
