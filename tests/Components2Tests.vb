@@ -1,3 +1,5 @@
+Imports System.Reflection
+Imports Privarex.UI.Application
 Imports Privarex.UI.Components
 Imports Privarex.UI.Theming
 
@@ -70,6 +72,70 @@ Namespace Tests
         Public Sub TimelineKeepsWarningStateAndDrawsUnknownStatesAsNormal()
             Assert.Equal(DRAVOLIOTimelineItemState.Warning, DRAVOLIOTimelineVisualPolicy.NormalizeState(DRAVOLIOTimelineItemState.Warning))
             Assert.Equal(DRAVOLIOTimelineItemState.Normal, DRAVOLIOTimelineVisualPolicy.NormalizeState(CType(99, DRAVOLIOTimelineItemState)))
+        End Sub
+
+        ''' <summary>
+        ''' Raises a mouse or key event on the window's surface control, as WinForms does when the
+        ''' host receives one, then lets the float transitions run.
+        ''' </summary>
+        Private Shared Sub Send(window As DRAVOLIOApplicationWindow, eventName As String, args As EventArgs)
+            Dim host = window.OwnerForm.Controls.OfType(Of SkiaSharp.Views.Desktop.SKGLControl)().Single()
+            GetType(Control).GetMethod(eventName, BindingFlags.NonPublic Or BindingFlags.Instance, Nothing, {args.GetType()}, Nothing).Invoke(host, {args})
+            Dim until = Date.UtcNow.AddMilliseconds(300)
+            While Date.UtcNow < until
+                System.Windows.Forms.Application.DoEvents()
+            End While
+        End Sub
+
+        Private Shared Sub Click(window As DRAVOLIOApplicationWindow, x As Single, y As Single)
+            Dim at As New MouseEventArgs(MouseButtons.Left, 1, CInt(x * window.Dpi), CInt(y * window.Dpi), 0)
+            Send(window, "OnMouseDown", at)
+            Send(window, "OnMouseUp", at)
+        End Sub
+
+        <Fact>
+        Public Sub DayPickedInTheCalendarClosesThePopup()
+            ConsumerAppTests.WithWindow(
+                Sub(app, window)
+                    Dim picker = window.Controls.AddDatePicker(New Date(2024, 5, 10))
+                    window.Controls.LayoutPage(Sub(page) page.FullWidth(picker))
+                    window.RefreshNow()
+
+                    ' The calendar opens under the picker, its week of 5 to 11 May about 150 px below
+                    ' it, with Wednesday in the middle column.
+                    Click(window, picker.BoundsLogical.MidX, picker.BoundsLogical.MidY)
+                    Click(window, picker.BoundsLogical.MidX, picker.BoundsLogical.Bottom + 150)
+                    Assert.Equal(New Date?(New Date(2024, 5, 8)), picker.SelectedDate)
+
+                    ' With the calendar gone, the next key reaches the picker rather than the calendar.
+                    Send(window, "OnKeyDown", New KeyEventArgs(Keys.Right))
+                    Assert.Equal(New Date?(New Date(2024, 5, 9)), picker.SelectedDate)
+                End Sub)
+        End Sub
+
+        <Fact>
+        Public Sub OpenComboListTakesArrowKeysAndReturnPicksAndCloses()
+            ConsumerAppTests.WithWindow(
+                Sub(app, window)
+                    Dim combo = window.Controls.AddComboBox({"Alpha", "Beta", "Gamma"}, 0)
+                    Dim changes As Integer = 0
+                    AddHandler combo.SelectionChanged, Sub(sender, e) changes += 1
+                    window.Controls.LayoutPage(Sub(page) page.FullWidth(combo))
+                    window.RefreshNow()
+
+                    Click(window, combo.BoundsLogical.MidX, combo.BoundsLogical.MidY)
+                    Send(window, "OnKeyDown", New KeyEventArgs(Keys.Down))
+                    Send(window, "OnKeyDown", New KeyEventArgs(Keys.Down))
+                    Send(window, "OnKeyDown", New KeyEventArgs(Keys.Up))
+                    Send(window, "OnKeyDown", New KeyEventArgs(Keys.Enter))
+
+                    Assert.Equal("Beta", combo.SelectedText)
+                    Assert.True(changes > 0)
+
+                    ' Up moves only through an open list, so the list is closed.
+                    Send(window, "OnKeyDown", New KeyEventArgs(Keys.Up))
+                    Assert.Equal("Beta", combo.SelectedText)
+                End Sub)
         End Sub
 
     End Class

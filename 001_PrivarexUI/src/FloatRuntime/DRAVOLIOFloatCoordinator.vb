@@ -312,7 +312,7 @@ Friend NotInheritable Class DRAVOLIOFloatCoordinator
             If Not TryFindRecord(handle, record) Then
                 Return False
             End If
-            Return record.State = DRAVOLIOFloatLifecycleState.Open
+            Return record.State = DRAVOLIOFloatLifecycleState.Open OrElse record.State = DRAVOLIOFloatLifecycleState.Opening
         End SyncLock
     End Function
 
