@@ -1,7 +1,13 @@
+Imports System.IO
+Imports System.Reflection
+Imports Privarex.UI.Application
 Imports Privarex.UI.CommandActions
+Imports Privarex.UI.Components
 Imports Privarex.UI.Components.DropDownMenu
 Imports Privarex.UI.Controls
 Imports Privarex.UI.FloatRuntime
+Imports Privarex.UI.Host
+Imports Privarex.UI.Layout
 
 Namespace Tests
 
@@ -48,6 +54,65 @@ Namespace Tests
             runtime.RegisterDefaultFloats()
             Return runtime
         End Function
+
+        Private Shared Function RootHost(window As DRAVOLIOApplicationWindow) As DRAVOLIOSkiaRootHost
+            Return DirectCast(GetType(DRAVOLIOApplicationWindow).GetField("_rootHost", BindingFlags.Instance Or BindingFlags.NonPublic).GetValue(window), DRAVOLIOSkiaRootHost)
+        End Function
+
+        Private Shared Function OpenFloatContent(Of T As Class)(window As DRAVOLIOApplicationWindow) As T
+            Return RootHost(window).FloatRuntimeCore.Host.State.Records.Select(Function(record) TryCast(record.ResolvedRequest.Request.Content, T)).FirstOrDefault(Function(content) content IsNot Nothing)
+        End Function
+
+        ''' <summary>
+        ''' Runs a message loop until the condition holds, for at most five seconds. Under Mono,
+        ''' DoEvents did not return here while the window kept repainting.
+        ''' </summary>
+        Private Shared Function PumpUntil(condition As Func(Of Boolean)) As Boolean
+            Dim watch = Stopwatch.StartNew()
+            Using pump As New ApplicationContext(), timer As New Windows.Forms.Timer() With {.Interval = 20}
+                AddHandler timer.Tick, Sub() If condition() OrElse watch.ElapsedMilliseconds > 5000 Then pump.ExitThread()
+                timer.Start()
+                Windows.Forms.Application.Run(pump)
+            End Using
+            Return condition()
+        End Function
+
+        <Fact>
+        Public Sub RegisteredTooltipBecomesVisibleWhileThePointerRestsOnItsControl()
+            ConsumerAppTests.WithWindow(
+                Sub(app, window)
+                    Dim button = window.Controls.AddButton("Save", Sub(b) b.Tooltip = "Saves the document")
+                    window.Controls.LayoutPage(Sub(page) page.FullWidth(button, DRAVOLIOSize.Default))
+                    window.Services.Tooltips.Register(button)
+                    Dim centre = button.BoundsLogical
+                    Dim restOnButton As New MouseEventArgs(MouseButtons.None, 0, CInt(centre.MidX * window.Dpi), CInt(centre.MidY * window.Dpi), 0)
+
+                    Assert.True(PumpUntil(Function()
+                                              RootHost(window).InputCore.MouseMove(restOnButton)
+                                              Dim content = OpenFloatContent(Of DRAVOLIOTooltipFloatContent)(window)
+                                              Return content IsNot Nothing AndAlso content.Tooltip.HasVisibleTooltip
+                                          End Function))
+                End Sub)
+        End Sub
+
+        <Fact>
+        Public Sub FilePickerOverATempFolderListsItsEntries()
+            Dim folder = Path.Combine(Path.GetTempPath(), "PrivarexUI.Tests." & Guid.NewGuid().ToString("N"))
+            Directory.CreateDirectory(Path.Combine(folder, "docs"))
+            File.WriteAllText(Path.Combine(folder, "notes.txt"), "n")
+            Try
+                ConsumerAppTests.WithWindow(
+                    Sub(app, window)
+                        window.Services.FilePicker.ShowOpenFile("tests.picker", "Open File", folder)
+
+                        Dim picker = DirectCast(OpenFloatContent(Of DRAVOLIOFloatControlsContent)(window).Layer.GetSnapshot()(0), DRAVOLIOFilePickerControl)
+                        Assert.True(PumpUntil(Function() picker.Browser.Items.Count = 2))
+                        Assert.Equal({"docs", "notes.txt"}, picker.Browser.Items.Select(Function(item) item.Name))
+                    End Sub)
+            Finally
+                Directory.Delete(folder, True)
+            End Try
+        End Sub
 
         <Fact>
         Public Sub QueuedDialogOpensWhenTheSlotIsFreed()

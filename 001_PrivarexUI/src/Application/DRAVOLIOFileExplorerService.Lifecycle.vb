@@ -311,6 +311,7 @@ Namespace Application
 
             Dim normalizedOwnerKey = NormalizeOwnerKey(ownerKey)
             Dim content = New DRAVOLIOFloatControlsContent("DRAVOLIOFileExplorerFloatContent", _rootHost.ThemeHostCore, AddressOf _rootHost.RequestInvalidate)
+            content.Layer.SetRuntimeServices(_rootHost.ControlRuntimeServicesCore)
             content.Add(explorer)
             content.AcceptsPointerInput = True
             content.AcceptsKeyboardInput = True

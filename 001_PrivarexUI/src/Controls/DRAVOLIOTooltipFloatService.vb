@@ -129,6 +129,7 @@ Namespace Controls
                 End Sub)
             ' Applies a material that was set before the content existed.
             _content.SurfaceMaterial = _surfaceMaterialKey
+            _content.Tooltip.SetRuntimeServicesInternal(_rootHost.ControlRuntimeServicesCore)
         End Sub
 
         Private Function EnsureFloatOpen() As Boolean

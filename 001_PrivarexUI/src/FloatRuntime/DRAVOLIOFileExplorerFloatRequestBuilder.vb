@@ -50,6 +50,7 @@ Friend NotInheritable Class DRAVOLIOFileExplorerFloatRequestBuilder
             "DRAVOLIOFileExplorerFloatContent",
             rootHost.ThemeHostCore,
             AddressOf rootHost.RequestInvalidate)
+        hostContent.Layer.SetRuntimeServices(rootHost.ControlRuntimeServicesCore)
         hostContent.Add(explorer)
         hostContent.AcceptsPointerInput = True
         hostContent.AcceptsKeyboardInput = True

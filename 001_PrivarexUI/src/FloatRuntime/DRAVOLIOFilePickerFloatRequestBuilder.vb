@@ -39,6 +39,7 @@ Friend NotInheritable Class DRAVOLIOFilePickerFloatRequestBuilder
         Dim picker As New DRAVOLIOFilePickerControl(safeOptions)
         ' Content invalidation is routed to rootHost.RequestInvalidate.
         Dim content As New DRAVOLIOFloatControlsContent("DRAVOLIOFilePickerFloatContent", rootHost.ThemeHostCore, AddressOf rootHost.RequestInvalidate)
+        content.Layer.SetRuntimeServices(rootHost.ControlRuntimeServicesCore)
 
         content.Add(picker)
         content.AcceptsPointerInput = True

@@ -37,6 +37,7 @@ Namespace Host
         Private ReadOnly _lifecycleCoordinator As DRAVOLIOSkiaHostLifecycleCoordinator
         Private ReadOnly _runtimeEnvironmentCoordinator As DRAVOLIOSkiaHostRuntimeEnvironmentCoordinator
         Private ReadOnly _tooltips As DRAVOLIOTooltips
+        Private ReadOnly _controlRuntimeServices As Controls.DRAVOLIOControlRuntimeServices
         Private _disposed As Boolean
         ''' <summary>
         ''' This is read by BeginApplicationSurfaceMaterialRuntimeScope. Assignments go through the
@@ -144,12 +145,13 @@ Namespace Host
                 runtime.MotionFrameClock,
                 Function(action As Action) PostToUiThreadCore(action, "DRAVOLIOFloatRuntime.PostToUiThread"))
 
-                _services.ControlsLayer.SetRuntimeServices(New Controls.DRAVOLIOControlRuntimeServices(
+                _controlRuntimeServices = New Controls.DRAVOLIOControlRuntimeServices(
                     Function() FloatRuntimeCore,
                     Function() SurfaceSizePx,
                     AddressOf RequestSizeLayoutRefreshFromControl,
                     AddressOf PostToUiThreadCore,
-                    Function() runtime.MotionFrameClock))
+                    Function() runtime.MotionFrameClock)
+                _services.ControlsLayer.SetRuntimeServices(_controlRuntimeServices)
                 _floatServicesCoordinator = New DRAVOLIOSkiaHostFloatServicesCoordinator(Me)
                 ' The presenter is keyed by the theme host, and Dispose unregisters it with the
                 ' same key.
@@ -233,6 +235,15 @@ Namespace Host
         Friend ReadOnly Property MotionFrameClockCore As Motion.DRAVOLIOMotionFrameClock
             Get
                 Return If(_services Is Nothing OrElse _services.Runtime Is Nothing, Nothing, _services.Runtime.MotionFrameClock)
+            End Get
+        End Property
+
+        ''' <summary>
+        ''' The services of the root layer, which float content built for this host shares.
+        ''' </summary>
+        Friend ReadOnly Property ControlRuntimeServicesCore As Controls.DRAVOLIOControlRuntimeServices
+            Get
+                Return _controlRuntimeServices
             End Get
         End Property
 
