@@ -9,6 +9,7 @@ Namespace SkiaSharp.Views.Desktop
         Implements IDisposable
 
         Private _bitmap As Bitmap
+        Private _drawing As Boolean
 
         ''' <summary>The back buffer, made anew when the client size changes.</summary>
         Friend Function Ensure(width As Integer, height As Integer) As Bitmap
@@ -25,6 +26,7 @@ Namespace SkiaSharp.Views.Desktop
         Friend Sub Draw(width As Integer, height As Integer, draw As Action(Of SKSurface, SKImageInfo))
             Dim bmp = Ensure(width, height)
             Dim data = bmp.LockBits(New Rectangle(0, 0, bmp.Width, bmp.Height), ImageLockMode.ReadWrite, PixelFormat.Format32bppPArgb)
+            _drawing = True
             Try
                 Dim info As New SKImageInfo(bmp.Width, bmp.Height, SKColorType.Bgra8888, SKAlphaType.Premul)
                 Using surface = SKSurface.Create(info, data.Scan0, data.Stride)
@@ -32,7 +34,10 @@ Namespace SkiaSharp.Views.Desktop
                     surface.Canvas.Flush()
                 End Using
             Finally
+                _drawing = False
                 bmp.UnlockBits(data)
+                ' Disposed during the draw (the form closed in the paint callback).
+                If _bitmap Is Nothing Then bmp.Dispose()
             End Try
         End Sub
 
@@ -41,7 +46,7 @@ Namespace SkiaSharp.Views.Desktop
         End Sub
 
         Public Sub Dispose() Implements IDisposable.Dispose
-            If _bitmap IsNot Nothing Then _bitmap.Dispose()
+            If _bitmap IsNot Nothing AndAlso Not _drawing Then _bitmap.Dispose()
             _bitmap = Nothing
         End Sub
     End Class
