@@ -132,6 +132,30 @@ Namespace Tests
             Assert.Equal(75.0F, shrunk(1).AssignedPrimary, 3)
         End Sub
 
+        <Fact>
+        Public Sub LaidOutPageLeavesTheWindowIdleOnceDrawn()
+            ConsumerAppTests.WithWindow(
+                Sub(app, window)
+                    Dim first = window.Controls.AddButton("First", Nothing)
+                    Dim second = window.Controls.AddButton("Second", Nothing)
+                    Assert.True(window.Controls.LayoutPage(Sub(page) page.FullWidth(first).FullWidth(second)))
+                    Dim forms = System.Windows.Forms.Application.OpenForms
+                    Dim paints As Integer = 0
+                    Dim waited As Boolean = False
+                    AddHandler forms(forms.Count - 1).Controls(0).Paint, Sub(sender, e) paints += 1
+                    ' The first tick ends the first frames, the second the wait.
+                    Using pump As New ApplicationContext(), timer As New Timer() With {.Interval = 400}
+                        AddHandler timer.Tick, Sub()
+                                                   If waited Then pump.ExitThread() Else paints = 0
+                                                   waited = True
+                                               End Sub
+                        timer.Start()
+                        System.Windows.Forms.Application.Run(pump)
+                    End Using
+                    Assert.Equal(0, paints)
+                End Sub)
+        End Sub
+
     End Class
 
 End Namespace

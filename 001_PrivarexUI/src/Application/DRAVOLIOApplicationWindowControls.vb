@@ -835,9 +835,13 @@ Namespace Application
                     End If
                 Next
 
-                For Each desired As DRAVOLIOControlBase In desiredControls
-                    Layer.BringToFront(desired)
-                Next
+                ' Raising controls that already end the layer in order would redraw on every apply.
+                Dim snapshot As DRAVOLIOControlBase() = Layer.GetSnapshot()
+                If Not snapshot.Skip(snapshot.Length - desiredControls.Count).SequenceEqual(desiredControls) Then
+                    For Each desired As DRAVOLIOControlBase In desiredControls
+                        Layer.BringToFront(desired)
+                    Next
+                End If
             Finally
                 Layer.EndUpdateInternal()
             End Try
