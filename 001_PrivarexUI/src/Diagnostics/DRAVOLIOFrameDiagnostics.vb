@@ -1,29 +1,13 @@
 Imports System.Diagnostics
-Imports System.Threading
 Imports Privarex.UI.Performance
 
 Namespace Diagnostics
 
     ''' <summary>
-    ''' Per-process counters of the host's frame pipeline: frames and their render stages (handed
-    ''' on to the performance system), invalidation requests and how the scheduler coalesced them,
-    ''' input routes and native-control syncs; top-bar cache use goes to the performance system. Every
-    ''' member is thread-safe.
+    ''' Hands the host's frames, render stages, input route times, invalidation requests and
+    ''' top-bar cache use on to the performance system; the other calls record nothing.
     ''' </summary>
     Friend NotInheritable Class DRAVOLIOFrameDiagnostics
-
-        Private Shared _invalidateRequests As Long
-        Private Shared _immediateInvalidateRequests As Long
-        Private Shared _coalescedInvalidateRequests As Long
-        Private Shared _surfaceInvalidates As Long
-        Private Shared _schedulerCoalescedDuringPaint As Long
-        Private Shared _schedulerCoalescedSurfacePending As Long
-        Private Shared _schedulerDispatcherPosts As Long
-        Private Shared _schedulerPaintsCompleted As Long
-        Private Shared _inputRoutes As Long
-        Private Shared _inputRoutesHandled As Long
-        Private Shared _nativeControlSyncsExecuted As Long
-        Private Shared _nativeControlSyncsSkipped As Long
 
         Private Sub New()
         End Sub
@@ -54,45 +38,35 @@ Namespace Diagnostics
         End Sub
 
         Friend Shared Sub RecordInvalidateRequest(isImmediateInteraction As Boolean)
-            Interlocked.Increment(_invalidateRequests)
-            If isImmediateInteraction Then Interlocked.Increment(_immediateInvalidateRequests)
+            DRAVOLIOPerformanceSystem.RecordInvalidateRequest()
         End Sub
 
         Friend Shared Sub RecordCoalescedInvalidateRequest()
-            Interlocked.Increment(_coalescedInvalidateRequests)
         End Sub
 
         Friend Shared Sub RecordSurfaceInvalidate()
-            Interlocked.Increment(_surfaceInvalidates)
         End Sub
 
         Friend Shared Sub RecordSchedulerCoalescedDuringPaint()
-            Interlocked.Increment(_schedulerCoalescedDuringPaint)
         End Sub
 
         Friend Shared Sub RecordSchedulerCoalescedSurfacePending()
-            Interlocked.Increment(_schedulerCoalescedSurfacePending)
         End Sub
 
         Friend Shared Sub RecordSchedulerDispatcherPost()
-            Interlocked.Increment(_schedulerDispatcherPosts)
         End Sub
 
         Friend Shared Sub RecordSchedulerPaintCompleted()
-            Interlocked.Increment(_schedulerPaintsCompleted)
         End Sub
 
         Friend Shared Sub RecordInputRoute(participantName As String, dispatchTimestamp As Long, handled As Boolean, requiresInvalidate As Boolean)
-            Interlocked.Increment(_inputRoutes)
-            If handled Then Interlocked.Increment(_inputRoutesHandled)
+            RecordRenderStage("Input." & participantName, dispatchTimestamp)
         End Sub
 
         Friend Shared Sub RecordNativeControlSyncExecuted()
-            Interlocked.Increment(_nativeControlSyncsExecuted)
         End Sub
 
         Friend Shared Sub RecordNativeControlSyncSkipped()
-            Interlocked.Increment(_nativeControlSyncsSkipped)
         End Sub
 
         Friend Shared Sub RecordTopBarStaticCacheHit()

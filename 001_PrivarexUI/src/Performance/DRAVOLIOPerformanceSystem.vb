@@ -331,6 +331,12 @@ Namespace Performance
             End SyncLock
         End Sub
 
+        Friend Shared Sub RecordInvalidateRequest()
+            SyncLock _gate
+                _InvalidateRequests += 1
+            End SyncLock
+        End Sub
+
         Friend Shared Sub RecordConsumerInvalidation(kind As DRAVOLIOPerformanceConsumerKind, operationName As String)
             SyncLock _gate
                 _InvalidateRequests += 1
