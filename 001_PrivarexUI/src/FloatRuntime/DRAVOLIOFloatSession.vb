@@ -26,12 +26,6 @@ Friend NotInheritable Class DRAVOLIOFloatSession
         End Get
     End Property
 
-    Friend ReadOnly Property IsDetached As Boolean
-        Get
-            Return _detached
-        End Get
-    End Property
-
     Friend Sub Detach()
         _detached = True
     End Sub

@@ -21,12 +21,6 @@ Friend NotInheritable Class DRAVOLIOFloatSlotState
         End Get
     End Property
 
-    Friend ReadOnly Property QueueCount As Integer
-        Get
-            Return _queue.Count
-        End Get
-    End Property
-
     Friend Sub Enqueue(item As DRAVOLIOFloatQueueItem)
         _queue.Enqueue(item)
     End Sub

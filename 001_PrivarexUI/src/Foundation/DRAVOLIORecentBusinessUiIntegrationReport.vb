@@ -27,8 +27,6 @@ Namespace Foundation
             Me.Entries = If(entries, Enumerable.Empty(Of DRAVOLIORecentBusinessUiIntegrationEntry)()).Where(Function(e) e IsNot Nothing).ToList().AsReadOnly()
             Me.RequiredGateNames = NormalizeList(requiredGateNames)
             Me.RequiredEvidenceReportNames = NormalizeList(requiredEvidenceReportNames)
-            Me.ArchitectureReady = architectureReady
-            Me.FoundationCommercialClosureReady = foundationCommercialClosureReady
             Me.HasNoPublicApiExpansion = hasNoPublicApiExpansion
             Me.HasNoRuntimeBehaviorChange = hasNoRuntimeBehaviorChange
             Me.HasNoVisualBehaviorChange = hasNoVisualBehaviorChange
@@ -42,28 +40,12 @@ Namespace Foundation
         Friend ReadOnly Property Entries As IReadOnlyList(Of DRAVOLIORecentBusinessUiIntegrationEntry)
         Friend ReadOnly Property RequiredGateNames As IReadOnlyList(Of String)
         Friend ReadOnly Property RequiredEvidenceReportNames As IReadOnlyList(Of String)
-        Friend ReadOnly Property ArchitectureReady As Boolean
-        Friend ReadOnly Property FoundationCommercialClosureReady As Boolean
         Friend ReadOnly Property HasNoPublicApiExpansion As Boolean
         Friend ReadOnly Property HasNoRuntimeBehaviorChange As Boolean
         Friend ReadOnly Property HasNoVisualBehaviorChange As Boolean
         Friend ReadOnly Property HasNoWrapperAdapterBridgePath As Boolean
         Friend ReadOnly Property HasNoParallelPath As Boolean
         Friend ReadOnly Property Summary As String
-
-        ''' <summary>
-        ''' Every entry closed, every entry's gate and evidence report in the required lists, and
-        ''' every fact True.
-        ''' </summary>
-        Friend ReadOnly Property ReadyForRecentBusinessUiIntegration As Boolean
-            Get
-                Return ReportName.Length > 0 AndAlso ReportId.Length > 0 AndAlso Entries.Count > 0 _
-                   AndAlso Entries.All(Function(e) e.IsClosed AndAlso RequiredGateNames.Contains(e.RequiredGateName) AndAlso RequiredEvidenceReportNames.Contains(e.EvidenceReportName)) _
-                   AndAlso ArchitectureReady AndAlso FoundationCommercialClosureReady _
-                   AndAlso HasNoPublicApiExpansion AndAlso HasNoRuntimeBehaviorChange AndAlso HasNoVisualBehaviorChange _
-                   AndAlso HasNoWrapperAdapterBridgePath AndAlso HasNoParallelPath
-            End Get
-        End Property
 
         Private Shared Function NormalizeList(values As IEnumerable(Of String)) As IReadOnlyList(Of String)
             Return If(values, Enumerable.Empty(Of String)()).Select(Function(v) If(v, String.Empty).Trim()).Where(Function(v) v.Length > 0).Distinct().ToList().AsReadOnly()

@@ -24,9 +24,6 @@ Namespace PropertyGrid
 
             <Category("Layout")>
             Public Property PanelWidth As Integer = 320
-
-            <Category("Layout"), Browsable(False)>
-            Public Property InternalRevision As Integer
         End Class
 
         ''' <summary>

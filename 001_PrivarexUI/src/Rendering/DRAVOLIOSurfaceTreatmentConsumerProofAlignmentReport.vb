@@ -33,7 +33,6 @@ Namespace Rendering
                        interactiveControlsExcluded As Boolean,
                        noParallelPath As Boolean)
             Me.Title = If(title, String.Empty)
-            Me.Status = status
             Me.ExpectedInventoryCount = expectedInventoryCount
             Me.ExpectedCaptureCount = expectedCaptureCount
             Me.ExpectedRuntimeCount = expectedRuntimeCount
@@ -58,7 +57,6 @@ Namespace Rendering
         End Sub
 
         Friend ReadOnly Property Title As String
-        Friend ReadOnly Property Status As DRAVOLIOSurfaceTreatmentConsumerProofAlignmentStatus
         Friend ReadOnly Property ExpectedInventoryCount As Integer
         Friend ReadOnly Property ExpectedCaptureCount As Integer
         Friend ReadOnly Property ExpectedRuntimeCount As Integer
@@ -80,12 +78,6 @@ Namespace Rendering
         Friend ReadOnly Property ConsumerCountsAligned As Boolean
         Friend ReadOnly Property InteractiveControlsExcluded As Boolean
         Friend ReadOnly Property NoParallelPath As Boolean
-
-        Friend ReadOnly Property IsAligned As Boolean
-            Get
-                Return Status = DRAVOLIOSurfaceTreatmentConsumerProofAlignmentStatus.Aligned
-            End Get
-        End Property
 
     End Class
 

@@ -28,19 +28,16 @@ Namespace Rendering
         Friend NotInheritable Class RuntimeResolution
 
             Friend Sub New(consumerKind As DRAVOLIOSurfaceTreatmentConsumerKind,
-                           requestedMaterialKey As String,
                            resolvedMaterialKey As String,
                            frameStrength As DRAVOLIOSurfaceFrameStrength,
                            compatibilityStatus As DRAVOLIOSurfaceTreatmentCompatibilityStatus)
                 Me.ConsumerKind = consumerKind
-                Me.RequestedMaterialKey = If(requestedMaterialKey, String.Empty)
                 Me.ResolvedMaterialKey = If(resolvedMaterialKey, String.Empty)
                 Me.FrameStrength = frameStrength
                 Me.CompatibilityStatus = compatibilityStatus
             End Sub
 
             Friend ReadOnly Property ConsumerKind As DRAVOLIOSurfaceTreatmentConsumerKind
-            Friend ReadOnly Property RequestedMaterialKey As String
             Friend ReadOnly Property ResolvedMaterialKey As String
             Friend ReadOnly Property FrameStrength As DRAVOLIOSurfaceFrameStrength
             Friend ReadOnly Property CompatibilityStatus As DRAVOLIOSurfaceTreatmentCompatibilityStatus
@@ -101,25 +98,25 @@ Namespace Rendering
                                                         Optional reducedTransparencyActive As Boolean = False) As RuntimeResolution
             If consumerKind = DRAVOLIOSurfaceTreatmentConsumerKind.Unknown OrElse
                Not DRAVOLIOSurfaceTreatmentConsumerCatalog.IsSurfaceTreatmentConsumer(consumerKind) Then
-                Return New RuntimeResolution(consumerKind, materialKey, String.Empty, frameStrength, DRAVOLIOSurfaceTreatmentCompatibilityStatus.BlockedByUnknownConsumer)
+                Return New RuntimeResolution(consumerKind, String.Empty, frameStrength, DRAVOLIOSurfaceTreatmentCompatibilityStatus.BlockedByUnknownConsumer)
             End If
 
             Dim resolved As String = ResolveRuntimeMaterialKey(consumerKind, materialKey, frameStrength, True)
 
             If DRAVOLIOSurfaceMaterialRuntimeSwitch.IsSwitchableDefaultMaterialKey(resolved) Then
-                Return New RuntimeResolution(consumerKind, materialKey, PlatformDefaultKey, frameStrength, DRAVOLIOSurfaceTreatmentCompatibilityStatus.ResolvedDefaultPreservesCurrentVisual)
+                Return New RuntimeResolution(consumerKind, PlatformDefaultKey, frameStrength, DRAVOLIOSurfaceTreatmentCompatibilityStatus.ResolvedDefaultPreservesCurrentVisual)
             End If
 
             If Not DRAVOLIOSurfaceMaterialRegistry.Contains(resolved) OrElse
                (reducedTransparencyActive AndAlso IsTranslucentMaterial(resolved)) Then
-                Return New RuntimeResolution(consumerKind, materialKey, PlatformDefaultKey, frameStrength, DRAVOLIOSurfaceTreatmentCompatibilityStatus.ResolvedWithMaterialFallback)
+                Return New RuntimeResolution(consumerKind, PlatformDefaultKey, frameStrength, DRAVOLIOSurfaceTreatmentCompatibilityStatus.ResolvedWithMaterialFallback)
             End If
 
             Dim status As DRAVOLIOSurfaceTreatmentCompatibilityStatus =
                 If(DRAVOLIOSurfaceTreatmentConsumerCatalog.IsRuntimeSurfaceVisualConsumer(consumerKind),
                    DRAVOLIOSurfaceTreatmentCompatibilityStatus.ResolvedOverrideReady,
                    DRAVOLIOSurfaceTreatmentCompatibilityStatus.ResolvedOverrideRequiresConsumerMigration)
-            Return New RuntimeResolution(consumerKind, materialKey, resolved, frameStrength, status)
+            Return New RuntimeResolution(consumerKind, resolved, frameStrength, status)
         End Function
 
         ''' <summary>

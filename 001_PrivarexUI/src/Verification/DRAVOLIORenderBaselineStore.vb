@@ -60,7 +60,7 @@ Namespace Verification
                     If data Is Nothing Then Throw New IOException("The capture could not be encoded as PNG: " & scenario.Id)
                     Dim bytes As Byte() = data.ToArray()
                     File.WriteAllBytes(currentPath, bytes)
-                    Return New DRAVOLIORenderSnapshotResult(scenario, currentPath, ComputeHash(bytes), False)
+                    Return New DRAVOLIORenderSnapshotResult(scenario, currentPath, ComputeHash(bytes))
                 End Using
             End Using
         End Function
@@ -71,7 +71,7 @@ Namespace Verification
             Dim baselinePath As String = GetBaselinePath(scenario)
             Directory.CreateDirectory(BaselineDirectory)
             File.Copy(currentPng.Path, baselinePath, True)
-            Return New DRAVOLIORenderSnapshotResult(scenario, baselinePath, currentPng.Hash, True)
+            Return New DRAVOLIORenderSnapshotResult(scenario, baselinePath, currentPng.Hash)
         End Function
 
         ''' <summary>The hash of the baseline file, or an empty string when there is none.</summary>

@@ -9,17 +9,15 @@ Namespace Verification
     ''' </summary>
     Friend NotInheritable Class DRAVOLIORenderSnapshotResult
 
-        Friend Sub New(scenario As DRAVOLIORenderVerificationScenario, path As String, hash As String, isBaseline As Boolean)
+        Friend Sub New(scenario As DRAVOLIORenderVerificationScenario, path As String, hash As String)
             Me.Scenario = scenario
             Me.Path = If(path, String.Empty)
             Me.Hash = If(hash, String.Empty)
-            Me.IsBaseline = isBaseline
         End Sub
 
         Friend ReadOnly Property Scenario As DRAVOLIORenderVerificationScenario
         Friend ReadOnly Property Path As String
         Friend ReadOnly Property Hash As String
-        Friend ReadOnly Property IsBaseline As Boolean
 
     End Class
 
