@@ -1,4 +1,5 @@
 Imports SkiaSharp
+Imports Privarex.UI.Application
 Imports Privarex.UI.Composition
 Imports Privarex.UI.Controls
 Imports Privarex.UI.Layout
@@ -154,6 +155,13 @@ Namespace Tests
                     End Using
                     Assert.Equal(0, paints)
                 End Sub)
+        End Sub
+
+        <Fact>
+        Public Sub SelectionPanelDescriptionTakesTheBodyLinesItWrapsToAtMostTwo()
+            Dim oneLine As Single = DRAVOLIOApplicationPanelShellLayoutPolicy.SelectionPanelDescriptionHeight(600.0F, True, "Pick one.")
+            Dim longText As String = String.Join(" ", Enumerable.Repeat("Pick the items to keep.", 20))
+            Assert.Equal(2.0F * oneLine, DRAVOLIOApplicationPanelShellLayoutPolicy.SelectionPanelDescriptionHeight(300.0F, True, longText), 3)
         End Sub
 
     End Class

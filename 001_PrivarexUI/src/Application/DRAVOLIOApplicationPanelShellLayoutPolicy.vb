@@ -1,4 +1,7 @@
+Imports SkiaSharp
+Imports Privarex.UI.Controls
 Imports Privarex.UI.Rendering
+Imports Privarex.UI.Values
 
 Namespace Application
 
@@ -51,10 +54,16 @@ Namespace Application
         End Function
 
         ''' <summary>
-        ''' Room for two lines of description, or none without a description.
+        ''' The lines (at most two) the description wraps to between the side pads, times its body
+        ''' label's line height; none without a description.
         ''' </summary>
-        Friend Shared Function SelectionPanelDescriptionHeight(contentWidth As Single, hasDescription As Boolean) As Single
-            Return If(hasDescription, 40.0F, 0.0F)
+        Friend Shared Function SelectionPanelDescriptionHeight(contentWidth As Single, hasDescription As Boolean, description As String) As Single
+            If Not hasDescription Then Return 0.0F
+            Using typography As New DRAVOLIOTypography(1.0F),
+                  paint As SKPaint = typography.CreatePaint(DRAVOLIOTypography.DRAVOLIOTextStyle.Body, SKColors.Black)
+                Dim lineCount As Integer = DRAVOLIOLabelTypographyPolicy.BuildWrappedLines(description, paint, contentWidth - 2.0F * SelectionPanelContentLeftPad(), True, 2).Count
+                Return Math.Max(1, lineCount) * Math.Max(paint.FontMetrics.Descent - paint.FontMetrics.Ascent, paint.TextSize * 1.25F)
+            End Using
         End Function
 
         Friend Shared Function SelectionPanelDescriptionBottomGap() As Single

@@ -119,7 +119,7 @@ Namespace Application
 			Dim description As String = SafeText(options.DescriptionText, String.Empty)
 			' A whitespace-only description gets no label and takes no vertical space.
 			Dim hasDescription As Boolean = description.Trim().Length > 0
-			Dim descriptionHeight As Single = DRAVOLIOApplicationPanelShellLayoutPolicy.SelectionPanelDescriptionHeight(previewWidth, hasDescription)
+			Dim descriptionHeight As Single = DRAVOLIOApplicationPanelShellLayoutPolicy.SelectionPanelDescriptionHeight(previewWidth, hasDescription, description)
 			Dim countHeight As Single = DRAVOLIOApplicationPanelShellLayoutPolicy.SelectionPanelCountRowHeight()
 			Dim scrollTopGap As Single = DRAVOLIOApplicationPanelShellLayoutPolicy.SelectionPanelScrollTopGap()
 
