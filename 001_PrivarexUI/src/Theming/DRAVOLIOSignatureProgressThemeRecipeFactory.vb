@@ -32,6 +32,23 @@ Friend NotInheritable Class DRAVOLIOSignatureProgressThemeRecipeFactory
             SkiaSharp.SKColor.Parse("#FF76889C").WithAlpha(88)
         )
 
+        Dim fillTheme As DRAVOLIOProgressFillTheme = CreateFill()
+
+        Dim textTheme As New DRAVOLIOProgressTextTheme(
+            textColors.PrimaryText,
+            textColors.SecondaryText
+        )
+
+        Return New ProgressThemeRecipe(
+            metricsTheme,
+            trackTheme,
+            fillTheme,
+            textTheme
+        )
+    End Function
+
+    ''' <summary>The fills of the four states; ThemeColorSeed's status seeds come from them.</summary>
+    Friend Shared Function CreateFill() As DRAVOLIOProgressFillTheme
         ' Every fill stop is forced to alpha 255, fully opaque. Each state has three stops, and
         ' the four states must keep the order normal, success, warning, error that
         ' DRAVOLIOProgressFillTheme receives.
@@ -59,23 +76,11 @@ Friend NotInheritable Class DRAVOLIOSignatureProgressThemeRecipeFactory
             SkiaSharp.SKColor.Parse("#FFD64E4E").WithAlpha(255)
         )
 
-        Dim fillTheme As New DRAVOLIOProgressFillTheme(
+        Return New DRAVOLIOProgressFillTheme(
             normalFill,
             successFill,
             warningFill,
             errorFill
-        )
-
-        Dim textTheme As New DRAVOLIOProgressTextTheme(
-            textColors.PrimaryText,
-            textColors.SecondaryText
-        )
-
-        Return New ProgressThemeRecipe(
-            metricsTheme,
-            trackTheme,
-            fillTheme,
-            textTheme
         )
     End Function
 End Class

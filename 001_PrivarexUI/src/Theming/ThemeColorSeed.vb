@@ -52,6 +52,7 @@ Namespace Theming
             Dim mid = chrome.HeaderMid.WithAlpha(255)
             Dim deep = chrome.HeaderBottom.WithAlpha(255)
             Dim detail = chrome.TextDetail.WithAlpha(255)
+            Dim progressFill = DRAVOLIOSignatureProgressThemeRecipeFactory.CreateFill()
 
             Return New ThemeColorSeed With {
                 .Primary = ramp.Mid,
@@ -73,9 +74,9 @@ Namespace Theming
                 .MetallicEdge = detail,
                 .TextPrimary = chrome.TextTitle.WithAlpha(255),
                 .ShadowBase = chrome.ShadowBase.WithAlpha(255),
-                .Success = SKColor.Parse("#FF54B884"),
-                .Warning = SKColor.Parse("#FFF3B048"),
-                .Danger = SKColor.Parse("#FFEF6C6C")
+                .Success = progressFill.Success.Mid,
+                .Warning = progressFill.Warning.Mid,
+                .Danger = progressFill.Danger.Mid
             }
         End Function
 
