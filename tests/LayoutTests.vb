@@ -1,4 +1,5 @@
 Imports SkiaSharp
+Imports Privarex.UI.Application
 Imports Privarex.UI.Composition
 Imports Privarex.UI.Controls
 Imports Privarex.UI.Layout
@@ -130,6 +131,37 @@ Namespace Tests
             Dim shrunk As List(Of DRAVOLIOLayoutAxisAllocation(Of String)) = DRAVOLIOLayoutAxisAllocator.Allocate(tight, 150.0F, 0.0F)
             Assert.Equal(75.0F, shrunk(0).AssignedPrimary, 3)
             Assert.Equal(75.0F, shrunk(1).AssignedPrimary, 3)
+        End Sub
+
+        <Fact>
+        Public Sub LaidOutPageLeavesTheWindowIdleOnceDrawn()
+            ConsumerAppTests.WithWindow(
+                Sub(app, window)
+                    Dim first = window.Controls.AddButton("First", Nothing)
+                    Dim second = window.Controls.AddButton("Second", Nothing)
+                    Assert.True(window.Controls.LayoutPage(Sub(page) page.FullWidth(first).FullWidth(second)))
+                    Dim forms = System.Windows.Forms.Application.OpenForms
+                    Dim paints As Integer = 0
+                    Dim waited As Boolean = False
+                    AddHandler forms(forms.Count - 1).Controls(0).Paint, Sub(sender, e) paints += 1
+                    ' The first tick ends the first frames, the second the wait.
+                    Using pump As New ApplicationContext(), timer As New Timer() With {.Interval = 400}
+                        AddHandler timer.Tick, Sub()
+                                                   If waited Then pump.ExitThread() Else paints = 0
+                                                   waited = True
+                                               End Sub
+                        timer.Start()
+                        System.Windows.Forms.Application.Run(pump)
+                    End Using
+                    Assert.Equal(0, paints)
+                End Sub)
+        End Sub
+
+        <Fact>
+        Public Sub SelectionPanelDescriptionTakesTheBodyLinesItWrapsToAtMostTwo()
+            Dim oneLine As Single = DRAVOLIOApplicationPanelShellLayoutPolicy.SelectionPanelDescriptionHeight(600.0F, True, "Pick one.")
+            Dim longText As String = String.Join(" ", Enumerable.Repeat("Pick the items to keep.", 20))
+            Assert.Equal(2.0F * oneLine, DRAVOLIOApplicationPanelShellLayoutPolicy.SelectionPanelDescriptionHeight(300.0F, True, longText), 3)
         End Sub
 
     End Class
