@@ -22,6 +22,7 @@ Namespace SkiaSharp.Views.Desktop
         Inherits Control
 
         Private ReadOnly _buffer As New RasterSurface()
+        Private ReadOnly _sinceLastFrame As Stopwatch = Stopwatch.StartNew()
 
         Public Event PaintSurface As EventHandler(Of SKPaintGLSurfaceEventArgs)
 
@@ -59,6 +60,11 @@ Namespace SkiaSharp.Views.Desktop
 
         Protected Overrides Sub OnPaint(e As PaintEventArgs)
             MyBase.OnPaint(e)
+            ' A GL swap waits for the display's refresh: frames come at most every 16 ms, so the
+            ' host's motion sees display-rate frame steps.
+            Dim waitMs = 16 - _sinceLastFrame.ElapsedMilliseconds
+            If waitMs > 0 Then Threading.Thread.Sleep(CInt(waitMs))
+            _sinceLastFrame.Restart()
             _buffer.Draw(ClientSize.Width, ClientSize.Height,
                          Sub(surface, info) OnPaintSurface(New SKPaintGLSurfaceEventArgs(surface, info)))
             _buffer.Present(e.Graphics)

@@ -341,10 +341,12 @@ Namespace Components
         End Sub
 
         ''' <summary>
-        ''' Without these services, load completions cannot be posted and are dropped.
+        ''' Without these services, load completions cannot be posted and are dropped, so a load
+        ''' begun before they were bound begins again once they are.
         ''' </summary>
         Friend Sub BindControlRuntimeServices(services As DRAVOLIOControlRuntimeServices) Implements IMASControlRuntimeServicesConsumer.BindControlRuntimeServices
             _runtimeServices = services
+            If services IsNot Nothing AndAlso _isLoadingItems Then RefreshItems()
         End Sub
     End Class
 

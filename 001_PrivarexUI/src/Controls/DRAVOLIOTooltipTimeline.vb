@@ -77,7 +77,7 @@ Namespace Controls
             If Math.Abs(delta) > 0.01F Then
                 ' Fading in and fading out use different motion tokens.
                 Dim frameProgress = DRAVOLIOMotionSystem.ResolveFrameProgress(
-                    If(s.TargetOpacity >= s.Opacity, DRAVOLIOMotionTokenId.PanelReveal, DRAVOLIOMotionTokenId.ValueChange),
+                    If(s.TargetOpacity >= s.Opacity, DRAVOLIOMotionTokenId.HoverEnter, DRAVOLIOMotionTokenId.HoverExit),
                     frameDeltaMs)
                 s.Opacity += delta * frameProgress
                 changed = True

@@ -44,7 +44,7 @@ Friend NotInheritable Class DRAVOLIOFileExplorerFloatRequestBuilder
         ' The float uses the result of Clone from here on. When options is Nothing, a fresh
         ' default set goes through the same Clone call.
         Dim resolvedOptions As DRAVOLIOFileExplorerFloatOptions = If(options, DRAVOLIOFileExplorerFloatOptions.CreateDefault()).Clone()
-        Dim explorer As DRAVOLIOFileExplorerView = CreateExplorerFromOptions(resolvedOptions)
+        Dim explorer As DRAVOLIOFileExplorerView = CreateExplorerFromOptions(resolvedOptions, rootHost.ControlRuntimeServicesCore)
 
         Dim hostContent As New DRAVOLIOFloatControlsContent(
             "DRAVOLIOFileExplorerFloatContent",
@@ -142,7 +142,8 @@ Friend NotInheritable Class DRAVOLIOFileExplorerFloatRequestBuilder
     End Function
 
     Private Shared Function CreateExplorerFromOptions(
-            ByVal options As DRAVOLIOFileExplorerFloatOptions) As DRAVOLIOFileExplorerView
+            ByVal options As DRAVOLIOFileExplorerFloatOptions,
+            ByVal services As Controls.DRAVOLIOControlRuntimeServices) As DRAVOLIOFileExplorerView
 
         ' Order matters. The view mode is set before any root is loaded, an explicit Root wins
         ' over UseDefaultComputerRoot, and ConfigureExplorer runs last so its changes override
@@ -150,6 +151,8 @@ Friend NotInheritable Class DRAVOLIOFileExplorerFloatRequestBuilder
         Dim explorer As New DRAVOLIOFileExplorerView() With {
             .Name = "DRAVOLIOFileExplorerFloatView"
         }
+        ' Bound before any folder loads, so their completions can post back to the UI thread.
+        explorer.SetRuntimeServicesInternal(services)
 
         explorer.ShowCloseButton = options.ShowCloseButton
         explorer.CommandBar.SearchPlaceholder = If(options.SearchPlaceholder, String.Empty)
