@@ -82,9 +82,7 @@ Namespace Tests
             Dim host = window.OwnerForm.Controls.OfType(Of SkiaSharp.Views.Desktop.SKGLControl)().Single()
             GetType(Control).GetMethod(eventName, BindingFlags.NonPublic Or BindingFlags.Instance, Nothing, {args.GetType()}, Nothing).Invoke(host, {args})
             Dim until = Date.UtcNow.AddMilliseconds(300)
-            While Date.UtcNow < until
-                System.Windows.Forms.Application.DoEvents()
-            End While
+            ConsumerAppTests.PumpUntil(Function() Date.UtcNow >= until)
         End Sub
 
         Private Shared Sub Click(window As DRAVOLIOApplicationWindow, x As Single, y As Single)

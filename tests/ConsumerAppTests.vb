@@ -27,6 +27,20 @@ Namespace Tests
             End Using
         End Sub
 
+        ''' <summary>
+        ''' Runs a message loop until the condition holds, for at most five seconds. Under Mono,
+        ''' DoEvents did not return here while the window kept repainting.
+        ''' </summary>
+        Friend Shared Function PumpUntil(condition As Func(Of Boolean)) As Boolean
+            Dim watch = Stopwatch.StartNew()
+            Using pump As New ApplicationContext(), timer As New Windows.Forms.Timer() With {.Interval = 20}
+                AddHandler timer.Tick, Sub() If condition() OrElse watch.ElapsedMilliseconds > 5000 Then pump.ExitThread()
+                timer.Start()
+                Windows.Forms.Application.Run(pump)
+            End Using
+            Return condition()
+        End Function
+
         <Fact>
         Public Sub PageLaysOutFullWidthItemsAndACentredEqualWidthActionGroup()
             WithWindow(

@@ -142,17 +142,12 @@ Namespace Tests
                     Assert.True(window.Controls.LayoutPage(Sub(page) page.FullWidth(first).FullWidth(second)))
                     Dim forms = System.Windows.Forms.Application.OpenForms
                     Dim paints As Integer = 0
-                    Dim waited As Boolean = False
                     AddHandler forms(forms.Count - 1).Controls(0).Paint, Sub(sender, e) paints += 1
-                    ' The first tick ends the first frames, the second the wait.
-                    Using pump As New ApplicationContext(), timer As New Timer() With {.Interval = 400}
-                        AddHandler timer.Tick, Sub()
-                                                   If waited Then pump.ExitThread() Else paints = 0
-                                                   waited = True
-                                               End Sub
-                        timer.Start()
-                        System.Windows.Forms.Application.Run(pump)
-                    End Using
+                    ' The first 400 ms end the first frames; the next 400 ms must draw nothing.
+                    Dim watch = Stopwatch.StartNew()
+                    ConsumerAppTests.PumpUntil(Function() watch.ElapsedMilliseconds > 400)
+                    paints = 0
+                    ConsumerAppTests.PumpUntil(Function() watch.ElapsedMilliseconds > 800)
                     Assert.Equal(0, paints)
                 End Sub)
         End Sub

@@ -63,20 +63,6 @@ Namespace Tests
             Return RootHost(window).FloatRuntimeCore.Host.State.Records.Select(Function(record) TryCast(record.ResolvedRequest.Request.Content, T)).FirstOrDefault(Function(content) content IsNot Nothing)
         End Function
 
-        ''' <summary>
-        ''' Runs a message loop until the condition holds, for at most five seconds. Under Mono,
-        ''' DoEvents did not return here while the window kept repainting.
-        ''' </summary>
-        Private Shared Function PumpUntil(condition As Func(Of Boolean)) As Boolean
-            Dim watch = Stopwatch.StartNew()
-            Using pump As New ApplicationContext(), timer As New Windows.Forms.Timer() With {.Interval = 20}
-                AddHandler timer.Tick, Sub() If condition() OrElse watch.ElapsedMilliseconds > 5000 Then pump.ExitThread()
-                timer.Start()
-                Windows.Forms.Application.Run(pump)
-            End Using
-            Return condition()
-        End Function
-
         <Fact>
         Public Sub RegisteredTooltipBecomesVisibleWhileThePointerRestsOnItsControl()
             ConsumerAppTests.WithWindow(
@@ -87,7 +73,7 @@ Namespace Tests
                     Dim centre = button.BoundsLogical
                     Dim restOnButton As New MouseEventArgs(MouseButtons.None, 0, CInt(centre.MidX * window.Dpi), CInt(centre.MidY * window.Dpi), 0)
 
-                    Assert.True(PumpUntil(Function()
+                    Assert.True(ConsumerAppTests.PumpUntil(Function()
                                               RootHost(window).InputCore.MouseMove(restOnButton)
                                               Dim content = OpenFloatContent(Of DRAVOLIOTooltipFloatContent)(window)
                                               Return content IsNot Nothing AndAlso content.Tooltip.HasVisibleTooltip
@@ -106,7 +92,7 @@ Namespace Tests
                         window.Services.FilePicker.ShowOpenFile("tests.picker", "Open File", folder)
 
                         Dim picker = DirectCast(OpenFloatContent(Of DRAVOLIOFloatControlsContent)(window).Layer.GetSnapshot()(0), DRAVOLIOFilePickerControl)
-                        Assert.True(PumpUntil(Function() picker.Browser.Items.Count = 2))
+                        Assert.True(ConsumerAppTests.PumpUntil(Function() picker.Browser.Items.Count = 2))
                         Assert.Equal({"docs", "notes.txt"}, picker.Browser.Items.Select(Function(item) item.Name))
                     End Sub)
             Finally
