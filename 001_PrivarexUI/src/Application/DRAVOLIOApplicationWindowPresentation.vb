@@ -9,13 +9,11 @@ Namespace Application
     Public NotInheritable Class DRAVOLIOApplicationWindowPresentation
         Implements IDisposable
 
-        Private _owner As Form
         Private _rootHost As DRAVOLIOSkiaRootHost
 
         Friend Sub New(owner As Form, rootHost As DRAVOLIOSkiaRootHost)
             If owner Is Nothing Then Throw New ArgumentNullException(NameOf(owner))
             If rootHost Is Nothing Then Throw New ArgumentNullException(NameOf(rootHost))
-            _owner = owner
             _rootHost = rootHost
         End Sub
 
@@ -23,7 +21,6 @@ Namespace Application
         ''' Lets go of the form and host; the window disposes them itself.
         ''' </summary>
         Public Sub Dispose() Implements IDisposable.Dispose
-            _owner = Nothing
             _rootHost = Nothing
         End Sub
 

@@ -9,12 +9,10 @@ Namespace Architecture
         Friend Sub New(rendererName As String, contract As DRAVOLIOResolvedComponentContract, declaredLayers() As DRAVOLIORenderLayer)
             Me.RendererName = rendererName
             Me.Contract = contract
-            Me.DeclaredLayers = If(declaredLayers, Array.Empty(Of DRAVOLIORenderLayer)())
         End Sub
 
         Friend ReadOnly Property RendererName As String
         Friend ReadOnly Property Contract As DRAVOLIOResolvedComponentContract
-        Friend ReadOnly Property DeclaredLayers As DRAVOLIORenderLayer()
 
         ''' <summary>
         ''' Throws unless the contract carries at least one of the accepted layers.

@@ -8,12 +8,10 @@ Namespace Certification
     Friend NotInheritable Class DRAVOLIOQualityAssetPresenceReport
 
         Friend Sub New(projectRoot As String, requiredAssets As IEnumerable(Of String), missingAssets As IEnumerable(Of String))
-            Me.ProjectRoot = If(projectRoot, String.Empty)
             Me.RequiredAssets = If(requiredAssets, Enumerable.Empty(Of String)()).ToList().AsReadOnly()
             Me.MissingAssets = If(missingAssets, Enumerable.Empty(Of String)()).ToList().AsReadOnly()
         End Sub
 
-        Friend ReadOnly Property ProjectRoot As String
         Friend ReadOnly Property RequiredAssets As IReadOnlyList(Of String)
         Friend ReadOnly Property MissingAssets As IReadOnlyList(Of String)
 

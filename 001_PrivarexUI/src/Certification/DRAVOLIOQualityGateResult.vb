@@ -19,7 +19,6 @@ Namespace Certification
                         details As IEnumerable(Of String))
             Me.GateKey = If(gateKey, String.Empty).Trim()
             Me.DisplayName = If(displayName, String.Empty).Trim()
-            Me.OwnerSystem = If(ownerSystem, String.Empty).Trim()
             Me.CertificationSystemKey = If(certificationSystemKey, String.Empty).Trim()
             Me.Status = status
             Me.ErrorCount = Math.Max(0, errorCount)
@@ -59,7 +58,6 @@ Namespace Certification
 
         Friend ReadOnly Property GateKey As String
         Friend ReadOnly Property DisplayName As String
-        Friend ReadOnly Property OwnerSystem As String
         Friend ReadOnly Property CertificationSystemKey As String
         Friend ReadOnly Property Status As DRAVOLIOQualityGateStatus
         Friend ReadOnly Property ErrorCount As Integer

@@ -6,14 +6,10 @@ Namespace CommandActions
     Friend NotInheritable Class DRAVOLIOCommandInvocationResult
 
         Friend ReadOnly Property Status As DRAVOLIOCommandInvocationStatus
-        Friend ReadOnly Property CommandId As String
-        Friend ReadOnly Property SourceKind As DRAVOLIOCommandBindingSurfaceKind
         Friend ReadOnly Property ErrorMessage As String
 
         Private Sub New(status As DRAVOLIOCommandInvocationStatus, commandId As String, sourceKind As DRAVOLIOCommandBindingSurfaceKind, errorMessage As String)
             Me.Status = status
-            Me.CommandId = If(commandId, String.Empty)
-            Me.SourceKind = sourceKind
             Me.ErrorMessage = If(errorMessage, String.Empty)
         End Sub
 

@@ -8,12 +8,10 @@ Namespace CommandActions
 
         Friend ReadOnly Property Commands As DRAVOLIOCommandCatalogEntry()
         Friend ReadOnly Property Bindings As DRAVOLIOCommandBindingRecord()
-        Friend ReadOnly Property SystemName As String
 
         Friend Sub New(commands As DRAVOLIOCommandCatalogEntry(), bindings As DRAVOLIOCommandBindingRecord(), systemName As String)
             Me.Commands = If(commands, New DRAVOLIOCommandCatalogEntry() {})
             Me.Bindings = If(bindings, New DRAVOLIOCommandBindingRecord() {})
-            Me.SystemName = If(systemName, String.Empty)
         End Sub
 
         Friend ReadOnly Property BindingCount As Integer

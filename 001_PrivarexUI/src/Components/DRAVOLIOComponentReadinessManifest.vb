@@ -14,17 +14,13 @@ Namespace Components
                        Optional description As String = Nothing,
                        Optional anchors As IEnumerable(Of String) = Nothing,
                        Optional fixtures As IEnumerable(Of DRAVOLIOComponentReadinessFixture) = Nothing)
-            Me.ComponentName = If(componentName, String.Empty)
             Me.ComponentType = componentType
             Me.Description = If(description, String.Empty)
             Me.Anchors = If(anchors Is Nothing, New List(Of String)(), New List(Of String)(anchors)).AsReadOnly()
-            Me.Fixtures = If(fixtures Is Nothing, New List(Of DRAVOLIOComponentReadinessFixture)(), New List(Of DRAVOLIOComponentReadinessFixture)(fixtures)).AsReadOnly()
         End Sub
 
-        Friend ReadOnly Property ComponentName As String
         Friend ReadOnly Property ComponentType As Type
         Friend ReadOnly Property Description As String
         Friend ReadOnly Property Anchors As IReadOnlyList(Of String)
-        Friend ReadOnly Property Fixtures As IReadOnlyList(Of DRAVOLIOComponentReadinessFixture)
     End Class
 End Namespace

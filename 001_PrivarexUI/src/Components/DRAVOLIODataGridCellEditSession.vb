@@ -9,7 +9,6 @@ Namespace Components
 ''' conversion of the typed text back to the column's value type on commit.
 ''' </summary>
 Friend NotInheritable Class DRAVOLIODataGridCellEditSession
-    Private ReadOnly _address As DRAVOLIODataGridCellAddress
     Private ReadOnly _column As DRAVOLIODataGridColumn
     Private ReadOnly _originalValue As Object
     Private ReadOnly _culture As DRAVOLIODataViewCultureSnapshot
@@ -23,7 +22,6 @@ Friend NotInheritable Class DRAVOLIODataGridCellEditSession
                     column As DRAVOLIODataGridColumn,
                     originalValue As Object,
                     culture As DRAVOLIODataViewCultureSnapshot)
-        _address = address
         _column = column
         _originalValue = originalValue
         _culture = If(culture, DRAVOLIODataViewCultureSnapshot.Invariant)
@@ -44,12 +42,6 @@ Friend NotInheritable Class DRAVOLIODataGridCellEditSession
         If address Is Nothing OrElse column Is Nothing Then Return Nothing
         Return New DRAVOLIODataGridCellEditSession(address, column, originalValue, culture)
     End Function
-
-    Friend ReadOnly Property Address As DRAVOLIODataGridCellAddress
-        Get
-            Return _address
-        End Get
-    End Property
 
     Friend ReadOnly Property Text As String
         Get

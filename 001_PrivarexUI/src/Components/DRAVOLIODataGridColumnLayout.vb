@@ -26,7 +26,6 @@ Namespace Components
             _logicalLeftPx = If(logicalLeftPx, New List(Of Single)()).AsReadOnly()
             _logicalRightPx = If(logicalRightPx, New List(Of Single)()).AsReadOnly()
             _realizationPlan = If(realizationPlan, DRAVOLIODataGridColumnRealizationPlan.Empty)
-            Me.TotalWidthPx = Math.Max(0F, totalWidthPx)
             Me.ViewportRectPx = viewportRectPx
             Me.PinnedLeadingColumnCount = Math.Max(0, pinnedLeadingColumnCount)
             Me.PinnedWidthPx = Math.Max(0F, pinnedWidthPx)
@@ -47,13 +46,6 @@ Namespace Components
             End Get
         End Property
 
-        Friend ReadOnly Property RealizationPlan As DRAVOLIODataGridColumnRealizationPlan
-            Get
-                Return _realizationPlan
-            End Get
-        End Property
-
-        Friend ReadOnly Property TotalWidthPx As Single
         Friend ReadOnly Property ViewportRectPx As SKRect
         Friend ReadOnly Property PinnedLeadingColumnCount As Integer
         Friend ReadOnly Property PinnedWidthPx As Single

@@ -16,9 +16,6 @@ Namespace Components
                        lastScrollableColumnIndex As Integer,
                        overscanPx As Single)
             _realizedColumnIndexes = If(realizedColumnIndexes Is Nothing, New List(Of Integer)(), New List(Of Integer)(realizedColumnIndexes)).AsReadOnly()
-            Me.FirstScrollableColumnIndex = firstScrollableColumnIndex
-            Me.LastScrollableColumnIndex = lastScrollableColumnIndex
-            Me.OverscanPx = Math.Max(0F, overscanPx)
         End Sub
 
         Friend ReadOnly Property RealizedColumnIndexes As IReadOnlyList(Of Integer)
@@ -27,12 +24,6 @@ Namespace Components
             End Get
         End Property
 
-        ''' <summary>
-        ''' -1 when no scrollable column falls in the window.
-        ''' </summary>
-        Friend ReadOnly Property FirstScrollableColumnIndex As Integer
-        Friend ReadOnly Property LastScrollableColumnIndex As Integer
-        Friend ReadOnly Property OverscanPx As Single
     End Class
 
 End Namespace

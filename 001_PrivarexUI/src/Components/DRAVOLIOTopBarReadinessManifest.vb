@@ -10,12 +10,6 @@ Namespace Components
             Me.Status = status
         End Sub
 
-        Friend ReadOnly Property IsReady As Boolean
-            Get
-                Return Status = DRAVOLIOTopBarReadinessStatus.Ready
-            End Get
-        End Property
-
         ''' <summary>
         ''' Returns a new instance on each call, with status Ready.
         ''' </summary>

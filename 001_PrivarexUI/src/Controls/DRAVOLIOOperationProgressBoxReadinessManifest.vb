@@ -5,10 +5,6 @@ Namespace Controls
     ''' </summary>
     Friend NotInheritable Class DRAVOLIOOperationProgressBoxReadinessManifest
         Friend ReadOnly Property Status As DRAVOLIOOperationProgressBoxReadinessStatus
-        Friend ReadOnly Property HasCompositionPolicy As Boolean
-        Friend ReadOnly Property HasPercentSyncPolicy As Boolean
-        Friend ReadOnly Property HasChildLayoutPolicy As Boolean
-        Friend ReadOnly Property HasSurfaceBoundary As Boolean
 
         Friend Sub New(status As DRAVOLIOOperationProgressBoxReadinessStatus,
                        hasCompositionPolicy As Boolean,
@@ -16,10 +12,6 @@ Namespace Controls
                        hasChildLayoutPolicy As Boolean,
                        hasSurfaceBoundary As Boolean)
             Me.Status = status
-            Me.HasCompositionPolicy = hasCompositionPolicy
-            Me.HasPercentSyncPolicy = hasPercentSyncPolicy
-            Me.HasChildLayoutPolicy = hasChildLayoutPolicy
-            Me.HasSurfaceBoundary = hasSurfaceBoundary
         End Sub
 
         ''' <summary>

@@ -5,11 +5,9 @@ Namespace FloatRuntime
 ''' </summary>
 Friend NotInheritable Class DRAVOLIOFloatQueueItem
 
-    Friend ReadOnly Property Sequence As Long
     Friend ReadOnly Property ResolvedRequest As DRAVOLIOFloatResolvedRequest
 
     Friend Sub New(sequence As Long, resolvedRequest As DRAVOLIOFloatResolvedRequest)
-        Me.Sequence = sequence
         Me.ResolvedRequest = resolvedRequest
     End Sub
 

@@ -10,7 +10,6 @@ Friend NotInheritable Class DRAVOLIOFloatRuntimeGovernanceClosureManifest
     Friend ReadOnly Property Status As DRAVOLIOFloatRuntimeGovernanceClosureStatus
     Friend ReadOnly Property RequiredFloatKeys As IReadOnlyList(Of String)
     Friend ReadOnly Property RegisteredFloatKeys As IReadOnlyList(Of String)
-    Friend ReadOnly Property MissingFloatKeys As IReadOnlyList(Of String)
     Friend ReadOnly Property ConsumerFacadeContracts As IReadOnlyList(Of String)
 
     Private Sub New(title As String,
@@ -23,7 +22,6 @@ Friend NotInheritable Class DRAVOLIOFloatRuntimeGovernanceClosureManifest
         Me.Status = status
         RequiredFloatKeys = required.AsReadOnly()
         RegisteredFloatKeys = registered.AsReadOnly()
-        MissingFloatKeys = missing.AsReadOnly()
         ConsumerFacadeContracts = facades.AsReadOnly()
     End Sub
 

@@ -13,20 +13,14 @@ Namespace FormValidation
                        message As String,
                        ruleKind As DRAVOLIOFormValidationRuleKind,
                        status As DRAVOLIOFormValidationStatus)
-            Me.FieldKey = If(fieldKey, String.Empty)
             Me.FieldLabel = If(fieldLabel, String.Empty)
             Me.Message = If(message, String.Empty)
-            Me.RuleKind = ruleKind
             Me.Status = status
         End Sub
-
-        Friend ReadOnly Property FieldKey As String
 
         Friend ReadOnly Property FieldLabel As String
 
         Friend ReadOnly Property Message As String
-
-        Friend ReadOnly Property RuleKind As DRAVOLIOFormValidationRuleKind
 
         Friend ReadOnly Property Status As DRAVOLIOFormValidationStatus
 

@@ -30,7 +30,6 @@ Namespace Foundation
                        summary As String)
             Me.SystemName = Normalize(systemName)
             Me.OwnerSystem = Normalize(ownerSystem)
-            Me.ComponentName = Normalize(componentName)
             Me.RequiredGateName = Normalize(requiredGateName)
             Me.EvidenceReportName = Normalize(evidenceReportName)
             Me.Status = status
@@ -51,7 +50,6 @@ Namespace Foundation
 
         Friend ReadOnly Property SystemName As String
         Friend ReadOnly Property OwnerSystem As String
-        Friend ReadOnly Property ComponentName As String
         Friend ReadOnly Property RequiredGateName As String
         Friend ReadOnly Property EvidenceReportName As String
         Friend ReadOnly Property Status As DRAVOLIORecentBusinessUiIntegrationStatus

@@ -22,34 +22,12 @@ Namespace Foundation
                        hasNoWrapperAdapterBridgePath As Boolean,
                        hasNoParallelPath As Boolean,
                        summary As String)
-            Me.ReportName = If(reportName, String.Empty).Trim()
-            Me.ReportId = If(reportId, String.Empty).Trim()
             Me.Entries = If(entries, Enumerable.Empty(Of DRAVOLIORecentBusinessUiIntegrationEntry)()).Where(Function(e) e IsNot Nothing).ToList().AsReadOnly()
-            Me.RequiredGateNames = NormalizeList(requiredGateNames)
-            Me.RequiredEvidenceReportNames = NormalizeList(requiredEvidenceReportNames)
-            Me.HasNoPublicApiExpansion = hasNoPublicApiExpansion
-            Me.HasNoRuntimeBehaviorChange = hasNoRuntimeBehaviorChange
-            Me.HasNoVisualBehaviorChange = hasNoVisualBehaviorChange
-            Me.HasNoWrapperAdapterBridgePath = hasNoWrapperAdapterBridgePath
-            Me.HasNoParallelPath = hasNoParallelPath
             Me.Summary = If(summary, String.Empty).Trim()
         End Sub
 
-        Friend ReadOnly Property ReportName As String
-        Friend ReadOnly Property ReportId As String
         Friend ReadOnly Property Entries As IReadOnlyList(Of DRAVOLIORecentBusinessUiIntegrationEntry)
-        Friend ReadOnly Property RequiredGateNames As IReadOnlyList(Of String)
-        Friend ReadOnly Property RequiredEvidenceReportNames As IReadOnlyList(Of String)
-        Friend ReadOnly Property HasNoPublicApiExpansion As Boolean
-        Friend ReadOnly Property HasNoRuntimeBehaviorChange As Boolean
-        Friend ReadOnly Property HasNoVisualBehaviorChange As Boolean
-        Friend ReadOnly Property HasNoWrapperAdapterBridgePath As Boolean
-        Friend ReadOnly Property HasNoParallelPath As Boolean
         Friend ReadOnly Property Summary As String
-
-        Private Shared Function NormalizeList(values As IEnumerable(Of String)) As IReadOnlyList(Of String)
-            Return If(values, Enumerable.Empty(Of String)()).Select(Function(v) If(v, String.Empty).Trim()).Where(Function(v) v.Length > 0).Distinct().ToList().AsReadOnly()
-        End Function
 
     End Class
 

@@ -19,20 +19,10 @@ Namespace Layout
                        resolvedRoles As IEnumerable(Of DRAVOLIOLayoutSurfaceRole),
                        summary As String)
             Me.Status = status
-            Me.HasNeutralLayoutSurfaceRole = hasNeutralLayoutSurfaceRole
-            Me.HasNoRenderingSurfaceRoleDependency = hasNoRenderingSurfaceRoleDependency
-            Me.HasCompleteRoleCoverage = hasCompleteRoleCoverage
-            Me.HasValidSurfaceMetrics = hasValidSurfaceMetrics
-            Me.ResolvedRoles = New ReadOnlyCollection(Of DRAVOLIOLayoutSurfaceRole)(If(resolvedRoles, Enumerable.Empty(Of DRAVOLIOLayoutSurfaceRole)()).ToList())
             Me.Summary = If(summary, String.Empty)
         End Sub
 
         Friend ReadOnly Property Status As DRAVOLIOLayoutSurfaceBoundaryStatus
-        Friend ReadOnly Property HasNeutralLayoutSurfaceRole As Boolean
-        Friend ReadOnly Property HasNoRenderingSurfaceRoleDependency As Boolean
-        Friend ReadOnly Property HasCompleteRoleCoverage As Boolean
-        Friend ReadOnly Property HasValidSurfaceMetrics As Boolean
-        Friend ReadOnly Property ResolvedRoles As ReadOnlyCollection(Of DRAVOLIOLayoutSurfaceRole)
         Friend ReadOnly Property Summary As String
 
         Friend ReadOnly Property IsComplete As Boolean

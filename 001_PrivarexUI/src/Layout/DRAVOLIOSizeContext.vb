@@ -55,12 +55,6 @@ Namespace Layout
             End Get
         End Property
 
-        Friend ReadOnly Property DpiScale As Single
-            Get
-                Return IntegrationContext.DpiScale
-            End Get
-        End Property
-
     End Class
 
 End Namespace

@@ -25,7 +25,6 @@ Namespace Layout
                        intent As DRAVOLIOSize)
             Me.DesiredSize = desiredSize
             Me.MinSize = minSize
-            Me.MaxSize = maxSize
             Me.CanGrowWidth = canGrowWidth
             Me.CanGrowHeight = canGrowHeight
             Me.ContentPadding = contentPadding
@@ -37,7 +36,6 @@ Namespace Layout
 
         Friend ReadOnly Property DesiredSize As SKSize
         Friend ReadOnly Property MinSize As SKSize
-        Friend ReadOnly Property MaxSize As SKSize
         Friend ReadOnly Property CanGrowWidth As Boolean
         Friend ReadOnly Property CanGrowHeight As Boolean
         Friend ReadOnly Property ContentPadding As DRAVOLIOLayoutInset

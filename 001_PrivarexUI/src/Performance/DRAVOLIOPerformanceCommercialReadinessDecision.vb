@@ -21,8 +21,6 @@ Namespace Performance
                        summary As String)
             Me.Status = status
             Me.SceneCount = Math.Max(0, sceneCount)
-            Me.PassedCount = Math.Max(0, passedCount)
-            Me.WarningCount = Math.Max(0, warningCount)
             Me.FailedCount = Math.Max(0, failedCount)
             Me.TargetedRemediationRequiredCount = Math.Max(0, targetedRemediationRequiredCount)
             Me.MissingRemediationContractCount = Math.Max(0, missingRemediationContractCount)
@@ -33,8 +31,6 @@ Namespace Performance
 
         Friend ReadOnly Property Status As DRAVOLIOPerformanceCommercialReadinessStatus
         Friend ReadOnly Property SceneCount As Integer
-        Friend ReadOnly Property PassedCount As Integer
-        Friend ReadOnly Property WarningCount As Integer
         Friend ReadOnly Property FailedCount As Integer
         Friend ReadOnly Property TargetedRemediationRequiredCount As Integer
         Friend ReadOnly Property MissingRemediationContractCount As Integer

@@ -11,14 +11,10 @@ Namespace PropertyGrid
     Friend NotInheritable Class DRAVOLIOPropertyGridSnapshot
 
         Friend Sub New(properties As IEnumerable(Of DRAVOLIOPropertyGridPropertyState))
-            Dim categories As New HashSet(Of String)(StringComparer.OrdinalIgnoreCase)
-
             If properties IsNot Nothing Then
                 For Each entry As DRAVOLIOPropertyGridPropertyState In properties
                     If entry Is Nothing Then Continue For
 
-                    PropertyCount += 1
-                    categories.Add(entry.Category)
                     If Not entry.IsEditable Then Continue For
 
                     EditablePropertyCount += 1
@@ -26,13 +22,9 @@ Namespace PropertyGrid
                     If entry.Kind = DRAVOLIOPropertyGridValueKind.Text Then HasTextEditing = True
                 Next
             End If
-
-            CategoryCount = categories.Count
         End Sub
 
-        Friend ReadOnly Property PropertyCount As Integer
         Friend ReadOnly Property EditablePropertyCount As Integer
-        Friend ReadOnly Property CategoryCount As Integer
         Friend ReadOnly Property HasBooleanEditing As Boolean
         Friend ReadOnly Property HasTextEditing As Boolean
 

@@ -30,7 +30,6 @@ Namespace Rendering
             Me.CornerRadiusPx = If(Single.IsNaN(cornerRadiusPx), 0.0F, Math.Max(0.0F, cornerRadiusPx))
             Me.Opacity = If(Single.IsNaN(opacity), 1.0F, Math.Max(0.0F, Math.Min(1.0F, opacity)))
             Me.VisualState = visualState
-            Me.SurfaceRole = surfaceRole
         End Sub
 
         Friend Shared Function Create(dpi As Single,
@@ -52,7 +51,6 @@ Namespace Rendering
         Friend ReadOnly Property CornerRadiusPx As Single
         Friend ReadOnly Property Opacity As Single
         Friend ReadOnly Property VisualState As DRAVOLIOSurfaceVisualState
-        Friend ReadOnly Property SurfaceRole As DRAVOLIOSurfaceRole
 
     End Class
 

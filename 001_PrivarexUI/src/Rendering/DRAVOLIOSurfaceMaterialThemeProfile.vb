@@ -17,25 +17,19 @@ Namespace Rendering
             Me.Top = top
             Me.Mid = mid
             Me.Bottom = bottom
-            Me.Wash = wash
             Me.ColdTint = coldTint
             Me.Accent = accent
             Me.Line = line
             Me.Glow = glow
-            Me.Edge = edge
-            Me.ShadowBase = shadowBase
         End Sub
 
         Friend ReadOnly Property Top As SKColor
         Friend ReadOnly Property Mid As SKColor
         Friend ReadOnly Property Bottom As SKColor
-        Friend ReadOnly Property Wash As SKColor
         Friend ReadOnly Property ColdTint As SKColor
         Friend ReadOnly Property Accent As SKColor
         Friend ReadOnly Property Line As SKColor
         Friend ReadOnly Property Glow As SKColor
-        Friend ReadOnly Property Edge As SKColor
-        Friend ReadOnly Property ShadowBase As SKColor
 
     End Class
 

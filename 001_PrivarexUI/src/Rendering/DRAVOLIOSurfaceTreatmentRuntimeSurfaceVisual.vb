@@ -31,15 +31,11 @@ Namespace Rendering
                            resolvedMaterialKey As String,
                            frameStrength As DRAVOLIOSurfaceFrameStrength,
                            compatibilityStatus As DRAVOLIOSurfaceTreatmentCompatibilityStatus)
-                Me.ConsumerKind = consumerKind
                 Me.ResolvedMaterialKey = If(resolvedMaterialKey, String.Empty)
-                Me.FrameStrength = frameStrength
                 Me.CompatibilityStatus = compatibilityStatus
             End Sub
 
-            Friend ReadOnly Property ConsumerKind As DRAVOLIOSurfaceTreatmentConsumerKind
             Friend ReadOnly Property ResolvedMaterialKey As String
-            Friend ReadOnly Property FrameStrength As DRAVOLIOSurfaceFrameStrength
             Friend ReadOnly Property CompatibilityStatus As DRAVOLIOSurfaceTreatmentCompatibilityStatus
 
             ''' <summary>True for every resolved status; False when blocked or unknown.</summary>

@@ -6,8 +6,6 @@ Namespace TextInput
     Friend NotInheritable Class DRAVOLIOTextCompositionState
         Friend Property IsActive As Boolean
         Friend Property Text As String = String.Empty
-        Friend Property SelectionStart As Integer
-        Friend Property SelectionLength As Integer
 
         Friend Function BeginComposition(value As String, selectionStart As Integer, selectionLength As Integer) As Boolean
             Dim wasActive As Boolean = IsActive
@@ -45,8 +43,6 @@ Namespace TextInput
             Dim changed As Boolean = Not String.Equals(Text, normalized, StringComparison.Ordinal) OrElse
                                      SelectionStart <> start OrElse SelectionLength <> length
             Text = normalized
-            SelectionStart = start
-            SelectionLength = length
             Return changed
         End Function
     End Class

@@ -16,7 +16,6 @@ Namespace TextInput
             Me.Bounds = bounds
             Me.IsRtl = isRtl
             Me.TextX = textX
-            Me.TextWidth = textWidth
             Me.BaselineY = baselineY
             _caretXs = caretXs
         End Sub
@@ -28,7 +27,6 @@ Namespace TextInput
         ''' Left edge of the drawn text.
         ''' </summary>
         Friend ReadOnly Property TextX As Single
-        Friend ReadOnly Property TextWidth As Single
         Friend ReadOnly Property BaselineY As Single
 
         ''' <summary>

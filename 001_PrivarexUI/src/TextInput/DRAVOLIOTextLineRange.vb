@@ -12,12 +12,6 @@ Namespace TextInput
         Friend ReadOnly Property StartIndex As Integer
         Friend ReadOnly Property Length As Integer
 
-        Friend ReadOnly Property EndIndexExclusive As Integer
-            Get
-                Return StartIndex + Length
-            End Get
-        End Property
-
         Friend Function GetText(documentText As String) As String
             Dim value As String = If(documentText, String.Empty)
             If StartIndex >= value.Length OrElse Length <= 0 Then Return String.Empty

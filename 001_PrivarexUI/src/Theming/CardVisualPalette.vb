@@ -32,7 +32,6 @@ Namespace Theming
             _NoiseTint = wash
             _BorderOuter = outer
             _BorderInner = inner
-            _ColdShadow = coldShadow
             _ColdTint = coldTint
             _AccentTint = hover
             _AccentTopT = accentTopT
@@ -48,7 +47,6 @@ Namespace Theming
         Friend ReadOnly Property NoiseTint As SKColor
         Friend ReadOnly Property BorderOuter As SKColor
         Friend ReadOnly Property BorderInner As SKColor
-        Friend ReadOnly Property ColdShadow As SKColor
         Friend ReadOnly Property ColdTint As SKColor
         Friend ReadOnly Property AccentTint As SKColor
         Friend ReadOnly Property AccentTopT As Single

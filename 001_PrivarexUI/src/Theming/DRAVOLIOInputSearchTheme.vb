@@ -11,12 +11,7 @@ Namespace Theming
 
         Friend Sub New(glyph As SKColor,
                        disabledGlyph As SKColor)
-            _Glyph = glyph
-            _DisabledGlyph = disabledGlyph
         End Sub
-
-        Friend ReadOnly Property Glyph As SKColor
-        Friend ReadOnly Property DisabledGlyph As SKColor
 
     End Class
 End Namespace

@@ -14,14 +14,12 @@ Namespace Theming
             Me.FillSelected = fillSelected
             Me.Border = border
             Me.Icon = icon
-            Me.IconMuted = iconMuted
         End Sub
 
         Friend ReadOnly Property Fill As SKColor
         Friend ReadOnly Property FillSelected As SKColor
         Friend ReadOnly Property Border As SKColor
         Friend ReadOnly Property Icon As SKColor
-        Friend ReadOnly Property IconMuted As SKColor
 
     End Class
 End Namespace

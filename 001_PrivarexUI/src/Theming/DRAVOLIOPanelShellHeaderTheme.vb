@@ -21,18 +21,14 @@ Namespace Theming
             Me.FillMid = fillMid
             Me.FillBottom = fillBottom
             Me.Sheen = sheen
-            Me.SheenSoft = sheenSoft
             Me.Separator = separator
-            Me.InnerRim = innerRim
         End Sub
 
         Friend ReadOnly FillTop As SKColor
         Friend ReadOnly FillMid As SKColor
         Friend ReadOnly FillBottom As SKColor
         Friend ReadOnly Sheen As SKColor
-        Friend ReadOnly SheenSoft As SKColor
         Friend ReadOnly Separator As SKColor
-        Friend ReadOnly InnerRim As SKColor
 
     End Structure
 End Namespace

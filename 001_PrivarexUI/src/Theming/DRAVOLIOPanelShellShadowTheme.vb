@@ -16,13 +16,11 @@ Namespace Theming
             Me.Base = base
             Me.Ambient = ambient
             Me.Contact = contact
-            Me.Highlight = highlight
         End Sub
 
         Friend ReadOnly Base As SKColor
         Friend ReadOnly Ambient As SKColor
         Friend ReadOnly Contact As SKColor
-        Friend ReadOnly Highlight As SKColor
 
     End Structure
 End Namespace

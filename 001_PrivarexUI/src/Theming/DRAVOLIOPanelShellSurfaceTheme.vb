@@ -15,18 +15,10 @@ Namespace Theming
                        fillBottom As SKColor,
                        wash As SKColor,
                        coldTint As SKColor)
-            Me.FillTop = fillTop
             Me.Fill = fill
-            Me.FillBottom = fillBottom
-            Me.Wash = wash
-            Me.ColdTint = coldTint
         End Sub
 
-        Friend ReadOnly FillTop As SKColor
         Friend ReadOnly Fill As SKColor
-        Friend ReadOnly FillBottom As SKColor
-        Friend ReadOnly Wash As SKColor
-        Friend ReadOnly ColdTint As SKColor
 
     End Structure
 End Namespace

@@ -17,7 +17,6 @@ Namespace Theming
                        iconLiftColor As SKColor,
                        iconSelectedColor As SKColor)
             _Hairline = hairline
-            _ShadowBase = shadowBase
             _TextColor = textColor
             _IconColor = iconColor
             _IconGlowColor = iconGlowColor
@@ -26,7 +25,6 @@ Namespace Theming
         End Sub
 
         Friend ReadOnly Property Hairline As SKColor
-        Friend ReadOnly Property ShadowBase As SKColor
         Friend ReadOnly Property TextColor As SKColor
         Friend ReadOnly Property IconColor As SKColor
         Friend ReadOnly Property IconGlowColor As SKColor

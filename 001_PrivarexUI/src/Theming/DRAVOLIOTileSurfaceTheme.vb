@@ -22,7 +22,6 @@ Namespace Theming
             _BorderHairline = borderHairline
             _BorderInner = borderInner
             _InnerHighlight = innerHighlight
-            _InnerShade = innerShade
         End Sub
 
         Friend ReadOnly Property BaseTop As SKColor
@@ -31,7 +30,6 @@ Namespace Theming
         Friend ReadOnly Property BorderHairline As SKColor
         Friend ReadOnly Property BorderInner As SKColor
         Friend ReadOnly Property InnerHighlight As SKColor
-        Friend ReadOnly Property InnerShade As SKColor
 
     End Class
 End Namespace

@@ -19,14 +19,8 @@ Namespace Theming
             Me.SurfaceTop = surfaceTop
             Me.SurfaceMid = surfaceMid
             Me.SurfaceBot = surfaceBot
-            Me.MaterialWash = materialWash
             Me.BorderOuter = borderOuter
             Me.BorderInner = borderInner
-            Me.GlossTop = glossTop
-            Me.SeamGlow = seamGlow
-            Me.SeamShadow = seamShadow
-            Me.SeamLine = seamLine
-            Me.ShadowDepth = shadowDepth
             Me.ArrowFill = arrowFill
             Me.ArrowStroke = arrowStroke
         End Sub
@@ -34,14 +28,8 @@ Namespace Theming
         Friend ReadOnly Property SurfaceTop As SKColor
         Friend ReadOnly Property SurfaceMid As SKColor
         Friend ReadOnly Property SurfaceBot As SKColor
-        Friend ReadOnly Property MaterialWash As SKColor
         Friend ReadOnly Property BorderOuter As SKColor
         Friend ReadOnly Property BorderInner As SKColor
-        Friend ReadOnly Property GlossTop As SKColor
-        Friend ReadOnly Property SeamGlow As SKColor
-        Friend ReadOnly Property SeamShadow As SKColor
-        Friend ReadOnly Property SeamLine As SKColor
-        Friend ReadOnly Property ShadowDepth As SKColor
         Friend ReadOnly Property ArrowFill As SKColor
         Friend ReadOnly Property ArrowStroke As SKColor
 

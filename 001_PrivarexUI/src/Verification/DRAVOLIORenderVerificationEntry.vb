@@ -33,42 +33,30 @@ Namespace Verification
                        maxChannelDelta As Integer,
                        differenceRatio As Double,
                        message As String)
-            Me.TargetId = If(targetId, String.Empty)
             Me.TargetName = If(targetName, String.Empty)
             Me.ScenarioId = If(scenarioId, String.Empty)
             Me.DisplayName = If(displayName, String.Empty)
-            Me.ComponentKey = If(componentKey, String.Empty)
-            Me.StateKey = If(stateKey, String.Empty)
-            Me.ThemeKey = If(themeKey, String.Empty)
-            Me.DpiScale = dpiScale
             Me.WidthPx = widthPx
             Me.HeightPx = heightPx
             Me.BaselinePath = If(baselinePath, String.Empty)
             Me.CurrentPath = If(currentPath, String.Empty)
             Me.DifferencePath = If(differencePath, String.Empty)
             Me.Outcome = outcome
-            Me.PixelCount = pixelCount
             Me.DifferentPixelCount = differentPixelCount
             Me.MaxChannelDelta = maxChannelDelta
             Me.DifferenceRatio = differenceRatio
             Me.Message = If(message, String.Empty)
         End Sub
 
-        Public ReadOnly Property TargetId As String
         Public ReadOnly Property TargetName As String
         Public ReadOnly Property ScenarioId As String
         Public ReadOnly Property DisplayName As String
-        Public ReadOnly Property ComponentKey As String
-        Public ReadOnly Property StateKey As String
-        Public ReadOnly Property ThemeKey As String
-        Public ReadOnly Property DpiScale As Single
         Public ReadOnly Property WidthPx As Integer
         Public ReadOnly Property HeightPx As Integer
         Public ReadOnly Property BaselinePath As String
         Public ReadOnly Property CurrentPath As String
         Public ReadOnly Property DifferencePath As String
         Public ReadOnly Property Outcome As DRAVOLIORenderVerificationOutcome
-        Public ReadOnly Property PixelCount As Integer
         Public ReadOnly Property DifferentPixelCount As Integer
         Public ReadOnly Property MaxChannelDelta As Integer
         Public ReadOnly Property DifferenceRatio As Double

@@ -17,16 +17,12 @@ Namespace Verification
 
         Friend Sub New(outputDirectory As String, baselineDirectory As String, currentDirectory As String, differenceDirectory As String, entries As IEnumerable(Of DRAVOLIORenderVerificationEntry))
             Me.OutputDirectory = If(outputDirectory, String.Empty)
-            Me.BaselineDirectory = If(baselineDirectory, String.Empty)
             Me.CurrentDirectory = If(currentDirectory, String.Empty)
-            Me.DifferenceDirectory = If(differenceDirectory, String.Empty)
             _entries = New ReadOnlyCollection(Of DRAVOLIORenderVerificationEntry)(If(entries, Array.Empty(Of DRAVOLIORenderVerificationEntry)()).Where(Function(entry) entry IsNot Nothing).ToList())
         End Sub
 
         Public ReadOnly Property OutputDirectory As String
-        Public ReadOnly Property BaselineDirectory As String
         Public ReadOnly Property CurrentDirectory As String
-        Public ReadOnly Property DifferenceDirectory As String
 
         Public ReadOnly Property Entries As IReadOnlyList(Of DRAVOLIORenderVerificationEntry)
             Get

@@ -29,44 +29,24 @@ Namespace Virtualization
                        lastScrollAlignment As DRAVOLIOVirtualizationAlignment?,
                        lastInvalidationReason As DRAVOLIOVirtualizationInvalidationReason)
             Me.ItemCount = itemCount
-            Me.EstimatedItemExtentPx = estimatedItemExtentPx
-            Me.OverscanItemCount = overscanItemCount
             Me.Axis = axis
-            Me.ExtentStrategy = extentStrategy
             Me.Range = range
             Me.RealizedCount = realizedCount
-            Me.TotalExtentPx = totalExtentPx
-            Me.ViewportOffsetPx = viewportOffsetPx
-            Me.ViewportExtentPx = viewportExtentPx
             Me.MeasurementCount = measurementCount
             Me.MeasurementRevision = measurementRevision
             Me.CreatedLeaseCount = createdLeaseCount
             Me.ReusedLeaseCount = reusedLeaseCount
-            Me.AvailableLeaseCount = availableLeaseCount
-            Me.LastScrollIndex = lastScrollIndex
-            Me.LastScrollTargetOffsetPx = lastScrollTargetOffsetPx
-            Me.LastScrollAlignment = lastScrollAlignment
             Me.LastInvalidationReason = lastInvalidationReason
         End Sub
 
         Friend ReadOnly Property ItemCount As Integer
-        Friend ReadOnly Property EstimatedItemExtentPx As Single
-        Friend ReadOnly Property OverscanItemCount As Integer
         Friend ReadOnly Property Axis As DRAVOLIOVirtualizationAxis
-        Friend ReadOnly Property ExtentStrategy As DRAVOLIOVirtualizationExtentStrategy
         Friend ReadOnly Property Range As DRAVOLIOVirtualizationRange
         Friend ReadOnly Property RealizedCount As Integer
-        Friend ReadOnly Property TotalExtentPx As Single
-        Friend ReadOnly Property ViewportOffsetPx As Single
-        Friend ReadOnly Property ViewportExtentPx As Single
         Friend ReadOnly Property MeasurementCount As Integer
         Friend ReadOnly Property MeasurementRevision As Integer
         Friend ReadOnly Property CreatedLeaseCount As Integer
         Friend ReadOnly Property ReusedLeaseCount As Integer
-        Friend ReadOnly Property AvailableLeaseCount As Integer
-        Friend ReadOnly Property LastScrollIndex As Integer?
-        Friend ReadOnly Property LastScrollTargetOffsetPx As Single?
-        Friend ReadOnly Property LastScrollAlignment As DRAVOLIOVirtualizationAlignment?
         Friend ReadOnly Property LastInvalidationReason As DRAVOLIOVirtualizationInvalidationReason
 
     End Class

@@ -12,14 +12,10 @@ Namespace Virtualization
         Friend Sub New(invalidated As Boolean, reason As DRAVOLIOVirtualizationInvalidationReason, previousStamp As DRAVOLIOVirtualizationEnvironmentStamp, currentStamp As DRAVOLIOVirtualizationEnvironmentStamp)
             Me.Invalidated = invalidated
             Me.Reason = reason
-            Me.PreviousStamp = previousStamp
-            Me.CurrentStamp = If(currentStamp, DRAVOLIOVirtualizationEnvironmentStamp.Empty)
         End Sub
 
         Friend ReadOnly Property Invalidated As Boolean
         Friend ReadOnly Property Reason As DRAVOLIOVirtualizationInvalidationReason
-        Friend ReadOnly Property PreviousStamp As DRAVOLIOVirtualizationEnvironmentStamp
-        Friend ReadOnly Property CurrentStamp As DRAVOLIOVirtualizationEnvironmentStamp
 
     End Class
 

@@ -14,7 +14,6 @@ Namespace Virtualization
             Me.PlanUpdateCount = Math.Max(0, planUpdateCount)
             Me.PlanMaxRealizedCount = Math.Max(0, planMaxRealizedCount)
             Me.CreatedLeaseCount = Math.Max(0, createdLeaseCount)
-            Me.ReusedLeaseCount = Math.Max(0, reusedLeaseCount)
             Me.StaleIndexesScratchCapacity = Math.Max(0, staleIndexesScratchCapacity)
             Me.RequestsScratchCapacity = Math.Max(0, requestsScratchCapacity)
         End Sub
@@ -22,7 +21,6 @@ Namespace Virtualization
         Friend ReadOnly Property PlanUpdateCount As Integer
         Friend ReadOnly Property PlanMaxRealizedCount As Integer
         Friend ReadOnly Property CreatedLeaseCount As Integer
-        Friend ReadOnly Property ReusedLeaseCount As Integer
         Friend ReadOnly Property StaleIndexesScratchCapacity As Integer
         Friend ReadOnly Property RequestsScratchCapacity As Integer
 

@@ -20,16 +20,12 @@ Namespace Visualization
             Me.ChartKind = chartKind
             Me.Title = If(title, String.Empty)
             Me.Series = If(series Is Nothing, New List(Of DRAVOLIOChartSeries)(), New List(Of DRAVOLIOChartSeries)(series)).AsReadOnly()
-            Me.XAxisTitle = If(xAxisTitle, String.Empty)
-            Me.YAxisTitle = If(yAxisTitle, String.Empty)
             Me.DonutInnerRadiusRatio = donutInnerRadiusRatio
         End Sub
 
         Friend ReadOnly Property ChartKind As DRAVOLIOChartKind
         Friend ReadOnly Property Title As String
         Friend ReadOnly Property Series As IReadOnlyList(Of DRAVOLIOChartSeries)
-        Friend ReadOnly Property XAxisTitle As String
-        Friend ReadOnly Property YAxisTitle As String
         ''' <summary>
         ''' Hole size of a donut as a share of its radius; renderers clamp it.
         ''' </summary>

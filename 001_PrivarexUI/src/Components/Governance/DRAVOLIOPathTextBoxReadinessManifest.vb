@@ -10,12 +10,6 @@ Namespace Components.Governance
             Me.Status = status
         End Sub
 
-        Friend ReadOnly Property IsReady As Boolean
-            Get
-                Return Status = DRAVOLIOPathTextBoxReadinessStatus.Ready
-            End Get
-        End Property
-
         ''' <summary>
         ''' Returns a new instance on each call, with status Ready.
         ''' </summary>
