@@ -1,7 +1,9 @@
 Imports System.Reflection
 Imports Privarex.UI.Application
 Imports Privarex.UI.Components
+Imports Privarex.UI.Controls
 Imports Privarex.UI.Theming
+Imports SkiaSharp
 
 Namespace Tests
 
@@ -133,6 +135,63 @@ Namespace Tests
                     ' Up moves only through an open list, so the list is closed.
                     Send(window, "OnKeyDown", New KeyEventArgs(Keys.Up))
                     Assert.Equal("Beta", combo.SelectedText)
+                End Sub)
+        End Sub
+
+        <Fact>
+        Public Sub ButtonAddedToADrawerTakesAClickOnceTheDrawerOpens()
+            ConsumerAppTests.WithWindow(
+                Sub(app, window)
+                    Dim button = DRAVOLIOButton.Create("Apply")
+                    Dim clicks As Integer = 0
+                    AddHandler button.Click, Sub(sender, e) clicks += 1
+                    Dim opened As Boolean = False
+                    Dim drawer = window.Controls.CreateDrawer("Details", DRAVOLIODrawerSide.Right, Sub(d) d.Add(button, New SKRect(0, 0, 200, 40)))
+                    AddHandler drawer.Opened, Sub(sender, e) opened = True
+                    drawer.Open()
+                    Assert.True(ConsumerAppTests.PumpUntil(Function() opened))
+
+                    Click(window, button.BoundsLogical.MidX, button.BoundsLogical.MidY)
+                    Assert.Equal(1, clicks)
+                End Sub)
+        End Sub
+
+        <Fact>
+        Public Sub CalloutOnAPageDrawsItsCardBehindTheText()
+            ConsumerAppTests.WithWindow(
+                Sub(app, window)
+                    Dim callout = window.Controls.AddCallout("Saved", "Your changes are stored.")
+                    window.Controls.LayoutPage(Sub(page) page.FullWidth(callout))
+                    Dim frame As SKBitmap = Nothing
+                    Dim host = window.OwnerForm.Controls.OfType(Of SkiaSharp.Views.Desktop.SKGLControl)().Single()
+                    AddHandler host.PaintSurface, Sub(sender, e) frame = SKBitmap.FromImage(e.Surface.Snapshot())
+                    window.RefreshNow()
+                    Assert.True(ConsumerAppTests.PumpUntil(Function() frame IsNot Nothing))
+
+                    ' The card's lower edge is shaded darker than the page below it, away from the text.
+                    Dim x = CInt((callout.BoundsLogical.Right - 40) * window.Dpi)
+                    Dim card = frame.GetPixel(x, CInt((callout.BoundsLogical.Bottom - 6) * window.Dpi))
+                    Dim below = frame.GetPixel(x, CInt((callout.BoundsLogical.Bottom + 20) * window.Dpi))
+                    Assert.True(CInt(below.Red) - card.Red > 10)
+                End Sub)
+        End Sub
+
+        <Fact>
+        Public Sub ClickOnACommandPaletteRowRunsThatCommand()
+            ConsumerAppTests.WithWindow(
+                Sub(app, window)
+                    Dim ran As String = Nothing
+                    Dim palette = window.Controls.AddCommandPalette("Commands")
+                    palette.AddCommand("file.open", "Open file", Sub() ran = "file.open")
+                    palette.AddCommand("file.save", "Save file", Sub() ran = "file.save")
+                    window.Controls.LayoutPage(Sub(page) page.FullWidth(palette))
+                    ' The rows are hit-tested where they were last painted.
+                    Dim painted = Date.UtcNow.AddMilliseconds(300)
+                    ConsumerAppTests.PumpUntil(Function() Date.UtcNow >= painted)
+
+                    ' Rows 62 high start about 110 below the palette's top, in title order.
+                    Click(window, palette.BoundsLogical.MidX, palette.BoundsLogical.Top + 200)
+                    Assert.Equal("file.save", ran)
                 End Sub)
         End Sub
 

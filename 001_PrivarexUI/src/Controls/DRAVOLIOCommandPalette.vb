@@ -772,8 +772,8 @@ Namespace Controls
         Protected Overrides Function OnMouseDown(ByVal ctx As DRAVOLIOThemeContext,
                                                  ByVal ptPx As SKPoint,
                                                  ByVal button As Integer) As Boolean
-            ' Only button 1 is handled; other buttons are reported as unhandled.
-            If button <> 1 Then
+            ' Only the left button is handled; other buttons are reported as unhandled.
+            If button <> CInt(MouseButtons.Left) Then
                 Return False
             End If
 
@@ -794,7 +794,7 @@ Namespace Controls
         Protected Overrides Function OnMouseUp(ByVal ctx As DRAVOLIOThemeContext,
                                                ByVal ptPx As SKPoint,
                                                ByVal button As Integer) As Boolean
-            If button <> 1 Then
+            If button <> CInt(MouseButtons.Left) Then
                 Return False
             End If
 

@@ -492,8 +492,10 @@ Namespace Controls
 #Region "Placement"
 
         Private Sub ApplyAllChildPlacements()
-            ' Iterates a snapshot array, so placing a child cannot disturb the enumeration.
-            Dim children As DRAVOLIOControlBase() = GetChildrenSnapshotInternal()
+            If Not HasChildLayerInternal() Then Exit Sub
+            ' Iterates a snapshot array of the child layer, where AddChild puts children, so
+            ' placing a child cannot disturb the enumeration.
+            Dim children As DRAVOLIOControlBase() = ChildLayerInternal.GetSnapshot()
             For Each child As DRAVOLIOControlBase In children
                 ApplyChildPlacement(child)
             Next

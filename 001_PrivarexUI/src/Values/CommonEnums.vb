@@ -186,7 +186,7 @@ Namespace Values
                      ControlKind.MetricCard, ControlKind.FilterBuilder, ControlKind.KanbanBoard,
                      ControlKind.AgendaView, ControlKind.ContentCarousel, ControlKind.NavigationRail,
                      ControlKind.DashboardGrid, ControlKind.MasterDetailView, ControlKind.SplitView,
-                     ControlKind.AppLayout, ControlKind.Card
+                     ControlKind.AppLayout, ControlKind.Card, ControlKind.Callout
                     Return SurfaceFamily.Card
                 Case ControlKind.Badge, ControlKind.Avatar, ControlKind.AvatarGroup
                     Return SurfaceFamily.Chip
@@ -198,7 +198,7 @@ Namespace Values
                     Return SurfaceFamily.TextBox
                 Case ControlKind.MenuBar, ControlKind.Menu
                     Return SurfaceFamily.Menu
-                Case ControlKind.Callout, ControlKind.Tooltip
+                Case ControlKind.Tooltip
                     Return SurfaceFamily.Tooltip
                 Case ControlKind.ProgressBar, ControlKind.OperationProgressBox
                     Return SurfaceFamily.ProgressBar
