@@ -1,6 +1,7 @@
 Imports System.Reflection
 Imports Privarex.UI.Application
 Imports Privarex.UI.Components
+Imports Privarex.UI.Controls
 Imports Privarex.UI.Theming
 
 Namespace Tests
@@ -108,6 +109,34 @@ Namespace Tests
                     ' With the calendar gone, the next key reaches the picker rather than the calendar.
                     Send(window, "OnKeyDown", New KeyEventArgs(Keys.Right))
                     Assert.Equal(New Date?(New Date(2024, 5, 9)), picker.SelectedDate)
+                End Sub)
+        End Sub
+
+        <Fact>
+        Public Sub PickerPopupClosedWithEscapeOpensOnTheNextClick()
+            ConsumerAppTests.WithWindow(
+                Sub(app, window)
+                    Dim datePicker = window.Controls.AddDatePicker(New Date(2024, 5, 10))
+                    Dim timePicker = window.Controls.AddTimePicker(New TimeSpan(9, 30, 0))
+                    window.Controls.LayoutPage(Sub(page) page.FullWidth(datePicker).FullWidth(timePicker))
+                    window.RefreshNow()
+
+                    ' Escape closes the popup; the next click on the picker opens it again.
+                    Dim reopen = Sub(picker As DRAVOLIOControlBase)
+                                     Click(window, picker.BoundsLogical.MidX, picker.BoundsLogical.MidY)
+                                     Send(window, "OnKeyDown", New KeyEventArgs(Keys.Escape))
+                                     Click(window, picker.BoundsLogical.MidX, picker.BoundsLogical.MidY)
+                                 End Sub
+
+                    ' The calendar takes a click on Wednesday 8 May, the clock one on its hour's plus,
+                    ' then Return.
+                    reopen(datePicker)
+                    Click(window, datePicker.BoundsLogical.MidX, datePicker.BoundsLogical.Bottom + 150)
+                    reopen(timePicker)
+                    Click(window, timePicker.BoundsLogical.Left + timePicker.BoundsLogical.Width / 4, timePicker.BoundsLogical.Bottom + 128)
+                    Send(window, "OnKeyDown", New KeyEventArgs(Keys.Enter))
+                    Assert.Equal(New Date?(New Date(2024, 5, 8)), datePicker.SelectedDate)
+                    Assert.Equal(New TimeSpan?(New TimeSpan(10, 30, 0)), timePicker.SelectedTime)
                 End Sub)
         End Sub
 

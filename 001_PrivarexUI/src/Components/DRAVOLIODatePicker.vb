@@ -649,7 +649,7 @@ Public NotInheritable Class DRAVOLIODatePicker
         If Not Enabled OrElse Not Visible Then Return
 
         ' The same trigger closes an open calendar, so a second click or Enter acts as a toggle.
-        If _isCalendarOpen Then
+        If _isCalendarOpen AndAlso IsCurrentCalendarHandleOpen() Then
             CloseCalendarSafe()
             Return
         End If

@@ -568,7 +568,7 @@ Public NotInheritable Class DRAVOLIOTimePicker
         If ctx Is Nothing Then Return
         Dim runtime = ResolveFloatRuntime()
         If runtime Is Nothing OrElse Host Is Nothing OrElse Not Enabled OrElse Not Visible Then Return
-        If _isClockOpen Then
+        If _isClockOpen AndAlso IsCurrentClockHandleOpen() Then
             CloseClockSafe()
             Return
         End If
