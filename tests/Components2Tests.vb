@@ -141,6 +141,36 @@ Namespace Tests
         End Sub
 
         <Fact>
+        Public Sub SplitButtonAndGridHeaderMenusTakeArrowKeysAndReturn()
+            ConsumerAppTests.WithWindow(
+                Sub(app, window)
+                    Dim ran As String = Nothing
+                    Dim split = window.Controls.AddSplitButton("Export", Sub(b) b.WithAction("As CSV", "csv", Sub() ran = "csv").WithAction("As JSON", "json", Sub() ran = "json"))
+                    Dim grid = window.Controls.AddDataGrid(Sub(g)
+                                                               g.AddColumn("name", "Name")
+                                                               g.AddRow("pear")
+                                                           End Sub)
+                    window.Controls.LayoutPage(Sub(page) page.FullWidth(split).FullWidth(grid))
+                    window.RefreshNow()
+
+                    ' The chevron opens the split button's menu; a right click on the header opens
+                    ' the column menu, whose first item sorts ascending.
+                    Click(window, split.BoundsLogical.Right - 8, split.BoundsLogical.MidY)
+                    For Each key In {Keys.Down, Keys.Down, Keys.Enter}
+                        Send(window, "OnKeyDown", New KeyEventArgs(key))
+                    Next
+                    Dim header As New MouseEventArgs(MouseButtons.Right, 1, CInt((grid.BoundsLogical.Left + 40) * window.Dpi), CInt((grid.BoundsLogical.Top + 16) * window.Dpi), 0)
+                    Send(window, "OnMouseDown", header)
+                    Send(window, "OnMouseUp", header)
+                    Send(window, "OnKeyDown", New KeyEventArgs(Keys.Down))
+                    Send(window, "OnKeyDown", New KeyEventArgs(Keys.Enter))
+
+                    Assert.Equal("json", ran)
+                    Assert.Equal("name", grid.DataView.SortColumnKey)
+                End Sub)
+        End Sub
+
+        <Fact>
         Public Sub OpenComboListTakesArrowKeysAndReturnPicksAndCloses()
             ConsumerAppTests.WithWindow(
                 Sub(app, window)

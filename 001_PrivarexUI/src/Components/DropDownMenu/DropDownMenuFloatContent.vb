@@ -41,6 +41,7 @@ Namespace Components.DropDownMenu
         Private _anchorRectPx As SKRect
 
         Private _lastBoundsPx As SKRect = SKRect.Empty
+        Private _lastPointerPx As New SKPoint(Single.NaN, Single.NaN)
         Private _dpi As Single = 1.0F
         Private _disposed As Boolean
         Private _closed As Boolean
@@ -208,6 +209,10 @@ Namespace Components.DropDownMenu
                                                       ByVal ptPx As SKPoint) As Boolean Implements IMASFloatPointerMoveChangeAwareContent.PointerMoveFloatVisualChanged
             If _disposed OrElse _closed Then Return False
             If Not _m.IsOpen Then Return False
+            ' The host repeats the cursor's point before each frame; only a point that moved takes
+            ' the highlight from the keys.
+            If ptPx = _lastPointerPx Then Return False
+            _lastPointerPx = ptPx
 
             ' These snapshots are compared after the move. The return value tells the caller
             ' whether a repaint is needed.
