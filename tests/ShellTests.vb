@@ -101,6 +101,28 @@ Namespace Tests
         End Sub
 
         <Fact>
+        Public Sub ExplorerViewPreparedBeforeItIsShownListsItsFolder()
+            Dim folder = Path.Combine(Path.GetTempPath(), "PrivarexUI.Tests." & Guid.NewGuid().ToString("N"))
+            Directory.CreateDirectory(Path.Combine(folder, "docs"))
+            File.WriteAllText(Path.Combine(folder, "notes.txt"), "n")
+            Try
+                ConsumerAppTests.WithWindow(
+                    Sub(app, window)
+                        Dim root As New DRAVOLIOFileExplorerItem("root", DRAVOLIOFileExplorerItemKind.Folder) With {.FullPath = folder}
+                        Dim view = DRAVOLIOFileExplorerView.Create().WithRoot(root)
+                        ' The view's first read of its folder ends before the view is shown.
+                        Threading.Thread.Sleep(500)
+                        window.Services.FileExplorer.ShowExplorer(view)
+
+                        Assert.True(ConsumerAppTests.PumpUntil(Function() view.ListView.Items.Count = 2))
+                        Assert.Equal({"docs", "notes.txt"}, view.ListView.Items.Select(Function(item) item.Text))
+                    End Sub)
+            Finally
+                Directory.Delete(folder, True)
+            End Try
+        End Sub
+
+        <Fact>
         Public Sub QueuedDialogOpensWhenTheSlotIsFreed()
             Using runtime = CreateRuntime()
                 Dim first = runtime.ShowEx(InstantRequest("owner.a", New FakeContent(), DRAVOLIOFloatShowPolicy.QueueAfterCurrentClosed))

@@ -71,6 +71,8 @@ Friend NotInheritable Class DRAVOLIOFileExplorerCoordinator
 
     Friend Sub BindRuntimeServices(services As DRAVOLIOControlRuntimeServices)
         _runtimeServices = services
+        ' A load begun before the services were bound had its completion dropped, so it begins again.
+        If services IsNot Nothing AndAlso _loadingFolder IsNot Nothing Then BeginAsyncFolderLoad(_loadingFolder)
     End Sub
 
     Friend ReadOnly Property SortColumnIndex As Integer
