@@ -182,7 +182,7 @@ Namespace Application
             previousPage.InvalidateCachedPage()
          End If
 
-         _currentPageId = normalizedPageId
+         _currentPageId = _pageById(normalizedPageId).PageId
          SyncNavigationSelection()
          SyncNavigationRailBindings()
 
