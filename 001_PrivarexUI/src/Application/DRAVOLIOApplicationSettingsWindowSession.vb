@@ -61,8 +61,15 @@ Namespace Application
 
             ' A null or failed result throws, so a caller never receives a session without a
             ' settings page.
-            Dim pageResult As DRAVOLIOApplicationSettingsPageResult = _window.Settings.ShowApplicationSettingsPage(_pageOptions)
+            Dim pageResult As DRAVOLIOApplicationSettingsPageResult = Nothing
+            Try
+                pageResult = _window.Settings.ShowApplicationSettingsPage(_pageOptions)
+            Catch
+                Dispose()
+                Throw
+            End Try
             If pageResult Is Nothing OrElse Not pageResult.Succeeded Then
+                Dispose()
                 Throw New InvalidOperationException("DRAVOLIO Application settings window could not build its settings page.")
             End If
         End Sub
