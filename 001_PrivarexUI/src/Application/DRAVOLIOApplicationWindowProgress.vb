@@ -12,7 +12,7 @@ Namespace Application
 ''' </summary>
 Public NotInheritable Class DRAVOLIOApplicationWindowProgress
     ''' <summary>
-    ''' Every progress float from this service uses this owner key. With CloseSameOwnerThenShow,
+    ''' Default owner key for progress floats from this service. With CloseSameOwnerThenShow,
     ''' showing a new one closes any earlier one under the same key.
     ''' </summary>
     Private Const ProgressLaneOwnerKey As String = "DRAVOLIO.Application.Progress"
@@ -56,7 +56,7 @@ Public NotInheritable Class DRAVOLIOApplicationWindowProgress
         Dim initialBoundsPx As SKRect = ResolveProgressBoundsPx(availablePx, host.GetDpi())
         Dim request As New DRAVOLIOFloatRequest With {
             .FloatKey = "DRAVOLIO.Progress",
-            .OwnerKey = ProgressLaneOwnerKey,
+            .OwnerKey = If(ownerKey, ProgressLaneOwnerKey),
             .Content = content,
             .RequestedSlot = DRAVOLIOFloatSlot.System,
             .RequestedScope = DRAVOLIOFloatScope.Owner,
