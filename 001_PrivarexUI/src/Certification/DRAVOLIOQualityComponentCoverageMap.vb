@@ -193,6 +193,7 @@ Namespace Certification
             If ContainsAny(typeName, "FileExplorer", "FileBrowser") Then Return index.Find("DRAVOLIOFileExplorer", "FileExplorer")
             If ContainsAny(typeName, "FilePicker") Then Return index.Find("DRAVOLIOFilePicker", "FilePicker")
             If ContainsAny(typeName, "Tooltip") Then Return index.Find("DRAVOLIOTooltip", "Tooltip")
+            If ContainsAny(typeName, "MetricCard") Then Return index.Find("DRAVOLIOProductSystems", "ProductSystems")
             If ContainsAny(typeName, "GroupBox", "Card", "PanelShell", "Surface") Then Return index.Find("DRAVOLIOSurfaces", surfaceFamilyText)
             If ContainsAny(typeName, "DataGrid") Then Return index.Find("DRAVOLIODataGrid", "DataGrid")
             ' Several unrelated families share the "DRAVOLIOProductSystems" key with the
