@@ -726,10 +726,10 @@ Namespace Components
                     bodyGlow = ColorMath.Mix(bodyGlow, DRAVOLIOAppThemeContracts.Foundation(app).Semantics.FocusStrong, 0.08F).WithAlpha(34)
                     topSheen = topSheen.WithAlpha(34)
 
-                ' Disabled skips the per-layer edits and returns the disabled danger surface built
-                ' from the incoming surface.
+                ' Disabled skips the per-layer edits and returns the incoming surface, which
+                ' ResolveDangerBaseSurface has already built as the disabled danger surface.
                 Case DRAVOLIOInteractionState.Disabled
-                    Return BuildDisabledDangerSurface(surface, app)
+                    Return surface
             End Select
 
             Return New DRAVOLIOButtonSurfaceTheme(
