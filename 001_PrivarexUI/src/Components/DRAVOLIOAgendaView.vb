@@ -273,11 +273,11 @@ Partial Public NotInheritable Class DRAVOLIOAgendaView
             Return Me
         End If
 
-        ClearAgendaSourceLinkForManualMutation()
         Dim normalizedKey As String = DRAVOLIOAgendaViewPolicy.NormalizeKey(eventKey, "event", _events.Count + 1)
         If FindEventIndex(normalizedKey) >= 0 Then
             Return Me
         End If
+        ClearAgendaSourceLinkForManualMutation()
 
         Dim eventDay As Date = DRAVOLIOAgendaViewPolicy.NormalizeEventDay(startTime, _day)
         Dim startMinute As Integer = DRAVOLIOAgendaViewPolicy.ClampMinuteToRange(DRAVOLIOAgendaViewPolicy.MinutesOfDay(startTime), _startHour, _endHour)
@@ -609,6 +609,7 @@ Partial Public NotInheritable Class DRAVOLIOAgendaView
         Try
             ' Read before the clear; afterwards the old index no longer names the same event.
             Dim previousSelectedKey As String = SelectedEventKey
+            StopAgendaEventSelectionMotion(True)
             _events.Clear()
             _selectedEventIndex = -1
             _hoverEventIndex = -1
@@ -830,7 +831,8 @@ Partial Public NotInheritable Class DRAVOLIOAgendaView
         ' Reselected by key directly, bypassing SetSelection, so no animation runs.
         ' SelectedEventChanged is raised below in every case.
         _selectedEventIndex = FindEventIndex(key)
-        _topEventIndex = DRAVOLIOAgendaViewPolicy.EnsureVisibleEventIndex(_selectedEventIndex, _topEventIndex, _events.Count)
+        Dim visibleIndices As List(Of Integer) = GetVisibleEventIndicesForCurrentView()
+        _topEventIndex = DRAVOLIOAgendaViewPolicy.EnsureVisibleEventIndex(visibleIndices.IndexOf(_selectedEventIndex), _topEventIndex, visibleIndices.Count)
         RequestSizeLayoutRefreshForSizeAffectingChange(If(reason, "DRAVOLIOAgendaView.EventEdit"))
         InvalidateVisual()
         RaiseAgendaChangedSafe()
@@ -1950,7 +1952,8 @@ Partial Public NotInheritable Class DRAVOLIOAgendaView
 
         Dim previousIndex As Integer = _selectedEventIndex
         _selectedEventIndex = clamped
-        _topEventIndex = DRAVOLIOAgendaViewPolicy.EnsureVisibleEventIndex(_selectedEventIndex, _topEventIndex, _events.Count)
+        Dim visibleIndices As List(Of Integer) = GetVisibleEventIndicesForCurrentView()
+        _topEventIndex = DRAVOLIOAgendaViewPolicy.EnsureVisibleEventIndex(visibleIndices.IndexOf(_selectedEventIndex), _topEventIndex, visibleIndices.Count)
         ' Started before the event is raised, so the animation runs from the old slot.
         StartAgendaEventSelectionMotion(previousIndex, _selectedEventIndex)
         InvalidateVisual()
@@ -1993,7 +1996,7 @@ Partial Public NotInheritable Class DRAVOLIOAgendaView
         If _selectedEventIndex >= 0 AndAlso Not visibleIndices.Contains(_selectedEventIndex) Then
             _selectedEventIndex = -1
         End If
-        _topEventIndex = DRAVOLIOAgendaViewPolicy.EnsureVisibleEventIndex(_selectedEventIndex, _topEventIndex, visibleIndices.Count)
+        _topEventIndex = DRAVOLIOAgendaViewPolicy.EnsureVisibleEventIndex(visibleIndices.IndexOf(_selectedEventIndex), _topEventIndex, visibleIndices.Count)
     End Sub
 
     ''' <summary>
@@ -2215,6 +2218,7 @@ Partial Public NotInheritable Class DRAVOLIOAgendaView
     Protected Overrides Sub Dispose(disposing As Boolean)
         If disposing Then
             StopAgendaEventSelectionMotion(True)
+            DetachAgendaSource()
         End If
         MyBase.Dispose(disposing)
     End Sub
