@@ -359,6 +359,9 @@ Namespace Components
             ' gives a body from 64 to 354, 290 pixels tall.
             If plan.ShowStatusBar Then bottom -= 34.0F * dpi
             Dim body = New SKRect(content.Left, top, content.Right, bottom - If(plan.ShowStatusBar, gap, 0.0F))
+            If Not plan.ShowNavigation Then PlaceAppLayoutHostedContent(AppSlotNavigation, SKRect.Empty, dpi, False)
+            If Not plan.ShowDetails OrElse mode = "Compact" OrElse mode = "Balanced" Then PlaceAppLayoutHostedContent(AppSlotDetails, SKRect.Empty, dpi, False)
+            If Not plan.ShowStatusBar Then PlaceAppLayoutHostedContent(AppSlotStatus, SKRect.Empty, dpi, False)
 
             ' Any mode text other than "Compact" or "Balanced" falls through to the wide
             ' arrangement.
