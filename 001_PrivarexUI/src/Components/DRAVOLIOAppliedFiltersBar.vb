@@ -294,9 +294,8 @@ Namespace Components
             ' allows at most 180px.
             Dim savedViewWidth As Single = If(plan.HideSavedViewPill, 0.0F, Math.Min(plan.SavedViewPillWidthPx, headerRect.Width * 0.36F))
             ' pillHeight also sets the height of the Clear all button. When the saved-view pill is
-            ' hidden, the button gets zero height, DrawClearAllButton skips it and HitTestClearAll
-            ' cannot hit it.
-            Dim pillHeight As Single = If(plan.HideSavedViewPill, 0.0F, plan.SavedViewPillHeightPx)
+            ' hidden, its zero width keeps it empty while the button keeps its height.
+            Dim pillHeight As Single = plan.SavedViewPillHeightPx
             ' Centers the pill vertically. Max keeps it from starting above the header when the
             ' pill is taller than the header.
             Dim pillTop As Single = headerRect.Top + Math.Max(0.0F, (headerRect.Height - pillHeight) / 2.0F)
@@ -447,6 +446,7 @@ Namespace Components
                 ' Stops when a row would extend below the chip area, even if MaxVisibleRows allows
                 ' more rows.
                 If chipTop + chipHeight > chipArea.Bottom Then
+                    rowIndex = Math.Max(0, rowIndex - 1)
                     Exit For
                 End If
 
