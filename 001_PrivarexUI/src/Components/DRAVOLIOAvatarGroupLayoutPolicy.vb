@@ -51,10 +51,10 @@ Namespace Components
             ' when nothing is hidden.
             Dim overflowRect As SKRect = If(safeBounds.IsEmpty, SKRect.Empty, New SKRect(safeBounds.Right - (30.0F * dpi), safeBounds.Top, safeBounds.Right, safeBounds.Bottom))
             Dim avatarAreaWidth As Single = If(safeBounds.IsEmpty, 0.0F, Math.Max(0.0F, overflowRect.Left - (safeBounds.Left + (4.0F * dpi))))
-            ' The first avatar sits at the left edge and each further one needs a whole step.
-            ' Example at dpi 1 and width 200: 200 - 30 - 4 = 166, then 1 + floor(166 / 30) = 6
-            ' slots.
-            Dim availableSlots As Integer = If(avatarStep <= 0.0F OrElse avatarAreaWidth <= 0.0F, 0, 1 + CInt(Math.Floor(avatarAreaWidth / avatarStep)))
+            ' The first avatar sits at the left edge and each further one needs a whole step, and
+            ' the last one must still fit its own width. Example at dpi 1 and width 200:
+            ' 200 - 30 - 4 = 166, then 1 + floor((166 - 24) / 30) = 5 slots.
+            Dim availableSlots As Integer = If(avatarStep <= 0.0F OrElse avatarAreaWidth <= 0.0F OrElse avatarAreaWidth < (24.0F * dpi), 0, 1 + CInt(Math.Floor((avatarAreaWidth - (24.0F * dpi)) / avatarStep)))
             Dim visibleCount As Integer = Math.Max(0, Math.Min(itemCount, Math.Min(NormalizeMaxVisible(maxVisible), availableSlots)))
             Dim hiddenCount As Integer = Math.Max(0, itemCount - visibleCount)
             ' When visibleCount is 0 this declares a zero-length array.
