@@ -580,7 +580,11 @@ Namespace Components
                     Return True
 
                 Case Keys.Return, Keys.Space
-                    SetSelectedIndexInternal(_selectedIndex, True)
+                    If _selectedIndex >= 0 Then
+                        RaiseSelectedIndexChangedSafe()
+                    Else
+                        SetSelectedIndexInternal(_selectedIndex, True)
+                    End If
                     Return True
             End Select
 
