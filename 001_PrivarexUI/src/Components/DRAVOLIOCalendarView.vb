@@ -874,9 +874,17 @@ Public NotInheritable Class DRAVOLIOCalendarView
     End Sub
 
     Private Function ShouldSuppressCalendarViewSelectionFill(value As Date) As Boolean
-        Return Me._hasSelectionMotion AndAlso
+        If Not (Me._hasSelectionMotion AndAlso
                 Me._selectionMotionToDate.HasValue AndAlso
-                Me._selectionMotionToDate.Value.Date = value.Date
+                Me._selectionMotionToDate.Value.Date = value.Date AndAlso
+                Me._selectionMotionFromDate.HasValue) Then Return False
+        ' The overlay is drawn only when the start date is in the visible grid as well.
+        Dim fromDate As DateTime = Me._selectionMotionFromDate.Value.Date
+        Dim visibleDates() As DateTime = DRAVOLIOCalendarViewPolicy.BuildVisibleDates(Me._displayMonth, DRAVOLIOCalendarViewPolicy.ResolveFirstDayOfWeek())
+        For dateIndex As Integer = 0 To Math.Min(41, visibleDates.Length - 1)
+            If visibleDates(dateIndex).Date = fromDate Then Return True
+        Next
+        Return False
     End Function
 
     Private Sub DrawCalendarViewSelectionMotionOverlay(canvas As SKCanvas, dpi As Single, fillColor As SKColor, borderColor As SKColor, radiusPx As Single)
