@@ -345,10 +345,17 @@ Namespace Components
             ' laid out.
             Dim possibleRows As Integer = Math.Max(1, CInt(Math.Floor((itemsRect.Height + rowGap) /
                                                                       Math.Max(1.0F, rowHeight + rowGap))))
+            Dim previousVisibleCount As Integer = _lastVisibleCount
             ' This count is set only during paint, yet the wheel, keyboard and SetSelectedIndex
             ' read it between paints. Until the first paint it holds its initial 5.
             _lastVisibleCount = Math.Min(plan.MaxVisibleItems, possibleRows)
-            _topIndex = DRAVOLIOChartLegendPolicy.EnsureVisibleIndex(_selectedIndex, _topIndex, _items.Count, _lastVisibleCount)
+            ' A new visible count brings the selection back into view; otherwise the top row is
+            ' only clamped, so a wheel scroll stays.
+            If _lastVisibleCount <> previousVisibleCount Then
+                _topIndex = DRAVOLIOChartLegendPolicy.EnsureVisibleIndex(_selectedIndex, _topIndex, _items.Count, _lastVisibleCount)
+            Else
+                _topIndex = Math.Max(0, Math.Min(_topIndex, ResolveItemViewportMaxTop()))
+            End If
 
             For row As Integer = 0 To Math.Min(_lastVisibleCount, _items.Count - _topIndex) - 1
                 Dim itemIndex As Integer = _topIndex + row
@@ -541,9 +548,8 @@ Namespace Components
             ' Commas become dots before an invariant parse, so "1,5" reads as 1.5. Text holding
             ' two separators, such as "1,234.5", fails to parse and draws no bar.
             If Not Single.TryParse(numericText.Replace(","c, "."c), NumberStyles.Float, CultureInfo.InvariantCulture, value) Then Return 0.0F
-            ' Values over 100 wrap instead of clamping. For example, "150" becomes 50, giving a
-            ' half bar, and "200" becomes 0, which then takes the 0.08 floor.
-            If value > 100.0F Then value = value Mod 100.0F
+            ' Values over 100 clamp to 100. For example, "150" and "200" both give a full bar.
+            If value > 100.0F Then value = 100.0F
             ' Any parsed value, including "0", yields at least 0.08, so a visible sliver is drawn.
             ' Only empty or unparseable text returns 0 and gets no bar. For example, "12.5%" gives
             ' 0.125.
@@ -747,7 +753,7 @@ Namespace Components
             End If
 
             _selectedIndex = DRAVOLIOChartLegendPolicy.ClampIndex(_selectedIndex, _items.Count)
-            _topIndex = DRAVOLIOChartLegendPolicy.EnsureVisibleIndex(_selectedIndex, _topIndex, _items.Count, _lastVisibleCount)
+            _topIndex = Math.Max(0, Math.Min(_topIndex, ResolveItemViewportMaxTop()))
         End Sub
 
         Private Function FindItemIndex(itemKey As String) As Integer
