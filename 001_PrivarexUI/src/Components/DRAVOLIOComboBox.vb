@@ -670,10 +670,11 @@ Public NotInheritable Class DRAVOLIOComboBox
 
     Private Function SelectFirstMatchingText(prefix As String) As Boolean
         If String.IsNullOrEmpty(prefix) OrElse _items.Count <= 0 Then Return False
-        ' The search starts just after the current selection and wraps, so the current item is
-        ' tested last. Repeating a letter after the 900 ms gap cycles through the items with that
-        ' initial.
-        Dim startIndex As Integer = If(_selectedIndex >= 0, (_selectedIndex + 1) Mod _items.Count, 0)
+        ' A single-character search starts just after the current selection and wraps, so the
+        ' current item is tested last. Repeating a letter after the 900 ms gap cycles through the
+        ' items with that initial. A longer prefix starts at the current selection, so it stays
+        ' put while it still matches.
+        Dim startIndex As Integer = If(_selectedIndex >= 0, (_selectedIndex + If(prefix.Length > 1, 0, 1)) Mod _items.Count, 0)
         For i As Integer = 0 To _items.Count - 1
             Dim index As Integer = (startIndex + i) Mod _items.Count
             Dim itemText As String = If(_items(index), String.Empty)
