@@ -84,6 +84,7 @@ Namespace Components
         ''' </summary>
         Private _motionProgress As Single = 1.0F
         Private _motionDirection As Integer = 1
+        Private _requestedMotionDirection As Integer = 0
         Private _contentRect As SKRect = SKRect.Empty
         Private _stageRect As SKRect = SKRect.Empty
         Private _lastDpi As Single = 1.0F
@@ -313,6 +314,7 @@ Namespace Components
 
             Dim dpi = PixelSnap.SafeDpi(ctx.Dpi)
             _lastDpi = dpi
+            _hits.Clear()
 
             Dim bounds = PixelSnap.SnapRect(pixelBounds, dpi)
 
@@ -1117,7 +1119,13 @@ Namespace Components
                 Return
             End If
 
-            SetSelectedIndex(DRAVOLIOContentCarouselPolicy.MoveIndex(_selectedIndex, delta, _items.Count, _isLooping), True)
+            _requestedMotionDirection = Math.Sign(delta)
+
+            Try
+                SetSelectedIndex(DRAVOLIOContentCarouselPolicy.MoveIndex(_selectedIndex, delta, _items.Count, _isLooping), True)
+            Finally
+                _requestedMotionDirection = 0
+            End Try
         End Sub
 
         ''' <summary>
@@ -1238,13 +1246,18 @@ Namespace Components
         End Sub
 
         ''' <summary>
-        ''' When looping, wrapping from the last item to the first counts as a forward step, and the
+        ''' A step made by MoveBy uses the sign of its delta. Otherwise, when looping with more than
+        ''' two items, wrapping from the last item to the first counts as a forward step, and the
         ''' reverse as a backward step. With 5 items, 4 to 0 gives +1 instead of the -1 that plain
         ''' index order would give. Without looping, or for any other jump, the direction follows
         ''' index order.
         ''' </summary>
         Private Function ResolveMotionDirection(oldIndex As Integer, newIndex As Integer) As Integer
-            If _items.Count > 1 AndAlso _isLooping Then
+            If _requestedMotionDirection <> 0 Then
+                Return _requestedMotionDirection
+            End If
+
+            If _items.Count > 2 AndAlso _isLooping Then
                 If oldIndex = _items.Count - 1 AndAlso newIndex = 0 Then
                     Return 1
                 End If
