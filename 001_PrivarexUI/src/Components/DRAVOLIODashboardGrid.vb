@@ -80,6 +80,10 @@ Namespace Components
         ''' </summary>
         Private _lastVisibleCount As Integer = 12
         ''' <summary>
+        ''' Column count from the last render, used to move the selection by one row.
+        ''' </summary>
+        Private _lastColumnCount As Integer = 2
+        ''' <summary>
         ''' Both rectangles come from the last render and are read by mouse and wheel input between
         ''' renders.
         ''' </summary>
@@ -221,6 +225,9 @@ Namespace Components
             _widgets.Clear()
             _widgetIndexByKey.Clear()
             _hits.Clear()
+            _widgetProviderStates.Clear()
+            _widgetProviderMessages.Clear()
+            ClearHostedWidgetContent()
             _selectedIndex = -1
             _hoverIndex = -1
             _pressedIndex = -1
@@ -384,25 +391,42 @@ Namespace Components
             ' Gap is added to the height because n rows take n cells plus only n-1 gaps. For
             ' example, with height 500, cell 120 and gap 16: floor(516 / 136) = 3 rows.
             Dim visibleRows = Math.Max(1, CInt(Math.Floor((_widgetsRect.Height + gap) / (cellHeight + gap))))
+            Dim previousVisibleCount = _lastVisibleCount
             ' Caps the window at the plan maximum. Paging, wheel limits and EnsureVisibleIndex all
             ' read this value until the next render.
             _lastVisibleCount = Math.Max(1, Math.Min(plan.MaxVisibleWidgets, visibleRows * columns))
-            ' The viewport is re-fitted around the selection on every render. A top index set by
-            ' the wheel or by ResetWidgetViewport can be moved again here.
-            _topIndex = DRAVOLIODashboardGridPolicy.EnsureVisibleIndex(_selectedIndex, _topIndex, _widgets.Count, _lastVisibleCount)
+            _lastColumnCount = columns
+            ' A new visible count brings the selection back into view. Otherwise the viewport is
+            ' only bounded to the valid scroll range, so a top index set by the wheel or by
+            ' ResetWidgetViewport is kept.
+            If _lastVisibleCount <> previousVisibleCount Then
+                _topIndex = DRAVOLIODashboardGridPolicy.EnsureVisibleIndex(_selectedIndex, _topIndex, _widgets.Count, _lastVisibleCount)
+            Else
+                _topIndex = Math.Min(Math.Max(0, _topIndex), ResolveWidgetViewportMaxTop())
+            End If
 
             Dim occupied = 0
             Dim rowIndex = 0
+            ' First free row of each column, so cells below a multi-row tile stay reserved.
+            Dim rowsBusyUntil(columns - 1) As Integer
             Dim lastIndex = Math.Min(_widgets.Count - 1, _topIndex + _lastVisibleCount - 1)
             For index = _topIndex To lastIndex
                 Dim item = _widgets(index)
                 Dim span = Math.Min(item.SpanColumns, columns)
                 ' A tile that does not fit in the rest of the row wraps to the next row. Spans
                 ' wider than the column count were already cut down to the column count.
-                If occupied + span > columns Then
-                    occupied = 0
-                    rowIndex += 1
-                End If
+                Do
+                    If occupied + span > columns Then
+                        occupied = 0
+                        rowIndex += 1
+                    End If
+
+                    If Not IsColumnSpanBusy(rowsBusyUntil, occupied, span, rowIndex) Then
+                        Exit Do
+                    End If
+
+                    occupied += 1
+                Loop
 
                 If rowIndex >= visibleRows Then
                     Exit For
@@ -424,6 +448,9 @@ Namespace Components
                     DrawWidget(canvas, ctx, item, index, rect, plan, accent, isRtl)
                 End If
 
+                For busyColumn = occupied To occupied + span - 1
+                    rowsBusyUntil(busyColumn) = rowIndex + item.SpanRows
+                Next
                 occupied += span
                 If occupied >= columns Then
                     occupied = 0
@@ -626,10 +653,10 @@ Namespace Components
                     MoveBy(If(DRAVOLIODashboardGridPolicy.ResolveRightToLeft(), -1, 1))
                     Return True
                 Case Keys.Up
-                    MoveBy(-Math.Max(1, 2))
+                    MoveBy(-Math.Max(1, _lastColumnCount))
                     Return True
                 Case Keys.Down
-                    MoveBy(Math.Max(1, 2))
+                    MoveBy(Math.Max(1, _lastColumnCount))
                     Return True
                 Case Keys.Home
                     SetSelectedIndex(0, True)
@@ -751,6 +778,15 @@ Namespace Components
 
         Private Shared Function Inset(rect As SKRect, amount As Single) As SKRect
             Return New SKRect(rect.Left + amount, rect.Top + amount, rect.Right - amount, rect.Bottom - amount)
+        End Function
+
+        Private Shared Function IsColumnSpanBusy(rowsBusyUntil As Integer(), firstColumn As Integer, span As Integer, rowIndex As Integer) As Boolean
+            For column = firstColumn To firstColumn + span - 1
+                If rowsBusyUntil(column) > rowIndex Then
+                    Return True
+                End If
+            Next
+            Return False
         End Function
 
         Private Sub RaiseDashboardGridChangedSafe()
@@ -994,6 +1030,18 @@ Namespace Components
                 _widgets.Add(New DashboardWidgetState(widget.Key, widget.Title, widget.ValueText, widget.Caption, widget.SpanColumns, widget.SpanRows))
             Next
 
+            ' Hosted content whose widget key is gone is released back to the caller.
+            For Each hostedKey In New List(Of String)(_hostedWidgetContent.Keys)
+                If Not _widgetIndexByKey.ContainsKey(hostedKey) Then
+                    Dim orphan = _hostedWidgetContent(hostedKey)
+                    _hostedWidgetContent.Remove(hostedKey)
+                    If orphan IsNot Nothing Then
+                        UnregisterChild(orphan)
+                    End If
+                    _hostedWidgetLifecycleGeneration += 1
+                End If
+            Next
+
             _title = DRAVOLIODashboardGridPolicy.NormalizeTitle(snapshot.Title)
             _selectedIndex = FindWidgetIndex(snapshot.SelectedWidgetKey)
             ' An unknown or empty selected key falls back to the first widget when there is one.
@@ -1073,8 +1121,7 @@ Namespace Components
 
         ''' <summary>Resets the DashboardGrid widget viewport without owning data refresh or provider persistence.</summary>
         Public Function ResetWidgetViewport() As DRAVOLIODashboardGrid
-            ' Only the top index is reset. The next render's EnsureVisibleIndex may move it again
-            ' to keep the selection in view.
+            ' Only the top index is reset. The selection is not brought back into view.
             _topIndex = 0
             If _widgets.Count > 0 Then
                 _selectedIndex = DRAVOLIODashboardGridPolicy.ClampIndex(_selectedIndex, _widgets.Count)
