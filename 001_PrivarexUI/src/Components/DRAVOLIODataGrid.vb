@@ -1633,7 +1633,7 @@ Namespace Components
             If _view.Columns.Count = 0 Then
                 Return "Add columns to begin"
             End If
-            If _view.Rows.Count > 0 AndAlso _view.FilterText.Length > 0 Then
+            If _view.Rows.Count > 0 AndAlso (_view.FilterText.Length > 0 OrElse _view.IsFilterActive) Then
                 Return "No matching rows"
             End If
             Return "No rows"
@@ -1771,9 +1771,15 @@ Namespace Components
             If action Is Nothing Then Return
             ' Captured by reference, not by index. Sorting, filtering and grouping renumber
             ' visible rows.
-            _preservedSelectionRow = ResolveSelectedRowReference()
+            Dim preservedRow As DRAVOLIODataGridRow = ResolveSelectedRowReference()
+            _preservedSelectionRow = preservedRow
             Try
                 action()
+                ' The view has already changed here, so selection follows the captured row even
+                ' when the Changed notification is applied later through a queued UI post.
+                If preservedRow IsNot Nothing Then
+                    NormalizeSelectionAfterDataChange(preservedRow)
+                End If
             Finally
                 _preservedSelectionRow = Nothing
             End Try
