@@ -67,9 +67,9 @@ Public NotInheritable Class DRAVOLIODataGridColumn
         End Get
 
         Set(value As Single)
-            ' NaN, infinite, zero or negative input resets the width to 140, not to the minimum.
+            ' NaN, infinite, zero or negative input resets the width to 140, or to the minimum when that is larger.
             ' Valid input is raised to MinWidthDip: with a minimum of 56, setting 30 stores 56.
-            Dim normalizedValue As Single = If(Single.IsNaN(value) OrElse Single.IsInfinity(value) OrElse value <= 0.0F, 140.0F, Math.Max(Me.MinWidthDip, value))
+            Dim normalizedValue As Single = Math.Max(Me.MinWidthDip, If(Single.IsNaN(value) OrElse Single.IsInfinity(value) OrElse value <= 0.0F, 140.0F, value))
             ' The 0.0001 tolerance stops float noise from raising Changed.
             If Math.Abs(Me._WidthDip - normalizedValue) < 0.0001F Then Return
             Me._WidthDip = normalizedValue
