@@ -93,7 +93,7 @@ Namespace Components
             If leftPx < OffsetPx Then
                 nextOffsetPx = leftPx
             ElseIf rightPx > OffsetPx + _viewportWidthPx Then
-                nextOffsetPx = rightPx - _viewportWidthPx
+                nextOffsetPx = Math.Min(leftPx, rightPx - _viewportWidthPx)
             End If
             Return ScrollToOffset(nextOffsetPx)
         End Function
