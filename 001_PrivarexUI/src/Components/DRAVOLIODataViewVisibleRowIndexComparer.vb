@@ -141,7 +141,8 @@ Namespace Components
                        right_succeeded Then
                         Return left_boolean.CompareTo(right_boolean)
                     End If
-                    ' After recording, control falls through to the text comparison below. The
+                    ' After recording, a value that converts sorts before one that does not; when
+                    ' both fail, control falls through to the text comparison below. The
                     ' sort compares one row many times, so a single bad value can be recorded many
                     ' times.
                     RecordSortBooleanFailures(
@@ -150,6 +151,7 @@ Namespace Components
                         left_succeeded,
                         right_value,
                         right_succeeded)
+                    If left_succeeded <> right_succeeded Then Return If(left_succeeded, -1, 1)
 
                 Case TypeCode.DateTime
                     Dim left_date As DateTime
@@ -169,6 +171,7 @@ Namespace Components
                         left_succeeded,
                         right_value,
                         right_succeeded)
+                    If left_succeeded <> right_succeeded Then Return If(left_succeeded, -1, 1)
 
                 Case TypeCode.SByte,
                      TypeCode.Byte,
@@ -200,6 +203,7 @@ Namespace Components
                         left_succeeded,
                         right_value,
                         right_succeeded)
+                    If left_succeeded <> right_succeeded Then Return If(left_succeeded, -1, 1)
             End Select
 
             ' Falls back to normalized text for mixed types and legacy values.
@@ -217,8 +221,8 @@ Namespace Components
         ''' <summary>
         ''' The declared column type wins unless it is Empty. Otherwise the result is the shared
         ''' runtime type, Decimal for two numeric types, or else the left type. For Int32 5 against
-        ''' String "abc", the result is Int32; "abc" then fails numeric conversion and the pair
-        ''' falls back to text.
+        ''' String "abc", the result is Int32; "abc" then fails numeric conversion and sorts
+        ''' after the number.
         ''' </summary>
         Private Shared Function ResolveColumnTypeCode(
             ByVal column As DRAVOLIODataGridColumn,
@@ -279,7 +283,8 @@ Namespace Components
             ByRef result As Decimal,
             ByVal culture As DRAVOLIODataViewCultureSnapshot) As Boolean
 
-            ' NaN and infinities have no Decimal value, so they fail here and are sorted as text.
+            ' NaN and infinities have no Decimal value, so they fail here and sort after converted
+            ' values, as text among themselves.
             Try
                 If TypeOf value Is Single Then
                     Dim single_value As Single = DirectCast(value, Single)
