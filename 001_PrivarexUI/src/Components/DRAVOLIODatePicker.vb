@@ -585,6 +585,7 @@ Public NotInheritable Class DRAVOLIODatePicker
                 RequestFocus()
                 _pressed = True
                 ToggleCalendar(ctx)
+                _pressed = False
                 InvalidateVisual()
                 Return True
 
