@@ -890,8 +890,10 @@ Namespace Components
 
             Dim fromRect As SKRect = ResolveCalendarDayRect(_calendarSelectionFromDate.Value.Date)
             Dim toRect As SKRect = ResolveCalendarDayRect(_calendarSelectionToDate.Value.Date)
-            ' The overlay uses cell rects from the current 42-cell grid. If either date is not in
+            ' The overlay uses cell rects from the current 42-cell grid. If the source date is not
+            ' in that grid, the overlay starts at the target cell. If the target date is not in
             ' that grid, the rect is empty and no overlay is drawn for the frame.
+            If fromRect.Width <= 1.0F OrElse fromRect.Height <= 1.0F Then fromRect = toRect
             If fromRect.Width <= 1.0F OrElse fromRect.Height <= 1.0F OrElse toRect.Width <= 1.0F OrElse toRect.Height <= 1.0F Then Return
 
             Dim progress As Single = DRAVOLIOMotionSystem.ClampProgress(_calendarSelectionProgress)
