@@ -182,7 +182,10 @@ Namespace Components
             Dim tf = p.Typeface
             If tf Is Nothing Then Return "typeface:null"
 
-            Return "typeface:" & tf.ToString()
+            Return "typeface:" & tf.FamilyName & "|" &
+                tf.FontWeight.ToString(Globalization.CultureInfo.InvariantCulture) & "|" &
+                tf.FontWidth.ToString(Globalization.CultureInfo.InvariantCulture) & "|" &
+                tf.FontSlant.ToString()
         End Function
 
         Private Shared Function MeasureTextCached(p As SKPaint, typefaceKey As String, s As String, res As RenderResources) As Single
