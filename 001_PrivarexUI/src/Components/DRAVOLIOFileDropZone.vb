@@ -507,7 +507,7 @@ Public NotInheritable Class DRAVOLIOFileDropZone
         ' The overflow row takes a slot only when at least two slots exist. With a single slot,
         ' only the newest row is shown and there is no "+N more" line.
         If hiddenCount > 0 AndAlso visibleRows > 1 Then
-            DrawOverflowRow(canvas, ctx, previewRect, y, hiddenCount, dpi, isRtl)
+            DrawOverflowRow(canvas, ctx, previewRect, y, hiddenCount + 1, dpi, isRtl)
             y += rowHeight + rowGap
             visibleRows = visibleRows - 1
         End If
