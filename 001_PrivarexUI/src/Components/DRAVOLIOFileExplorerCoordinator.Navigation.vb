@@ -824,7 +824,7 @@ Friend NotInheritable Class DRAVOLIOFileExplorerCoordinator
     Private Sub PopulateListFromCurrentFolder()
         _list.ClearItems()
 
-        If ReferenceEquals(_loadingFolder, _currentFolder) Then
+        If _loadingFolder IsNot Nothing AndAlso ReferenceEquals(_loadingFolder, _currentFolder) Then
             _list.AddItem(DRAVOLIOListViewItem.CreateGroupHeader("Loading folder..."))
             Return
         End If
