@@ -27,7 +27,7 @@ Friend NotInheritable Class DRAVOLIOFileExplorerFocusController
     Private ReadOnly _requestFocus As Action(Of DRAVOLIOControlBase)
     Private ReadOnly _invalidate As Action
 
-    Private _activeArea As ExplorerActiveArea = ExplorerActiveArea.List
+    Private _activeArea As ExplorerActiveArea = ExplorerActiveArea.None
 
     Friend Sub New(ByVal commandBar As DRAVOLIOFileExplorerNavigationBar,
                    ByVal tree As DRAVOLIOTreeView,
