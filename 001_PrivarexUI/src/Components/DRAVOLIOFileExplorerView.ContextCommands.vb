@@ -133,14 +133,17 @@ Partial Public NotInheritable Class DRAVOLIOFileExplorerView
         End If
 
         Dim destinationPath = IO.Path.Combine(parentFolder, normalizedName)
-        ' The comparison is case-insensitive, so a case-only change such as "a.txt" to "A.txt"
-        ' returns True without renaming.
-        If String.Equals(sourcePath, destinationPath, StringComparison.OrdinalIgnoreCase) Then
+        ' An identical name returns True without renaming. A case-only change such as "a.txt" to
+        ' "A.txt" is still renamed.
+        If String.Equals(sourcePath, destinationPath, StringComparison.Ordinal) Then
             Return True
         End If
 
-        ' An existing file or folder with the target name is refused. Nothing is overwritten.
-        If IO.File.Exists(destinationPath) OrElse IO.Directory.Exists(destinationPath) Then
+        Dim caseOnlyChange = String.Equals(sourcePath, destinationPath, StringComparison.OrdinalIgnoreCase)
+
+        ' An existing file or folder with the target name, other than the item itself, is refused.
+        ' Nothing is overwritten.
+        If Not caseOnlyChange AndAlso (IO.File.Exists(destinationPath) OrElse IO.Directory.Exists(destinationPath)) Then
             errorMessage = "An item with the same name already exists."
             Return False
         End If
@@ -151,6 +154,12 @@ Partial Public NotInheritable Class DRAVOLIOFileExplorerView
             If IO.File.Exists(sourcePath) Then
                 IO.File.Move(sourcePath, destinationPath)
             ElseIf IO.Directory.Exists(sourcePath) Then
+                ' Directory.Move refuses a case-only change, so that goes through a temporary name.
+                If caseOnlyChange Then
+                    Dim temporaryPath = destinationPath & "." & Guid.NewGuid().ToString("N")
+                    IO.Directory.Move(sourcePath, temporaryPath)
+                    sourcePath = temporaryPath
+                End If
                 IO.Directory.Move(sourcePath, destinationPath)
             Else
                 errorMessage = "The selected item no longer exists."
