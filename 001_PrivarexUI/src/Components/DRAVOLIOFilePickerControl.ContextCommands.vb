@@ -162,15 +162,19 @@ Namespace Components
 
             Dim targetPath As String = Path.Combine(parentFolder, cleanName)
 
-            ' The comparison ignores case. Renaming C:\x\a.txt to "A.TXT" returns True without
-            ' touching the disk.
-            If String.Equals(sourcePath, targetPath, StringComparison.OrdinalIgnoreCase) Then
+            ' An identical name returns True without touching the disk. A change only in letter
+            ' case, such as C:\x\a.txt to "A.TXT", is applied.
+            If String.Equals(sourcePath, targetPath, StringComparison.Ordinal) Then
                 Return True
             End If
 
-            ' An existing file or folder with the target name blocks the rename. Nothing is
-            ' overwritten.
-            If File.Exists(targetPath) OrElse Directory.Exists(targetPath) Then
+            Dim caseOnlyChange As Boolean =
+                String.Equals(sourcePath, targetPath, StringComparison.OrdinalIgnoreCase)
+
+            ' An existing file or folder with the target name, other than the item itself, blocks
+            ' the rename. Nothing is overwritten.
+            If Not caseOnlyChange AndAlso
+               (File.Exists(targetPath) OrElse Directory.Exists(targetPath)) Then
                 errorMessage = "An item with the same name already exists."
                 Return False
             End If
@@ -183,6 +187,13 @@ Namespace Components
                     File.Move(sourcePath, targetPath)
 
                 ElseIf Directory.Exists(sourcePath) Then
+                    ' Directory.Move refuses a change only in letter case, so that goes through a
+                    ' temporary name.
+                    If caseOnlyChange Then
+                        Dim temporaryPath As String = targetPath & "." & Guid.NewGuid().ToString("N")
+                        Directory.Move(sourcePath, temporaryPath)
+                        sourcePath = temporaryPath
+                    End If
                     Directory.Move(sourcePath, targetPath)
 
                 Else
