@@ -797,7 +797,7 @@ Partial Public NotInheritable Class DRAVOLIOFilterBuilder
         End If
 
         ' A press released elsewhere still repaints to drop the pressed visuals.
-        If pressedAction <> FilterAction.None OrElse pressedRuleIndex >= 0 Then
+        If pressedAction <> FilterAction.None OrElse pressedRuleIndex >= 0 OrElse pressedToggleRuleIndex >= 0 Then
             InvalidateVisual()
             Return True
         End If
