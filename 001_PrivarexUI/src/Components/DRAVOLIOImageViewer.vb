@@ -1326,6 +1326,7 @@ Namespace Components
             ' Any key press reveals AutoHide chrome, even one that is not handled.
             If _chromeMode = DRAVOLIOImageViewerChromeMode.AutoHide Then
                 _chromeHot = True
+                InvalidateVisual()
             End If
 
             Select Case keyCode
@@ -1455,6 +1456,7 @@ Namespace Components
         End Function
 
         Public Function ZoomOut() As DRAVOLIOImageViewer
+            If _fitMode AndAlso _zoom <= ResolveFitZoom() + 0.0001F Then Return Me
             _fitMode = False
             SetZoomInternal(_zoom / 1.2F, True)
             Return Me
