@@ -557,7 +557,7 @@ Public MustInherit Class DRAVOLIOInputBoxSkiaBase
             _multilineController.VerticalScrollOffsetPx,
             _multilineController.ResolveHorizontalScrollOffset(_controller.ScrollOffsetPx),
             True,
-            True,
+            _textCrispRendering,
             _state.CaretIndex)
     End Function
 
