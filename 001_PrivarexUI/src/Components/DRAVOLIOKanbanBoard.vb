@@ -1375,6 +1375,7 @@ Namespace Components
                 StopKanbanCardSelectionMotion(True)
                 StopKanbanDragFeedbackMotion(True)
                 StopKanbanDropFeedbackMotion(True)
+                DetachKanbanSource()
             End If
             MyBase.Dispose(disposing)
         End Sub
@@ -1553,7 +1554,7 @@ Namespace Components
             ' A negative delta advances the top card index by one and a positive delta moves it
             ' back by one, whatever the magnitude.
             If delta < 0 Then
-                column.TopCardIndex = Math.Min(ResolveColumnMaxTop(column), column.TopCardIndex + 1)
+                column.TopCardIndex = Math.Min(ResolveColumnMaxTopForCapacity(column, If(_lastLayoutPlan Is Nothing, 5, _lastLayoutPlan.MaxVisibleCardsPerColumn)), column.TopCardIndex + 1)
             ElseIf delta > 0 Then
                 column.TopCardIndex = Math.Max(0, column.TopCardIndex - 1)
             End If
