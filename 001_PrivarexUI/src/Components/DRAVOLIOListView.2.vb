@@ -125,10 +125,12 @@ Namespace Components
 
             If extendSelection Then
 
-                ' With a selection, the anchor is its start, whichever side the caret is on.
-                ' Without one, the anchor is the caret.
+                ' With a selection, the anchor is the end opposite the caret. Without one, the
+                ' anchor is the caret.
                 Dim anchor As Integer = If(HasInlineRenameSelection(),
-                _inlineRenameSelectionStart,
+                If(_inlineRenameCaretIndex = _inlineRenameSelectionStart,
+                   _inlineRenameSelectionStart + _inlineRenameSelectionLength,
+                   _inlineRenameSelectionStart),
                 _inlineRenameCaretIndex)
 
                 Dim selectionStart As Integer = Math.Min(
@@ -327,6 +329,8 @@ Namespace Components
                     Nothing,
                     "CopyInlineRenameSelectionToClipboard"
                 )
+
+                Return
 
             End Try
 
