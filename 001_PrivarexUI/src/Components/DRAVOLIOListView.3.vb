@@ -376,7 +376,7 @@ Namespace Components
                         Case Else : align = TypographyTextPrimitives.TextAlign.Left
                     End Select
                 End If
-                TypographyTextPrimitives.DrawSingleLineText(canvas, ctx, item.GetCellText(i), textRect, dpi, DRAVOLIOTypography.DRAVOLIOTextStyle.CompactLabel, textColor, align, False, Nothing, 0.6F, 18, 0, 0.75F, Nothing, Nothing)
+                TypographyTextPrimitives.DrawSingleLineText(canvas, ctx, item.GetCellText(If(actualColumnIndex >= 0, actualColumnIndex, i)), textRect, dpi, DRAVOLIOTypography.DRAVOLIOTextStyle.CompactLabel, textColor, align, False, Nothing, 0.6F, 18, 0, 0.75F, Nothing, Nothing)
                 ' Dividers sit on the left edge of every column but the first, inset 4 DIP from
                 ' the top and bottom of the row body.
                 If i > 0 Then
