@@ -455,9 +455,8 @@ Partial Public NotInheritable Class DRAVOLIOListView
         End If
 
         Dim current As Integer = SelectedIndex
-        ' With nothing selected, Up and Down move relative to the first selectable item rather
-        ' than landing on it.
-        If current < 0 Then current = FindNextSelectable(0)
+        ' With nothing selected, Down lands on the first selectable item and Up on the last.
+        If current < 0 Then current = -1
 
         Select Case keyCode
             Case Keys.Up
