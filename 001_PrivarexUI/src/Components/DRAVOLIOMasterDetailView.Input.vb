@@ -393,6 +393,9 @@ Namespace Components
                 projectedItems.Add(New MasterDetailItemState(itemKey, DRAVOLIOMasterDetailViewPolicy.NormalizeItemTitle(title), DRAVOLIOMasterDetailViewPolicy.NormalizeSubtitle(subtitle), DRAVOLIOMasterDetailViewPolicy.NormalizeDetailTitle(detailTitle, title), DRAVOLIOMasterDetailViewPolicy.NormalizeDetailText(detailText), DRAVOLIOMasterDetailViewPolicy.NormalizeBadgeText(badgeText)))
             Next
 
+            If projectedItems.Count = 0 Then
+                SetMasterDetailEmptyState("No master/detail items match the current source definition.", reason)
+            End If
             ReplaceMasterDetailProjection(projectedItems, snapshot.Revision, reason)
         End Sub
 
