@@ -37,9 +37,9 @@ Namespace Components
                 ' 42% of the body.
                 Dim masterHeight As Single = Math.Min(Math.Max(bodyRect.Height * 0.36F, Math.Min(bodyRect.Height * 0.5F, preferredMasterHeight)), Math.Max(resolvedPlan.ItemHeightPx + resolvedPlan.PanePaddingPx * 2.0F, bodyRect.Height * 0.42F))
                 ' If the detail pane would be shorter than 48 dip or two detail lines, master
-                ' takes half the body instead.
+                ' shrinks to leave detail that height, keeping at least one padded row.
                 If bodyRect.Height - masterHeight - gap < Math.Max(48.0F * dpi, resolvedPlan.DetailLineHeightPx * 2.0F) Then
-                    masterHeight = Math.Max(resolvedPlan.ItemHeightPx + resolvedPlan.PanePaddingPx * 2.0F, bodyRect.Height * 0.5F)
+                    masterHeight = Math.Min(masterHeight, Math.Max(resolvedPlan.ItemHeightPx + resolvedPlan.PanePaddingPx * 2.0F, bodyRect.Height - gap - Math.Max(48.0F * dpi, resolvedPlan.DetailLineHeightPx * 2.0F)))
                 End If
                 ' Final cap reserves the gap plus 48 dip for detail. Master may shrink to zero on
                 ' very short bodies.
