@@ -13,6 +13,8 @@ Namespace Components
         ''' before drawing, and the motion overlay reads the hits recorded by the master pane.
         ''' </summary>
         Protected Overrides Sub Render(canvas As SKCanvas, ctx As Theming.DRAVOLIOThemeContext, pixelBounds As SKRect)
+            ' Only rows actually drawn in this frame become hit targets.
+            _hits.Clear()
             If canvas Is Nothing OrElse ctx Is Nothing OrElse pixelBounds.Width <= 1 OrElse pixelBounds.Height <= 1 Then Return
             Dim dpi As Single = General.PixelSnap.SafeDpi(ctx.Dpi)
             _lastDpi = dpi
@@ -23,8 +25,6 @@ Namespace Components
 
             _contentRect = General.PixelSnap.SnapRect(Inset(rect, plan.ContentInsetPx), dpi)
             If _contentRect.Width <= 1 OrElse _contentRect.Height <= 1 Then Return
-            ' Only rows actually drawn in this frame become hit targets.
-            _hits.Clear()
             Dim isRtl As Boolean = DRAVOLIOMasterDetailViewPolicy.ResolveRightToLeft()
             Dim accent As SKColor = DRAVOLIOMasterDetailViewPolicy.ResolveAccentColor(ctx)
 
@@ -62,7 +62,8 @@ Namespace Components
             End If
             ' Runs during draw so indices stay in range even if the items changed without a
             ' refresh.
-            NormalizeViewState()
+            _selectedIndex = DRAVOLIOMasterDetailViewPolicy.ClampIndex(_selectedIndex, _items.Count)
+            Dim previousVisibleCount As Integer = _lastVisibleCount
             Dim itemHeight As Single = plan.ItemHeightPx
             Dim gap As Single = plan.ItemGapPx
             Dim listRect As SKRect = Inset(rect, plan.PanePaddingPx)
@@ -73,6 +74,13 @@ Namespace Components
             ' Cached for paging, wheel limits and scroll-into-view until the next draw. Never more
             ' than MaxVisibleItems.
             _lastVisibleCount = Math.Min(plan.MaxVisibleItems, calculatedVisibleCount)
+            ' A new visible count brings the selection back into view; otherwise the top row is
+            ' only clamped, so a wheel scroll stays.
+            If _lastVisibleCount <> previousVisibleCount Then
+                NormalizeViewState()
+            Else
+                _topIndex = Math.Max(0, Math.Min(_topIndex, ResolveMasterViewportMaxTop()))
+            End If
             Dim visibleCount As Integer = Math.Min(_lastVisibleCount, _items.Count - _topIndex)
             If visibleCount > 0 Then
                 For row As Integer = 0 To visibleCount - 1
