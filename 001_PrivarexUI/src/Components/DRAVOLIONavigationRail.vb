@@ -523,7 +523,8 @@ Namespace Components
                 Return
             End If
 
-            NormalizeSelection()
+            _selectedIndex = DRAVOLIONavigationRailPolicy.ClampIndex(_selectedIndex,
+                                                                _items.Count)
 
             Dim itemHeight As Single = plan.ItemHeightPx
             Dim gap As Single = plan.ItemGapPx
@@ -536,15 +537,19 @@ Namespace Components
             ' This count is kept for input between paints: PageUp/PageDown step by it, and wheel
             ' scrolling and keeping the selection visible rely on it. It is capped by the item
             ' count and by the plan's maximum.
+            Dim previousVisibleCount As Integer = _lastVisibleCount
             _lastVisibleCount = Math.Min(plan.MaxVisibleItems,
                                          Math.Min(availableCount,
                                                   _items.Count))
-            ' The top index is re-derived on every paint because the visible row count can change
-            ' with the control's size.
-            _topIndex = DRAVOLIONavigationRailPolicy.EnsureVisibleIndex(_selectedIndex,
-                                                                   _topIndex,
-                                                                   _items.Count,
-                                                                   _lastVisibleCount)
+            ' The top index is re-derived only when the visible row count changes with the
+            ' control's size; otherwise it is clamped, so a wheel scroll stays.
+            If _lastVisibleCount <> previousVisibleCount Then
+                NormalizeSelection()
+            Else
+                _topIndex = Math.Max(0,
+                                     Math.Min(_topIndex,
+                                              ResolveItemViewportMaxTop()))
+            End If
 
             For visibleOrdinal As Integer = 0 To _lastVisibleCount - 1
                 Dim itemIndex As Integer = _topIndex + visibleOrdinal
