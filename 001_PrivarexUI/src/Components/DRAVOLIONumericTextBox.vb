@@ -328,7 +328,7 @@ Namespace Components
         ''' Stepping starts from the parsed value, or from 0 when the text is empty, incomplete or
         ''' unparsable. Results below 0 are clamped to 0 when negatives are off. In integer mode the
         ''' result is rounded away from zero, so 2.5 becomes 3 and -2.5 becomes -3, and a value
-        ''' outside the Integer range makes CInt throw OverflowException.
+        ''' outside the Integer range is clamped to the nearest Integer limit.
         ''' </summary>
         Private Sub ApplyKeyboardStep(delta As Double)
             If delta = 0 Then Exit Sub
@@ -343,7 +343,7 @@ Namespace Components
             End If
 
             If Not _allowDecimal Then
-                SetIntegerValue(CInt(Math.Round([next], MidpointRounding.AwayFromZero)))
+                SetIntegerValue(CInt(Math.Min(Integer.MaxValue, Math.Max(Integer.MinValue, Math.Round([next], MidpointRounding.AwayFromZero)))))
             Else
                 SetDoubleValue([next])
             End If
