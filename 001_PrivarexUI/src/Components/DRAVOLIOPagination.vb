@@ -350,7 +350,7 @@ Public NotInheritable Class DRAVOLIOPagination
 
         ' The first-page button shares its enabled state with previous: both are available only
         ' when the current page is above 1.
-        nodes.Add(CreateNode("«", PageNodeAction.FirstPage, 1, CanMovePrevious, ctx, dpi, True, plan))
+        nodes.Add(CreateNode(If(isRtl, "»", "«"), PageNodeAction.FirstPage, 1, CanMovePrevious, ctx, dpi, True, plan))
         ' The button's Page is clamped to a valid page. Activation still goes through
         ' MovePrevious.
         nodes.Add(CreateNode(ResolvePreviousText(isRtl), PageNodeAction.PreviousPage, Math.Max(1, _currentPage - 1), CanMovePrevious, ctx, dpi, True, plan))
@@ -372,7 +372,7 @@ Public NotInheritable Class DRAVOLIOPagination
         Next
 
         nodes.Add(CreateNode(ResolveNextText(isRtl), PageNodeAction.NextPage, Math.Min(_totalPages, _currentPage + 1), CanMoveNext, ctx, dpi, True, plan))
-        nodes.Add(CreateNode("»", PageNodeAction.LastPage, _totalPages, CanMoveNext, ctx, dpi, True, plan))
+        nodes.Add(CreateNode(If(isRtl, "«", "»"), PageNodeAction.LastPage, _totalPages, CanMoveNext, ctx, dpi, True, plan))
 
         Return nodes
     End Function
