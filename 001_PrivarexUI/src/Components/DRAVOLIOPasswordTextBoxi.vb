@@ -29,7 +29,7 @@ Namespace Components
         Friend Shared Function NormalizePlaceholder(value As String) As String
             ' Example: "  Your   password " becomes "Your password". Runs of whitespace collapse
             ' to one space, and the ends are trimmed.
-            Return CollapseSpaces(NormalizePasswordText(value).Replace(ChrW(13) & ChrW(10), " ").Replace(ChrW(13), " ").Replace(ChrW(10), " ").Replace(ChrW(9), " ")).Trim()
+            Return CollapseSpaces(NormalizePasswordText(If(value, String.Empty).Replace(ChrW(13) & ChrW(10), " ").Replace(ChrW(13), " ").Replace(ChrW(10), " ").Replace(ChrW(9), " "))).Trim()
         End Function
 
         Friend Shared Function ResolveDefaultPlaceholder() As String
