@@ -92,7 +92,7 @@ Namespace Components
 
         Friend ReadOnly Property RequestedCellCapacity As Integer
             Get
-                Return RequestedRowCapacity * RequestedColumnCapacity
+                Return CInt(Math.Min(CLng(RequestedRowCapacity) * CLng(RequestedColumnCapacity), CLng(Integer.MaxValue)))
             End Get
         End Property
 
