@@ -691,8 +691,15 @@ Partial Public NotInheritable Class DRAVOLIOPivotTable
         ' One extra gap is added because the last row has no trailing gap. Example: height 300,
         ' row 40, gap 8 gives floor(308 / 48) = 6 rows, using 6*40 + 5*8 = 280.
         Dim visibleCapacity = Math.Max(1, CInt(Math.Floor((rowsRect.Height + rowGap) / (rowHeight + rowGap))))
+        Dim previousRowViewportCapacity = _rowViewportCapacity
         _rowViewportCapacity = Math.Max(1, Math.Min(plan.MaxVisibleRows, visibleCapacity))
-        _topRowIndex = DRAVOLIOPivotTablePolicy.EnsureVisibleIndex(GetSelectedRowIndex(), _topRowIndex, _rows.Count, _rowViewportCapacity)
+        ' A new capacity brings the selected row back into view; otherwise the top row stays where
+        ' the wheel left it.
+        If _rowViewportCapacity <> previousRowViewportCapacity Then
+            _topRowIndex = DRAVOLIOPivotTablePolicy.EnsureVisibleIndex(GetSelectedRowIndex(), _topRowIndex, _rows.Count, _rowViewportCapacity)
+        Else
+            _topRowIndex = Math.Max(0, Math.Min(_topRowIndex, ResolveRowViewportMaxTop()))
+        End If
         ' Near the end of the list, fewer rows than the capacity are drawn.
         Dim visibleRowCount = Math.Min(_rowViewportCapacity, _rows.Count - _topRowIndex)
         If visibleRowCount <= 0 Then Return
@@ -1234,7 +1241,7 @@ Partial Public NotInheritable Class DRAVOLIOPivotTable
 
     Private Sub NormalizeViewState()
         EnsureSelectionExists()
-        _topRowIndex = DRAVOLIOPivotTablePolicy.EnsureVisibleIndex(GetSelectedRowIndex(), _topRowIndex, _rows.Count, Math.Max(1, _rowViewportCapacity))
+        _topRowIndex = Math.Max(0, Math.Min(_topRowIndex, ResolveRowViewportMaxTop()))
         _leftColumnIndex = DRAVOLIOPivotTablePolicy.EnsureVisibleIndex(GetSelectedColumnIndex(), _leftColumnIndex, _columns.Count, Math.Max(1, _columnViewportCapacity))
     End Sub
 
