@@ -703,15 +703,22 @@ Namespace Components
             DRAVOLIOPropertyGridTokens.ToPx(145.0F, dpi),
             gridRect.Width * 0.55F)
 
-            For i As Integer = 0 To Me._properties.Count - 1
+            Dim order As List(Of Integer) =
+            Enumerable.Range(0, Me._properties.Count) _
+                .Where(Function(k) Me._properties(k) IsNot Nothing) _
+                .GroupBy(Function(k) Me._properties(k).Category, StringComparer.OrdinalIgnoreCase) _
+                .SelectMany(Function(g) g) _
+                .ToList()
+
+            For Each i As Integer In order
                 Dim entry As DRAVOLIOPropertyGridPropertyState = Me._properties(i)
                 If entry Is Nothing OrElse Not Me.MatchFilter(entry) Then
                     Continue For
                 End If
 
                 ' A header row is emitted whenever the category differs from the previous visible
-                ' entry's category. One header per category therefore relies on entries of the
-                ' same category being adjacent in _properties. The comparison ignores case, like
+                ' entry's category. Entries are visited grouped by category, in order of first
+                ' appearance, so each category gets one header. The comparison ignores case, like
                 ' _collapsedCategories.
                 If Not String.Equals(lastCategoryName, entry.Category, StringComparison.OrdinalIgnoreCase) Then
                     Dim categoryRect As New SKRect(gridRect.Left, currentY, gridRect.Right, currentY + categoryHeight)
