@@ -313,12 +313,12 @@ Namespace Components
                                        valueRect.Top + DRAVOLIOPropertyGridTokens.ToPx(5.0F, dpi),
                                        valueRect.Right - DRAVOLIOPropertyGridTokens.ToPx(6.0F, dpi),
                                        valueRect.Bottom - DRAVOLIOPropertyGridTokens.ToPx(5.0F, dpi))
-            Dim textRect As New SKRect(valueRect.Left, valueRect.Top, pillRect.Left - DRAVOLIOPropertyGridTokens.ToPx(4.0F, dpi), valueRect.Bottom)
+            Dim textRect As New SKRect(valueRect.Left, valueRect.Top, If(row.IsEditable, pillRect.Left, pillRect.Left - DRAVOLIOPropertyGridTokens.ToPx(60.0F, dpi)) - DRAVOLIOPropertyGridTokens.ToPx(4.0F, dpi), valueRect.Bottom)
             DrawClippedText(canvas, row.ValueText, textRect, valuePaint, dpi)
             DrawKindPill(canvas, ctx, row.KindName, pillRect, If(row.IsEditable, accent, mutedText), dpi)
             If Not row.IsEditable Then
                 ' The read-only tag takes 60 to 4 logical px left of the kind pill. It is drawn
-                ' after the value text, so it covers any text under it.
+                ' after the value text, which is clipped to end before it.
                 Dim readOnlyRect As New SKRect(pillRect.Left - DRAVOLIOPropertyGridTokens.ToPx(60.0F, dpi), pillRect.Top, pillRect.Left - DRAVOLIOPropertyGridTokens.ToPx(4.0F, dpi), pillRect.Bottom)
                 DrawKindPill(canvas, ctx, "read-only", readOnlyRect, mutedText, dpi)
             End If
