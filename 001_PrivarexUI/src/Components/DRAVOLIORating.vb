@@ -327,9 +327,11 @@ Namespace Components
 
             If fillAmount > 0.0F Then
                 canvas.Save()
-                ' The clip keeps only the leftmost fillAmount of the star's width, which is how a
-                ' half value paints a half star.
-                Dim fillRect As New SKRect(rect.Left, rect.Top, rect.Left + (rect.Width * fillAmount), rect.Bottom)
+                ' The clip keeps only the leading fillAmount of the star's width (rightmost under
+                ' right-to-left), which is how a half value paints a half star.
+                Dim fillRect As SKRect = If(DRAVOLIORatingPolicy.ResolveRightToLeft(),
+                    New SKRect(rect.Right - (rect.Width * fillAmount), rect.Top, rect.Right, rect.Bottom),
+                    New SKRect(rect.Left, rect.Top, rect.Left + (rect.Width * fillAmount), rect.Bottom))
                 canvas.ClipRect(fillRect, SKClipOperation.Intersect)
                 Using activePaint = New SKPaint() With {
                     .IsAntialias = True,
