@@ -368,6 +368,8 @@ Namespace Components
             ' bounds 10,40 to 230,270 give 0,0 to 230,270. With a negative left edge, the width
             ' becomes the larger extent.
             ownerKey = DRAVOLIOSearchTextBoxPolicy.ResolveSuggestionOwnerKey(ownerKey)
+            Dim anchorCtx = TryGetContext()
+            Dim anchorDpi = If(anchorCtx Is Nothing, 1.0F, PixelSnap.SafeDpi(anchorCtx.Dpi))
             Dim request = New DRAVOLIOFloatRequest() With {
                 .FloatKey = "DRAVOLIO.DropDownList",
                 .OwnerKey = ownerKey,
@@ -376,7 +378,7 @@ Namespace Components
                 .RequestedScope = DRAVOLIOFloatScope.Owner,
                 .RequestedLayer = DRAVOLIOFloatLayerLevel.Interactive,
                 .ShowPolicy = DRAVOLIOFloatShowPolicy.CloseSameOwnerThenShow,
-                .AnchorRectPx = ResolveAdvancedAnchorBoundsPx(1.0F),
+                .AnchorRectPx = ResolveAdvancedAnchorBoundsPx(anchorDpi),
                 .InitialBoundsPx = boundsPx,
                 .AvailableBoundsPx = New SKRect(0.0F, 0.0F, Math.Max(boundsPx.Right, boundsPx.Width), Math.Max(boundsPx.Bottom, boundsPx.Height)),
                 .RequestedPresentation = DRAVOLIOFloatPresentationProfiles.DropDownList()
