@@ -79,9 +79,9 @@ Namespace Components
             If frequency <= 0.0 Then Return 0
             Dim range = maximum - minimum
             If range <= 0.000001 Then Return 0
-            Dim count = CInt(Math.Floor(range / frequency))
+            Dim count = Math.Floor(range / frequency)
             If count < 0 OrElse count > 100 Then Return 0
-            Return count
+            Return CInt(count)
         End Function
 
         ''' <summary>
