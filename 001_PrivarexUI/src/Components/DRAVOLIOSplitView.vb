@@ -832,13 +832,14 @@ Namespace Components
 
             Select Case keyCode
                 Case Keys.Left
-                    ' Left and Right arrows swap commands in right-to-left, so the divider moves
-                    ' in the arrow's screen direction. Page keys are not mirrored.
-                    Return ApplyKeyboardSplitterCommand(If(DRAVOLIOSplitViewPolicy.ResolveRightToLeft(),
+                    ' Left and Right arrows swap commands in right-to-left and again for the right
+                    ' divider, so the divider moves in the arrow's screen direction. Page keys are
+                    ' not mirrored.
+                    Return ApplyKeyboardSplitterCommand(If(DRAVOLIOSplitViewPolicy.ResolveRightToLeft() <> (_keyboardDivider = SplitDividerSide.Right),
                                                            DRAVOLIOSplitViewKeyboardSplitterCommand.MovePositiveSmall,
                                                            DRAVOLIOSplitViewKeyboardSplitterCommand.MoveNegativeSmall))
                 Case Keys.Right
-                    Return ApplyKeyboardSplitterCommand(If(DRAVOLIOSplitViewPolicy.ResolveRightToLeft(),
+                    Return ApplyKeyboardSplitterCommand(If(DRAVOLIOSplitViewPolicy.ResolveRightToLeft() <> (_keyboardDivider = SplitDividerSide.Right),
                                                            DRAVOLIOSplitViewKeyboardSplitterCommand.MoveNegativeSmall,
                                                            DRAVOLIOSplitViewKeyboardSplitterCommand.MovePositiveSmall))
                 Case Keys.PageUp, Keys.Prior
