@@ -122,8 +122,12 @@ Partial Public NotInheritable Class DRAVOLIOTagInput
     ''' </summary>
     Public Function AddTag(text As String) As DRAVOLIOTagInput
         Dim normalized = NormalizeTagText(text)
+        Dim hadPendingInput = _pendingInput.Length > 0
         _pendingInput = String.Empty
-        TryAddTagInternal(normalized, "DRAVOLIOTagInput.AddTag")
+        If Not TryAddTagInternal(normalized, "DRAVOLIOTagInput.AddTag") AndAlso hadPendingInput Then
+            RequestSizeLayoutRefreshForSizeAffectingChange("DRAVOLIOTagInput.AddTag")
+            InvalidateVisual()
+        End If
         Return Me
     End Function
 
@@ -149,9 +153,11 @@ Partial Public NotInheritable Class DRAVOLIOTagInput
         ' NormalizeSelectionAfterCollectionChange() collapses or clamps the index.
         Dim previousIndex = _selectedIndex
 
-        ' The selected index is never shifted when an earlier tag is removed. It is only clamped,
-        ' so removing the last tag while it is selected moves the selection to the new last tag.
+        ' Removing an earlier tag shifts the selected index down, so the same tag stays selected.
+        ' Otherwise it is only clamped, so removing the last tag while it is selected moves the
+        ' selection to the new last tag.
         _tags.RemoveAt(index)
+        If index < _selectedIndex Then _selectedIndex -= 1
         NormalizeSelectionAfterCollectionChange()
         ' If previousIndex was the removed last slot, it is out of range for the next render's
         ' rects, and the overlay skips drawing.
