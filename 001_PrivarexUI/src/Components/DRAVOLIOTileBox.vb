@@ -264,6 +264,9 @@ Partial Public NotInheritable Class DRAVOLIOTileBox
                 oldDisposer = _ownedProviderSnapshotDisposer
                 _ownedProviderSnapshotBitmap = bitmap
                 _ownedProviderSnapshotDisposer = disposer
+                ' Clearing the snapshot keeps paint from drawing the old bitmap that is about to
+                ' be disposed.
+                _bitmapSnapshot = DRAVOLIOTileBitmapRenderSnapshot.Empty
             End SyncLock
             ' The disposer runs after the gate is released, so caller code never executes while
             ' the lock is held.
