@@ -160,7 +160,10 @@ Namespace Components
             ' It is compared below so that SelectedIndexChanged is raised only when the stored
             ' index actually changes.
             Dim previousSelection = NormalizeSelection(_selectedIndex)
-            If _selectedIndex = index Then
+            If index < _selectedIndex Then
+                _selectedIndex -= 1
+                RaiseSelectedIndexChangedSafe()
+            ElseIf _selectedIndex = index Then
                 ' If the selected row was removed, the row that moved into its place becomes
                 ' selected, or the new last row when the tail was removed. For example, with 3
                 ' items, selection 2 and RemoveItemAt(2), the count becomes 2 and Min(2, 1)
@@ -261,11 +264,11 @@ Namespace Components
         ''' This mirrors the vertical layout in DrawHeader and DrawItems and has to change with it.
         ''' The description adds 25 (its 5 dip gap and 20 dip line), 14 is the gap after the header,
         ''' and each row after the first adds a 6 dip gap. For example, 3 items with a description
-        ''' give 107 plus 3 row heights. An empty list still reserves one row for the placeholder.
+        ''' give 109 plus 3 row heights. An empty list still reserves one row for the placeholder.
         ''' </summary>
         Private Function CalculateDesiredHeightDip() As Single
             Dim height As Single = 32.0F
-            height += 24.0F
+            height += 26.0F
             If _description.Length > 0 Then height += 25.0F
             height += 14.0F
             Dim rowCount As Integer = Math.Max(1, _items.Count)
