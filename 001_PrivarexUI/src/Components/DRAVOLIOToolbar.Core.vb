@@ -595,6 +595,14 @@ Namespace Components
                     If clickableButton IsNot Nothing Then
                         RemoveHandler clickableButton.Click, AddressOf OnInternalButtonClick
                     End If
+                    Dim commandButton As DRAVOLIOButton = TryCast(entry.Control, DRAVOLIOButton)
+                    If commandButton IsNot Nothing Then
+                        RemoveHandler commandButton.Click, AddressOf OnInternalButtonClick
+                    End If
+                    Dim commandSplitButton As DRAVOLIOSplitButton = TryCast(entry.Control, DRAVOLIOSplitButton)
+                    If commandSplitButton IsNot Nothing Then
+                        RemoveHandler commandSplitButton.Click, AddressOf OnInternalButtonClick
+                    End If
                     UnregisterChild(entry.Control)
                     Try
                         entry.Control.Dispose()
