@@ -78,6 +78,7 @@ Namespace Components
                     SetSelectedSelection(pressedRow.Index, True)
                 End If
 
+                InvalidateVisual()
                 Return True
             End If
 
