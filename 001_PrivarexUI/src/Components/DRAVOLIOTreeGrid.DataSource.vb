@@ -182,6 +182,8 @@ Namespace Components
                _rowLookup.ContainsKey(descriptor.Key) Then
                 Return False
             End If
+            ' Rows are appended, so an insert before the end keeps source order only when sorted.
+            If Not HasActiveSort() AndAlso change.Index < _itemsSource.Count - 1 Then Return False
 
             Dim row As New TreeGridRowState(descriptor.Key,
                                             descriptor.Label,
@@ -219,6 +221,10 @@ Namespace Components
             If Not _rowLookup.TryGetValue(descriptor.Key, row) OrElse row Is Nothing Then
                 Return False
             End If
+            ' A suffixed sibling key means the source holds duplicates; the row cannot be matched here.
+            Dim duplicatePrefix = descriptor.Key
+            If duplicatePrefix.Length > 56 Then duplicatePrefix = duplicatePrefix.Substring(0, 56)
+            If _rowLookup.ContainsKey(duplicatePrefix & "-2") Then Return False
 
             Dim parentKey As String = If(row.Parent Is Nothing, String.Empty, row.Parent.Key)
             If Not String.Equals(parentKey, descriptor.ParentKey, StringComparison.OrdinalIgnoreCase) Then
@@ -252,6 +258,10 @@ Namespace Components
             If Not _rowLookup.TryGetValue(normalizedKey, row) OrElse row Is Nothing Then
                 Return False
             End If
+            ' As in Replace, a suffixed sibling key means the removed item may not be this row.
+            Dim duplicatePrefix = normalizedKey
+            If duplicatePrefix.Length > 56 Then duplicatePrefix = duplicatePrefix.Substring(0, 56)
+            If _rowLookup.ContainsKey(duplicatePrefix & "-2") Then Return False
 
             Dim selectedBeforeRemove = _selectedRowKey
             ' Removes the whole subtree, so descendants go with their parent.
