@@ -729,8 +729,10 @@ Namespace Components
                              isRtl As Boolean)
             Dim dpi = plan.Dpi
             ' Runs during render so the selection and scroll position are valid for the current
-            ' tree before anything is drawn.
+            ' tree before anything is drawn. A top row set by the wheel is kept.
+            Dim scrolledTopRowIndex As Integer = _topRowIndex
             NormalizeViewState()
+            _topRowIndex = Math.Min(scrolledTopRowIndex, ResolveRowViewportMaxTop())
             Dim visible = BuildVisibleRows()
             If visible.Count = 0 Then
                 TypographyTextPrimitives.DrawSingleLineText(canvas,
@@ -759,12 +761,14 @@ Namespace Components
             Dim capacity As Integer = Math.Max(1, CInt(Math.Floor((rowsRect.Height + rowGap) / (rowHeight + rowGap))))
             ' The capacity is written back from render, so scroll limits follow the last drawn
             ' size, capped by plan.MaxVisibleRows.
+            Dim previousCapacity = _rowViewportCapacity
             _rowViewportCapacity = Math.Max(1, Math.Min(plan.MaxVisibleRows, capacity))
 
-            Dim selectedIndex = FindVisibleIndex(_selectedRowKey, visible)
-            ' Drawing keeps the selected row on screen. A wheel scroll that moves the selection
-            ' out of view is pulled back on the next render.
-            _topRowIndex = EnsureVisibleRowIndex(selectedIndex, _topRowIndex, visible.Count, _rowViewportCapacity)
+            ' A new capacity brings the selected row back into view; otherwise the top row set by
+            ' the wheel is kept.
+            If _rowViewportCapacity <> previousCapacity Then
+                _topRowIndex = EnsureVisibleRowIndex(FindVisibleIndex(_selectedRowKey, visible), _topRowIndex, visible.Count, _rowViewportCapacity)
+            End If
 
             ' Fewer rows than the capacity are drawn near the end of the list.
             Dim renderCount = Math.Min(_rowViewportCapacity, visible.Count - _topRowIndex)
@@ -888,7 +892,7 @@ Namespace Components
                 If isRtl Then
                     textRect = New SKRect(labelRect.Left + 12.0F * dpi,
                                           labelRect.Top,
-                                          labelRect.Right - 12.0F * dpi - indent,
+                                          labelRect.Right - 12.0F * dpi - indent - labelGap,
                                           labelRect.Bottom)
                 Else
                     textRect = New SKRect(labelRect.Left + 12.0F * dpi + indent + labelGap,
