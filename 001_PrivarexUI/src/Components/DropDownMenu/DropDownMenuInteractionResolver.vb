@@ -245,7 +245,7 @@ Namespace Components.DropDownMenu
                 .BlendMode = SkiaSharp.SKBlendMode.SrcOver
             }
 
-                        Dim rr As New SkiaSharp.SKRoundRect()
+                        Using rr As New SkiaSharp.SKRoundRect()
 
                         ' Skia takes radii in the order upper-left, upper-right, lower-right,
                         ' lower-left, which matches tl, tr, br, bl.
@@ -259,6 +259,7 @@ Namespace Components.DropDownMenu
                     })
 
                         canvas.DrawRoundRect(rr, paint)
+                        End Using
 
                     End Using
 
@@ -433,7 +434,7 @@ Namespace Components.DropDownMenu
         .Color = borderColor.WithAlpha(ringAlpha)
     }
 
-                Dim rr As New SkiaSharp.SKRoundRect()
+                Using rr As New SkiaSharp.SKRoundRect()
                 ' The rectangle is inset by half the stroke because Skia centres strokes on the
                 ' path. This keeps the outline inside the row.
                 rr.SetRectRadii(
@@ -446,6 +447,7 @@ Namespace Components.DropDownMenu
             })
 
                 canvas.DrawRoundRect(rr, strokePen)
+                End Using
 
             End Using
         End Sub
