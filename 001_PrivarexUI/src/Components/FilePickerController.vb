@@ -587,7 +587,7 @@ Namespace Components
 
             Dim value = path.Trim()
 
-            If value.Length >= 2 AndAlso value(1) = ":"c Then
+            If value.Length = 3 AndAlso value(1) = ":"c Then
                 If value.EndsWith("\", StringComparison.Ordinal) OrElse
                            value.EndsWith("/", StringComparison.Ordinal) Then
                     Return FileSystemEntryType.Drive
