@@ -53,12 +53,12 @@ Namespace Components.ListPopup
                     hostH = dimensions.Height
 
                     If hostW > 0 AndAlso hostH > 0 Then
-                        ' If the reported surface is smaller than the anchor's far corner plus 2,
+                        ' If the reported surface is smaller than the anchor's far corner,
                         ' the provider is taken to report DIPs and is scaled to pixels. For
-                        ' example, 800x600 at dpi 1.5 with anchor.Right 1000 gives 800 < 1002, so
+                        ' example, 800x600 at dpi 1.5 with anchor.Right 1000 gives 800 < 1000, so
                         ' the host becomes 1200x900.
-                        If hostW < CInt(Math.Ceiling(anchor.Right + 2.0F)) OrElse
-                           hostH < CInt(Math.Ceiling(anchor.Bottom + 2.0F)) Then
+                        If hostW < CInt(Math.Floor(anchor.Right)) OrElse
+                           hostH < CInt(Math.Floor(anchor.Bottom)) Then
                             hostW = CInt(hostW * dpi)
                             hostH = CInt(hostH * dpi)
                         End If
