@@ -121,9 +121,10 @@ Namespace Components
 
         Friend Sub SetHostRect(hostRect As SKRect)
             If _disposed Then Exit Sub
-            If hostRect = _hostRect Then Exit Sub
+            Dim snappedRect As SKRect = PixelSnap.SnapRectHalf(hostRect)
+            If snappedRect = _hostRect Then Exit Sub
 
-            _hostRect = PixelSnap.SnapRectHalf(hostRect)
+            _hostRect = snappedRect
             _sw.SetHostRect(_hostRect)
             SafeInvalidate()
         End Sub
