@@ -147,6 +147,7 @@ Friend NotInheritable Class ToggleSwitchPainter
                     New Single() {0.0F, 1.0F},
                     SKShaderTileMode.Clamp)
             Try
+                _fill.Color = SKColors.White
                 _fill.Shader = shader
                 canvas.DrawRoundRect(trackRect, trackRect.Height * 0.5F, trackRect.Height * 0.5F, _fill)
             Finally
