@@ -632,7 +632,7 @@ Namespace Components
                 ' later drawing if the player throws.
                 canvas.Save()
                 Try
-                    Dim roundRect As New SKRoundRect()
+                    Using roundRect As New SKRoundRect()
                     dpi = NormalizeDpi(dpi)
                     Dim radius As Single = PixelSnap.SafeRadius(7.5F * dpi)
                     roundRect.SetRectRadii(boundsPx, New SKPoint() {
@@ -646,6 +646,7 @@ Namespace Components
                     canvas.ClipRoundRect(roundRect, SKClipOperation.Intersect, False)
 
                     _lottie.Render(canvas, boundsPx)
+                    End Using
                 Finally
                     canvas.Restore()
                 End Try
