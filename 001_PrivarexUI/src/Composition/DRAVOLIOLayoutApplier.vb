@@ -436,8 +436,8 @@ Friend NotInheritable Class DRAVOLIOLayoutApplier
     End Sub
 
     ''' <summary>
-    ''' Only sets the flag. Owned controls stay in the layer and stay registered to this applier;
-    ''' only DisposeWithTarget or ReleaseOwnershipAfterRootShutdownDetachFault clear them.
+    ''' Sets the flag and drops this applier's claims in the global registry. Owned controls stay
+    ''' in the layer and are neither removed nor disposed.
     ''' </summary>
     Public Sub Dispose() Implements IDisposable.Dispose
         If _disposed Then
@@ -445,6 +445,11 @@ Friend NotInheritable Class DRAVOLIOLayoutApplier
         End If
 
         _disposed = True
+
+        For Each ownedControl As DRAVOLIOControlBase In _owned.ToArray()
+            UnregisterOwner(ownedControl)
+        Next
+        _owned.Clear()
 
         If _owned.Count = 0 Then
             _ownershipByControl.Clear()
