@@ -270,7 +270,7 @@ Namespace Composition
 
                 Dim preferred = ChildPreferredSize(item, availableForMeasure, measureContext)
                 Dim minimum = ChildMinimumSize(item, availableForMeasure, measureContext)
-                Dim policy = If(verticalPrimaryAxis, item.HeightPolicy, item.WidthPolicy)
+                Dim policy = If(If(verticalPrimaryAxis, item.HeightPolicy, item.WidthPolicy), DRAVOLIOSizePolicy.Auto())
                 ' For example, a Fixed 120 policy with availablePrimary 80 yields 80.
                 Dim preferredLength = ResolveLayoutLength(policy, If(verticalPrimaryAxis, preferred.Height, preferred.Width), availablePrimary)
                 ' The minimum is never larger than preferredLength or availablePrimary.
@@ -298,8 +298,8 @@ Namespace Composition
                 Dim preferred = DRAVOLIOControlLayoutMeasurer.MeasurePreferred(item.Control, available, measureContext)
                 ' The control's measured preferred size is passed through the item's own policies
                 ' before it is returned.
-                Dim width = item.WidthPolicy.ResolvePreferred(preferred.Width)
-                Dim height = item.HeightPolicy.ResolvePreferred(preferred.Height)
+                Dim width = If(item.WidthPolicy Is Nothing, preferred.Width, item.WidthPolicy.ResolvePreferred(preferred.Width))
+                Dim height = If(item.HeightPolicy Is Nothing, preferred.Height, item.HeightPolicy.ResolvePreferred(preferred.Height))
                 Return New SKSize(width, height)
             End If
 
