@@ -97,13 +97,14 @@ Partial Friend NotInheritable Class ControlsLayer
         ' Records whether this layer set the parent itself. Rollback then clears only a parent it
         ' assigned, and a control that already had this owner keeps it.
         Dim parentAssignedByLayer As Boolean = False
+        If _ownerControl IsNot Nothing AndAlso ctrl.ParentControlInternal IsNot Nothing AndAlso Not ReferenceEquals(ctrl.ParentControlInternal, _ownerControl) Then
+            Throw New InvalidOperationException("Child layer control already belongs to another parent.")
+        End If
         Try
             If _ownerControl IsNot Nothing Then
                 If ctrl.ParentControlInternal Is Nothing Then
                     ctrl.SetParentControlInternal(_ownerControl)
                     parentAssignedByLayer = True
-                ElseIf Not ReferenceEquals(ctrl.ParentControlInternal, _ownerControl) Then
-                    Throw New InvalidOperationException("Child layer control already belongs to another parent.")
                 End If
             End If
 
