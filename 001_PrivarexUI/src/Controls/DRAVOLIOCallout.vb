@@ -296,9 +296,9 @@ Public NotInheritable Class DRAVOLIOCallout
     Dim baseline As Single = bounds.Top - paint.FontMetrics.Ascent
     Dim lastBaseline As Single = baseline
     For i As Integer = 0 To lines.Count - 1
-      ' Drawing stops only once a baseline is more than one line height past the bottom, so the
-      ' last line drawn may extend beyond the bounds.
-      If baseline > bounds.Bottom + lineHeight Then
+      ' Drawing stops at the first line whose top would lie at or below the bottom, so no line
+      ' is drawn wholly outside the bounds, though the last line drawn may extend beyond them.
+      If baseline + paint.FontMetrics.Ascent >= bounds.Bottom Then
         Exit For
       End If
 
