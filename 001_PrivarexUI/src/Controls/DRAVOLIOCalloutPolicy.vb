@@ -182,7 +182,7 @@ Friend NotInheritable Class DRAVOLIOCalloutVisualPolicy
                                               maxWidthPx As Single) As String
     Dim current As String = (If(value, String.Empty)).Trim()
     If current.Length = 0 Then Return String.Empty
-    If DRAVOLIOShapedText.MeasureWidth(current, paint) <= maxWidthPx Then Return current
+    If DRAVOLIOShapedText.MeasureWidth(current & "...", paint) <= maxWidthPx Then Return current & "..."
 
     If DRAVOLIOShapedText.MeasureWidth("...", paint) > maxWidthPx Then
       Return String.Empty
@@ -198,7 +198,7 @@ Friend NotInheritable Class DRAVOLIOCalloutVisualPolicy
 
   ''' <summary>
   ''' Any character in the Hebrew and Arabic Unicode blocks (U+0590 to U+08FF) or their presentation
-  ''' forms (U+FB1D to U+FDFF, U+FE70 to U+FEFF) counts. One such character in either string is
+  ''' forms (U+FB1D to U+FDFF, U+FE70 to U+FEFE) counts. One such character in either string is
   ''' enough to right-align both title and body.
   ''' </summary>
   Private Shared Function ContainsRtlText(value As String) As Boolean
@@ -208,7 +208,7 @@ Friend NotInheritable Class DRAVOLIOCalloutVisualPolicy
       Dim code As Integer = AscW(ch)
       If (code >= &H590 AndAlso code <= &H8FF) OrElse
          (code >= &HFB1D AndAlso code <= &HFDFF) OrElse
-         (code >= &HFE70 AndAlso code <= &HFEFF) Then
+         (code >= &HFE70 AndAlso code < &HFEFF) Then
         Return True
       End If
     Next
