@@ -38,9 +38,15 @@ Namespace Controls
         ''' </summary>
         Private _activeRegistry As DRAVOLIOCommandRegistry = _ownedRegistry
         ''' <summary>
-        ''' Compared ignoring case. An empty set means no filter on the active registry.
+        ''' Compared ignoring case. An empty set means no filter on the active registry, unless
+        ''' _boundFilterEmptied is set.
         ''' </summary>
         Private ReadOnly _boundCommandIds As HashSet(Of String) = New HashSet(Of String)(StringComparer.OrdinalIgnoreCase)
+        ''' <summary>
+        ''' Set when a restricting bound set on an attached registry has been emptied, so nothing is
+        ''' shown instead of everything.
+        ''' </summary>
+        Private _boundFilterEmptied As Boolean
         ''' <summary>
         ''' Newest first, at most 8 ids.
         ''' </summary>
@@ -59,6 +65,10 @@ Namespace Controls
         ''' Ranked index of the first row shown in the results area.
         ''' </summary>
         Private _topRowIndex As Integer
+        ''' <summary>
+        ''' Visible row count of the last paint; 0 before the first paint.
+        ''' </summary>
+        Private _lastVisibleRowCount As Integer
         Private _title As String = "Command Palette"
         Private _placeholderText As String = "Type a command or action name"
         Private _emptyText As String = "No matching commands"
@@ -248,6 +258,7 @@ Namespace Controls
             ' Adding a command switches back to the palette's own registry, so an attached
             ' registry stops being shown after this call.
             _activeRegistry = _ownedRegistry
+            _boundFilterEmptied = False
             _ownedRegistry.Register(normalizedCommandId,
                                     NormalizeText(text, normalizedCommandId),
                                     Sub(context As DRAVOLIOCommandExecutionContext) execute.Invoke(),
@@ -275,6 +286,8 @@ Namespace Controls
             ' registry, the id is only dropped from the bound set.
             If ReferenceEquals(_activeRegistry, _ownedRegistry) Then
                 _ownedRegistry.ReleaseRegisteredCommand(normalizedCommandId)
+            ElseIf _boundCommandIds.Remove(normalizedCommandId) AndAlso _boundCommandIds.Count = 0 Then
+                _boundFilterEmptied = True
             End If
             _boundCommandIds.Remove(normalizedCommandId)
 
@@ -289,13 +302,15 @@ Namespace Controls
         ' reloaded from the current project state without leaking stale ids.
         Public Function ClearCommands() As DRAVOLIOCommandPalette
             ' As with RemoveCommand, an attached registry keeps its commands and only the bound
-            ' set is cleared.
+            ' set is cleared; if that set restricted the list, nothing is shown afterwards.
             If ReferenceEquals(_activeRegistry, _ownedRegistry) Then
                 For Each catalogEntry As DRAVOLIOCommandCatalogEntry In _ownedRegistry.CreateSnapshot().Commands
                     If catalogEntry IsNot Nothing Then
                         _ownedRegistry.ReleaseRegisteredCommand(catalogEntry.CommandId)
                     End If
                 Next
+            ElseIf _boundCommandIds.Count > 0 Then
+                _boundFilterEmptied = True
             End If
 
             _boundCommandIds.Clear()
@@ -383,6 +398,7 @@ Namespace Controls
 
             _activeRegistry = registry
             _boundCommandIds.Clear()
+            _boundFilterEmptied = False
 
             If commandIds IsNot Nothing Then
                 For Each rawId As String In commandIds
@@ -572,7 +588,15 @@ Namespace Controls
                              ByVal ctx As DRAVOLIOThemeContext,
                              ByVal bounds As SKRect,
                              ByVal plan As DRAVOLIOCommandPaletteLayoutPlan)
+            Dim scrolledTopRowIndex As Integer = _topRowIndex
             NormalizeViewportState(False)
+            ' A new visible row count keeps the selected row in view; otherwise the wheel scroll
+            ' offset is restored.
+            Dim visibleRowCount As Integer = ResolveVisibleRowCount()
+            If visibleRowCount = _lastVisibleRowCount Then
+                _topRowIndex = System.Math.Min(scrolledTopRowIndex, ResolveMaxTopRowIndex())
+            End If
+            _lastVisibleRowCount = visibleRowCount
             Dim rows As PaletteRow() = BuildRows(bounds, plan, True)
             ' Kept for hit testing; pointer handlers map positions through the rows of the last
             ' paint.
@@ -947,8 +971,9 @@ Namespace Controls
 
         ''' <summary>
         ''' Takes a snapshot of the active registry, skipping null entries. An empty bound-id set
-        ''' means no filter, so every registered command appears. A non-empty set limits the list to
-        ''' those ids, compared ignoring case.
+        ''' means no filter, so every registered command appears, unless _boundFilterEmptied is set,
+        ''' in which case none appear. A non-empty set limits the list to those ids, compared
+        ''' ignoring case.
         ''' </summary>
         Private Function BuildEntries() As DRAVOLIOCommandCatalogEntry()
             If _activeRegistry Is Nothing Then
@@ -956,7 +981,7 @@ Namespace Controls
             End If
 
             Dim entries As IEnumerable(Of DRAVOLIOCommandCatalogEntry) = _activeRegistry.CreateSnapshot().Commands.Where(Function(entry As DRAVOLIOCommandCatalogEntry) entry IsNot Nothing)
-            If _boundCommandIds.Count > 0 Then
+            If _boundCommandIds.Count > 0 OrElse _boundFilterEmptied Then
                 entries = entries.Where(Function(entry As DRAVOLIOCommandCatalogEntry) _boundCommandIds.Contains(entry.CommandId))
             End If
             Return entries.ToArray()
@@ -1030,8 +1055,8 @@ Namespace Controls
         ''' <summary>
         ''' Keeps _selectedIndex within the ranked rows and scrolls just enough to keep it visible.
         ''' When any rows exist, a -1 selection becomes 0, so after a paint a non-empty list always
-        ''' has a selection. DrawRows runs this before every paint, so the viewport always ends up
-        ''' containing the selected row, including after wheel scrolling.
+        ''' has a selection. DrawRows runs this before every paint but then, unless the visible row
+        ''' count changed, restores the wheel scroll offset, clamped to the scrollable range.
         ''' </summary>
         Private Sub NormalizeViewportState(ByVal raiseSelectionChanged As Boolean)
             Dim rows As PaletteRow() = BuildRows(SKRect.Empty, Nothing, False)
