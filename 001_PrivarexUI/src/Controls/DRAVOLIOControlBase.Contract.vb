@@ -599,6 +599,7 @@ Namespace Controls
             ' those, in reverse.
             Dim attachedChildren As New List(Of DRAVOLIOControlBase)()
             Dim childLayerBound As Boolean = False
+            Dim attachedHookRan As Boolean = False
 
             Try
                 _host = sharedHost
@@ -607,6 +608,7 @@ Namespace Controls
                 InvalidateLayoutSlotInternal()
 
                 OnAttached()
+                attachedHookRan = True
 
                 For Each child As DRAVOLIOControlBase In _children
                     If child IsNot Nothing Then
@@ -624,6 +626,13 @@ Namespace Controls
 
                 InvalidateVisual()
             Catch
+                If attachedHookRan Then
+                    Try
+                        OnDetached()
+                    Catch ex As Exception
+                        DRAVOLIOExceptionSilencer.SwallowLifecycleBreaking(ex, "DRAVOLIOControlBase.AttachRollback.OnDetached")
+                    End Try
+                End If
                 RollBackFailedAttach(attachedChildren, childLayerBound)
                 Throw
             End Try
@@ -656,6 +665,11 @@ Namespace Controls
                     _childLayer.SetFocusForwarder(_requestFocus)
                 End If
             Catch
+                Try
+                    DetachCore()
+                Catch ex As Exception
+                    DRAVOLIOExceptionSilencer.SwallowLifecycleBreaking(ex, "DRAVOLIOControlBase.AttachRollback.SameHostDetach")
+                End Try
                 RollBackFailedAttach(attachedChildren, False)
                 Throw
             End Try
