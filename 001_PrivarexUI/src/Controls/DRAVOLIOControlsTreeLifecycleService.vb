@@ -49,6 +49,7 @@ Namespace Controls
             ' The child layer is unwired before the control itself detaches.
             If control.HasChildLayerInternal() Then
                 control.ChildLayerInternal.SetHost(Nothing)
+                control.ChildLayerInternal.SetInvalidate(Nothing)
                 control.ChildLayerInternal.SetRuntimeServices(Nothing)
                 control.ChildLayerInternal.SetFocusForwarder(Nothing)
             End If
