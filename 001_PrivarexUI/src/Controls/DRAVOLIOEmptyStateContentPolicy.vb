@@ -145,6 +145,7 @@ Namespace Controls
             End If
 
             Dim current As String = String.Empty
+            Dim truncated As Boolean = False
             For Each word As String In words
                 Dim candidate As String = If(String.IsNullOrEmpty(current), word, current & " " & word)
                 ' The first word of a line is accepted even if it is wider than the limit. This
@@ -158,6 +159,7 @@ Namespace Controls
                 ' Once the cap is reached the remaining words are dropped. The ellipsis step below
                 ' marks the cut.
                 If lines.Count >= lineLimit Then
+                    truncated = True
                     Exit For
                 End If
 
@@ -176,7 +178,7 @@ Namespace Controls
             ' dropped. Only the last line is refitted to the width.
             If lines.Count >= lineLimit Then
                 Dim finalIndex As Integer = lines.Count - 1
-                lines(finalIndex) = EllipsizeToWidth(lines(finalIndex), paint, safeMaxWidth)
+                lines(finalIndex) = EllipsizeToWidth(If(truncated, lines(finalIndex) & EllipsisText, lines(finalIndex)), paint, safeMaxWidth)
             End If
 
             Return lines
@@ -280,7 +282,7 @@ Namespace Controls
                     Return True
                 End If
 
-                If code >= &HFE70 AndAlso code <= &HFEFF Then
+                If code >= &HFE70 AndAlso code < &HFEFF Then
                     Return True
                 End If
             Next
