@@ -30,6 +30,10 @@ Namespace Controls
         ''' </summary>
         Private _topMessageIndex As Integer
         ''' <summary>
+        ''' Rows that fit in the message list at the last render, from 1 to 4.
+        ''' </summary>
+        Private _visibleMessageCapacity As Integer = 4
+        ''' <summary>
         ''' -1 means no selection. NormalizeScrollState keeps it at -1 whenever the list is empty or
         ''' the mode is Passive.
         ''' </summary>
@@ -142,8 +146,8 @@ Namespace Controls
 
         ''' <summary>
         ''' Returns True only when the selected index actually changed. Even when it did not, the
-        ''' window is re-aligned around the selection and a repaint is requested. The window size of
-        ''' 4 is the same page size used everywhere else in this class.
+        ''' window is re-aligned around the selection and a repaint is requested. The window size is
+        ''' the visible row capacity used everywhere else in this class.
         ''' </summary>
         Friend Function ScrollToMessage(index As Integer) As Boolean
             If _messages.Count = 0 Then Return False
@@ -154,7 +158,7 @@ Namespace Controls
             Dim previousIndex = _selectedMessageIndex
             Dim changed = targetIndex <> previousIndex
             _selectedMessageIndex = targetIndex
-            _topMessageIndex = DRAVOLIOFormValidationSummaryPolicy.EnsureVisibleIndex(_selectedMessageIndex, _topMessageIndex, _messages.Count, 4)
+            _topMessageIndex = DRAVOLIOFormValidationSummaryPolicy.EnsureVisibleIndex(_selectedMessageIndex, _topMessageIndex, _messages.Count, _visibleMessageCapacity)
             If changed Then StartFormValidationSummarySelectionMotion(previousIndex, _selectedMessageIndex)
             InvalidateVisual()
             Return changed
@@ -452,12 +456,12 @@ Namespace Controls
                 Return
             End If
 
-            NormalizeScrollState()
-
             Dim rowHeight = 28.0F * dpi
             Dim gap = 5.0F * dpi
             Dim visibleRows = ResolveVisibleMessageCapacity(messagesRect.Height, dpi)
             If visibleRows <= 0 Then Return
+            _visibleMessageCapacity = visibleRows
+            NormalizeScrollState()
             ' With 6 messages, top 2 and capacity 4, this draws 4 rows holding messages 2 to 5.
             Dim drawCount = Math.Min(visibleRows, _messages.Count - _topMessageIndex)
 
@@ -563,12 +567,12 @@ Namespace Controls
             Dim rect As New SKRect(content.Left, content.Bottom - 20.0F * dpi, content.Right, content.Bottom)
             Dim text = "Visual summary only • FormValidationSystem owns rules and submit state"
 
-            ' The range text always assumes a 4-row page. For example, top 2 of 10 gives "Showing
-            ' 3-6 of 10".
-            If _messages.Count > 4 Then
+            ' The range text uses the row capacity from the last render. For example, top 2 of 10
+            ' with 4 rows gives "Showing 3-6 of 10".
+            If _messages.Count > _visibleMessageCapacity Then
                 NormalizeScrollState()
                 Dim firstVisible = Math.Min(_messages.Count, _topMessageIndex + 1)
-                Dim lastVisible = Math.Min(_messages.Count, _topMessageIndex + 4)
+                Dim lastVisible = Math.Min(_messages.Count, _topMessageIndex + _visibleMessageCapacity)
                 Dim direction = If(_interactionMode = DRAVOLIOFormValidationSummaryInteractionMode.Navigable,
                                    "Wheel / keyboard navigates messages",
                                    "Wheel scrolls messages")
@@ -619,7 +623,7 @@ Namespace Controls
         ''' is inside the hit bounds.
         ''' </summary>
         Friend Overrides Function WantsPointerWheel(ctx As DRAVOLIOThemeContext, ptPx As SKPoint) As Boolean
-            If Not Visible OrElse Not Enabled OrElse _messages.Count <= 4 Then Return False
+            If Not Visible OrElse Not Enabled OrElse _messages.Count <= _visibleMessageCapacity Then Return False
             Return GetPixelHitBounds(ctx).Contains(ptPx.X, ptPx.Y)
         End Function
 
@@ -657,11 +661,11 @@ Namespace Controls
                     Return ScrollPrevious()
                 Case Keys.Down
                     Return ScrollNext()
-                ' Page keys move by 4, the same as the visible page size.
+                ' Page keys move by the visible page size.
                 Case Keys.PageUp
-                    Return ScrollToMessage(_selectedMessageIndex - 4)
+                    Return ScrollToMessage(_selectedMessageIndex - _visibleMessageCapacity)
                 Case Keys.PageDown
-                    Return ScrollToMessage(_selectedMessageIndex + 4)
+                    Return ScrollToMessage(_selectedMessageIndex + _visibleMessageCapacity)
                 Case Keys.Home
                     Return ScrollToMessage(0)
                 Case Keys.End
@@ -672,21 +676,21 @@ Namespace Controls
         End Function
 
         ''' <summary>
-        ''' Keyboard focus is wanted only when the list overflows 4 rows and is navigable. OnKeyDown
-        ''' itself still handles keys for shorter lists.
+        ''' Keyboard focus is wanted only when the list overflows the visible rows and is navigable.
+        ''' OnKeyDown itself still handles keys for shorter lists.
         ''' </summary>
         Protected Overrides Function WantsKeyboardFocus() As Boolean
-            Return _interactionMode = DRAVOLIOFormValidationSummaryInteractionMode.Navigable AndAlso Visible AndAlso Enabled AndAlso _messages.Count > 4
+            Return _interactionMode = DRAVOLIOFormValidationSummaryInteractionMode.Navigable AndAlso Visible AndAlso Enabled AndAlso _messages.Count > _visibleMessageCapacity
         End Function
 
         Private Function CanScrollMessages(delta As Integer) As Boolean
             NormalizeScrollState()
-            If _messages.Count <= 4 Then Return False
+            If _messages.Count <= _visibleMessageCapacity Then Return False
 
             If _interactionMode = DRAVOLIOFormValidationSummaryInteractionMode.Passive Then
                 ' With 10 messages the top index may range from 0 to 6, so the last page shows
                 ' messages 7 to 10.
-                If delta < 0 Then Return _topMessageIndex < Math.Max(0, _messages.Count - 4)
+                If delta < 0 Then Return _topMessageIndex < Math.Max(0, _messages.Count - _visibleMessageCapacity)
                 If delta > 0 Then Return _topMessageIndex > 0
                 Return False
             End If
@@ -700,7 +704,7 @@ Namespace Controls
             If delta = 0 Then Return
 
             NormalizeScrollState()
-            Dim maxTop = Math.Max(0, _messages.Count - 4)
+            Dim maxTop = Math.Max(0, _messages.Count - _visibleMessageCapacity)
             Dim nextTop = _topMessageIndex
 
             If delta < 0 Then
@@ -718,9 +722,9 @@ Namespace Controls
 
         ''' <summary>
         ''' Rules kept here: with no messages, top is 0 and selection is -1. In Passive mode
-        ''' selection is always -1 and top stays within 0..Count-4. In Navigable mode selection is
-        ''' clamped, and top is forced to 0 when everything fits in 4 rows; otherwise it is moved so
-        ''' the selection is inside the 4-row window.
+        ''' selection is always -1 and top stays within 0..Count-capacity. In Navigable mode
+        ''' selection is clamped, and top is forced to 0 when everything fits in the visible rows;
+        ''' otherwise it is moved so the selection is inside the visible window.
         ''' </summary>
         Private Sub NormalizeScrollState()
             If _messages.Count <= 0 Then
@@ -731,17 +735,17 @@ Namespace Controls
 
             If _interactionMode = DRAVOLIOFormValidationSummaryInteractionMode.Passive Then
                 _selectedMessageIndex = -1
-                _topMessageIndex = Math.Max(0, Math.Min(_topMessageIndex, Math.Max(0, _messages.Count - 4)))
+                _topMessageIndex = Math.Max(0, Math.Min(_topMessageIndex, Math.Max(0, _messages.Count - _visibleMessageCapacity)))
                 Return
             End If
 
             _selectedMessageIndex = DRAVOLIOFormValidationSummaryPolicy.ClampIndex(_selectedMessageIndex, _messages.Count)
-            If _messages.Count <= 4 Then
+            If _messages.Count <= _visibleMessageCapacity Then
                 _topMessageIndex = 0
                 Return
             End If
 
-            _topMessageIndex = DRAVOLIOFormValidationSummaryPolicy.EnsureVisibleIndex(_selectedMessageIndex, _topMessageIndex, _messages.Count, 4)
+            _topMessageIndex = DRAVOLIOFormValidationSummaryPolicy.EnsureVisibleIndex(_selectedMessageIndex, _topMessageIndex, _messages.Count, _visibleMessageCapacity)
         End Sub
 
         Private Shared Function NormalizeInteractionMode(value As DRAVOLIOFormValidationSummaryInteractionMode) As DRAVOLIOFormValidationSummaryInteractionMode
