@@ -1054,7 +1054,7 @@ Namespace Controls
                 Dim tf As SKTypeface = SKTypeface.FromFamilyName("Segoe UI Variable",
                     New SKFontStyle(normalizedWeight, 5, SKFontStyleSlant.Upright))
 
-                If tf Is Nothing Then
+                If tf Is Nothing OrElse Not If(tf.FamilyName, String.Empty).StartsWith("Segoe UI Variable", StringComparison.OrdinalIgnoreCase) Then
                     tf = SKTypeface.FromFamilyName("Segoe UI",
                         New SKFontStyle(normalizedWeight, 5, SKFontStyleSlant.Upright))
                 End If
