@@ -72,7 +72,9 @@ Public NotInheritable Class DRAVOLIOPopover
             Dim normalizedValue As DRAVOLIOCalloutPlacement = DRAVOLIOPopoverPlacementPolicy.NormalizePlacement(value)
             If _placement = normalizedValue Then Return
             _placement = normalizedValue
-            If _callout IsNot Nothing Then _callout.Placement = _placement
+            ' While open, the callout keeps the side it was actually placed on; the next open uses
+            ' the new preference.
+            If _callout IsNot Nothing AndAlso Not IsOpen Then _callout.Placement = _placement
             RequestInvalidate()
         End Set
     End Property
@@ -251,6 +253,10 @@ Public NotInheritable Class DRAVOLIOPopover
     End Sub
 
     Private Sub EnsureContent()
+        If _content IsNot Nothing Then
+            _content.Dispose()
+            _content = Nothing
+        End If
         _callout = DRAVOLIOCallout.Create(
             DRAVOLIOCalloutVisualPolicy.ResolveTitleText(_title),
             DRAVOLIOCalloutVisualPolicy.ResolveBodyText(_text)
