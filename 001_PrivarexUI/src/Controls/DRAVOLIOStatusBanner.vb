@@ -471,7 +471,7 @@ Namespace Controls
                 Using washPaint As New SKPaint() With {
                     .IsAntialias = True,
                     .Style = SKPaintStyle.Fill,
-                    .Color = toneColor.WithAlpha(24)
+                    .Color = WithToneAlpha(toneColor, 24, toneColor)
                 }
                     canvas.DrawRect(surface.Bounds, washPaint)
                 End Using
@@ -507,7 +507,7 @@ Namespace Controls
                 Using panelGradient = SKShader.CreateLinearGradient(
                     gradientStart,
                     gradientEnd,
-                    New SKColor() {ColorMath.Mix(toneColor, SKColors.White, 0.1F).WithAlpha(82), toneColor.WithAlpha(24)},
+                    New SKColor() {WithToneAlpha(ColorMath.Mix(toneColor, SKColors.White, 0.1F), 82, toneColor), WithToneAlpha(toneColor, 24, toneColor)},
                     Nothing,
                     SKShaderTileMode.Clamp)
                     Using panelPaint As New SKPaint() With {
@@ -601,7 +601,7 @@ Namespace Controls
         Private Shared Function BuildContentMaterialPath(materialRect As SKRect, radius As Single, isRtl As Boolean) As SKPath
             Dim path As New SKPath()
             Dim outerRadius = PixelSnap.SafeRadius(Math.Min(radius, materialRect.Height / 2.0F))
-            Dim roundRect As New SKRoundRect()
+            Using roundRect As New SKRoundRect()
             If isRtl Then
                 roundRect.SetRectRadii(materialRect, New SKPoint() {
                     New SKPoint(0.0F, 0.0F),
@@ -618,7 +618,12 @@ Namespace Controls
                 })
             End If
             path.AddRoundRect(roundRect, SKPathDirection.Clockwise)
+            End Using
             Return path
+        End Function
+
+        Private Shared Function WithToneAlpha(color As SKColor, alpha As Integer, tone As SKColor) As SKColor
+            Return color.WithAlpha(CByte(alpha * CInt(tone.Alpha) \ 255))
         End Function
 
         Private Shared Function BuildOuterCardPath(bounds As SKRect, radius As Single) As SKPath
@@ -637,7 +642,7 @@ Namespace Controls
 
             If canvas Is Nothing OrElse ctx Is Nothing OrElse ctx.Typography Is Nothing OrElse bounds.Width <= 2.0F OrElse bounds.Height <= 2.0F Then Return
 
-            Dim titleColor = ColorMath.Mix(DRAVOLIOStatusBannerVisualPolicy.ResolveTitleColor(ctx), toneColor, 0.36F).WithAlpha(245)
+            Dim titleColor = WithToneAlpha(ColorMath.Mix(DRAVOLIOStatusBannerVisualPolicy.ResolveTitleColor(ctx), toneColor, 0.36F), 245, toneColor)
             Dim titlePaint = ctx.Typography.GetPaint(DRAVOLIOTextStyle.Small, titleColor)
             Dim messagePaint = ctx.Typography.GetPaint(DRAVOLIOTextStyle.Body, DRAVOLIOStatusBannerVisualPolicy.ResolveMessageColor(ctx))
             If titlePaint Is Nothing OrElse messagePaint Is Nothing Then Return
@@ -670,9 +675,9 @@ Namespace Controls
             ' the glyph tops sit at top.
             Dim baselineTop = top - paint.FontMetrics.Ascent
             For Each line As String In lines
-                ' Drawing stops once a baseline is more than one line height past the bottom, so
+                ' Drawing stops at the first line whose top would lie at or below the bottom, so
                 ' at most one line may overflow partially before the rest are dropped.
-                If baselineTop > bounds.Bottom + lineHeight Then Exit For
+                If baselineTop + paint.FontMetrics.Ascent >= bounds.Bottom Then Exit For
                 ' Empty lines draw nothing but still take up their line height, so the lines below
                 ' keep their positions.
                 If String.IsNullOrEmpty(line) Then
@@ -710,7 +715,7 @@ Namespace Controls
                 .IsAntialias = True,
                 .Style = SKPaintStyle.Stroke,
                 .StrokeWidth = Math.Max(1.0F, dpi),
-                .Color = color.WithAlpha(124)
+                .Color = WithToneAlpha(color, 124, color)
             }
                 canvas.DrawOval(bounds, ringPaint)
             End Using
@@ -726,7 +731,7 @@ Namespace Controls
             Using corePaint As New SKPaint() With {
                 .IsAntialias = True,
                 .Style = SKPaintStyle.Fill,
-                .Color = color.WithAlpha(224)
+                .Color = WithToneAlpha(color, 224, color)
             }
                 canvas.DrawOval(coreRect, corePaint)
             End Using
