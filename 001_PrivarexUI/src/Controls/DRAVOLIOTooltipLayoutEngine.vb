@@ -406,8 +406,8 @@ Namespace Controls
         End Function
 
         ''' <summary>
-        ''' Counts as truncated when the newline-flattened source is longer than the rendered lines
-        ''' joined by spaces.
+        ''' Counts as truncated when the source holds more non-whitespace characters than the
+        ''' rendered lines.
         ''' </summary>
         Private Shared Function HasMoreTextThanLines(sourceText As String, lines As List(Of String)) As Boolean
             If String.IsNullOrWhiteSpace(sourceText) Then Return False
@@ -415,7 +415,15 @@ Namespace Controls
 
             Dim rendered = String.Join(" ", lines).Trim()
             Dim source = sourceText.Replace(vbCrLf, " ").Replace(vbCr, " ").Replace(vbLf, " ").Trim()
-            Return source.Length > rendered.Length
+            Return CountNonWhitespace(source) > CountNonWhitespace(rendered)
+        End Function
+
+        Private Shared Function CountNonWhitespace(value As String) As Integer
+            Dim count = 0
+            For Each ch In value
+                If Not Char.IsWhiteSpace(ch) Then count += 1
+            Next
+            Return count
         End Function
 
         Private Shared Function ResolveLineHeightPx(p As SkiaSharp.SKPaint) As Single
