@@ -68,6 +68,7 @@ Namespace Controls
         If _state = normalized Then Return
         _state = normalized
         StartValidationRevealMotion()
+        RequestSizeLayoutRefreshForSizeAffectingChange("DRAVOLIOValidationMessage.State")
         InvalidateVisual()
       End Set
     End Property
@@ -210,9 +211,9 @@ Namespace Controls
       ' right-aligned.
       Dim textIsRtl As Boolean = ResolveTextIsRtl(text)
       For index As Integer = 0 To lines.Count - 1
-        ' The loop stops only once a baseline is more than a full line below the bounds, so the
-        ' last lines may extend past the bottom edge.
-        If baselineY > bounds.Bottom + lineHeight Then Exit For
+        ' The loop stops at the first line whose top would lie at or below the bounds, so the
+        ' last line drawn may extend past the bottom edge but none lies wholly below it.
+        If baselineY + paint.FontMetrics.Ascent >= bounds.Bottom Then Exit For
         Dim line As String = lines(index)
         If line.Length > 0 Then
           Dim drawX As Single = bounds.Left
@@ -395,9 +396,12 @@ Namespace Controls
         If result.Count >= lineLimit Then Exit For
       Next
       If result.Count > lineLimit Then result.RemoveRange(lineLimit, result.Count - lineLimit)
-      ' The last line is cut with an ellipsis only when the limit is reached and that line is too
-      ' wide. Words dropped past the limit add no ellipsis when the last line fits.
-      If result.Count = lineLimit AndAlso content.Length > 0 Then result(result.Count - 1) = FitLastLine(result(result.Count - 1), paint, maxWidth)
+      ' When the limit is reached, the last line gets an ellipsis if words were dropped past the
+      ' limit, and is cut with an ellipsis if it is too wide.
+      If result.Count = lineLimit AndAlso content.Length > 0 Then
+        Dim truncated As Boolean = String.Concat(result).Count(Function(c) Not Char.IsWhiteSpace(c)) < content.Count(Function(c) Not Char.IsWhiteSpace(c))
+        result(result.Count - 1) = FitLastLine(If(truncated, result(result.Count - 1) & ChrW(&H2026), result(result.Count - 1)), paint, maxWidth)
+      End If
       Return result
     End Function
 
