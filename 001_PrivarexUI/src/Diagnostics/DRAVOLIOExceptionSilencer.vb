@@ -17,6 +17,7 @@ Namespace Diagnostics
     ''' </summary>
     Friend Module DRAVOLIOExceptionSilencer
         Private ReadOnly _gate As New Object()
+        Private ReadOnly _logFileGate As New Object()
         ''' <summary>
         ''' Holds the same retained keys as _counts, so overflowed sites share a single
         ''' first-occurrence entry.
@@ -380,8 +381,10 @@ Namespace Diagnostics
                 Dim utf8NoBom As New UTF8Encoding(encoderShouldEmitUTF8Identifier:=False)
                 ' Rotation runs before the append, so the live file stays at or under 1 MB unless
                 ' a single line is larger.
-                RotateReleaseDiagnosticLogIfNeeded(logFilePath, utf8NoBom.GetByteCount(logLine))
-                System.IO.File.AppendAllText(logFilePath, logLine, utf8NoBom)
+                SyncLock _logFileGate
+                    RotateReleaseDiagnosticLogIfNeeded(logFilePath, utf8NoBom.GetByteCount(logLine))
+                    System.IO.File.AppendAllText(logFilePath, logLine, utf8NoBom)
+                End SyncLock
             Catch logEx As Exception
                 RecordReleaseDiagnosticWriteFailure(logEx)
             End Try
