@@ -215,13 +215,16 @@ Friend Module DRAVOLIORuntimeFaultChannel
             Return
         End If
 
-        Try
-            handlers(Nothing, New DRAVOLIORuntimeFaultEventArgs(record))
-        Catch ex As Exception
-            PublishDiagnosticsFailure(ex, DiagnosticsSubscriberFailureContext)
-            Trace.WriteLine("[Privarex UI diagnostics channel subscriber failed] " & _
-                            ex.GetType().FullName & ": " & ex.Message)
-        End Try
+        Dim args As New DRAVOLIORuntimeFaultEventArgs(record)
+        For Each subscriber As [Delegate] In handlers.GetInvocationList()
+            Try
+                DirectCast(subscriber, EventHandler(Of DRAVOLIORuntimeFaultEventArgs))(Nothing, args)
+            Catch ex As Exception
+                PublishDiagnosticsFailure(ex, DiagnosticsSubscriberFailureContext)
+                Trace.WriteLine("[Privarex UI diagnostics channel subscriber failed] " & _
+                                ex.GetType().FullName & ": " & ex.Message)
+            End Try
+        Next
     End Sub
 End Module
 End Namespace
