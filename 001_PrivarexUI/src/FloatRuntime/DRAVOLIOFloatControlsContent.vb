@@ -91,6 +91,7 @@ Friend NotInheritable Class DRAVOLIOFloatControlsContent
     Public Sub DetachSession() Implements IMASFloatContent.DetachSession
         ResetPanelShellCloseInteraction()
         _session = Nothing
+        _panelShellDrag.Cancel()
     End Sub
 
     Public Sub RenderFloat(canvas As SKCanvas, ctx As DRAVOLIOThemeContext, boundsPx As SKRect) Implements IMASFloatRenderableContent.RenderFloat
