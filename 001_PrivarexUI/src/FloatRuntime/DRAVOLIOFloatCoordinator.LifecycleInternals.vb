@@ -81,13 +81,20 @@ Partial Friend NotInheritable Class DRAVOLIOFloatCoordinator
             Throw
         End Try
 
+        Dim closedDuringAdd As Boolean = False
         SyncLock _state.SyncRoot
             ' The record is checked again because it may have closed while the host was adding it.
             If Not IsRecordActiveLocked(work.Record) Then
-                Return work.Record.Handle
+                closedDuringAdd = True
+            Else
+                _focusManager.CaptureForOpening(work.Record, Nothing)
             End If
-            _focusManager.CaptureForOpening(work.Record, Nothing)
         End SyncLock
+        If closedDuringAdd Then
+            ' The close may have removed it from the host before the add finished.
+            _host.RemoveRecord(work.Record.Handle)
+            Return work.Record.Handle
+        End If
 
         _transitionEngine.RunOpenTransition(
             work.Record,
