@@ -130,6 +130,9 @@ Namespace FloatRuntime
 					' A press that hits no overlay is treated as outside the topmost
 					' pointer-accepting overlay, whatever its bounds.
 					outsideWork = PrepareOutsidePointerToTopRecord()
+					If outsideWork Is Nothing Then
+						Return FindTopBlockingPointerRecord() IsNot Nothing
+					End If
 				Else
 					Dim inputPolicy As IMASFloatInputPolicy = GetInputPolicy(hitRecord)
 					If inputPolicy Is Nothing OrElse Not HasCapability(hitRecord, DRAVOLIOFloatCapabilities.PointerInput) OrElse Not inputPolicy.AcceptsPointerInput Then
