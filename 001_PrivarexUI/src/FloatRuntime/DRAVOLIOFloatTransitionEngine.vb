@@ -142,10 +142,11 @@ Namespace FloatRuntime
                                                           End Sub,
                                                           _motionFrameClock)
             ' Shutdown can happen between the IsShutdown check and this point. A rejected runner
-            ' is disposed and the caller still gets its callback.
+            ' is disposed, the seeded visual is cleared, and the caller still gets its callback.
             If (Not AttachRunner([record],
                                  runner)) Then
                 runner.Dispose()
+                [record].ClearTransitionVisual()
                 Complete(onCompleted)
                 Return
             End If
