@@ -160,6 +160,11 @@ Namespace Host
                 Return OwnsSurfaceResult()
             End If
 
+            ' A left release ends the drag even when the bridge does not handle it.
+            If args.Button = MouseButtons.Left Then
+                ReleasePointerCapture()
+            End If
+
             If Me.HasBlockingInput Then
                 Return OwnsSurfaceResult()
             End If
