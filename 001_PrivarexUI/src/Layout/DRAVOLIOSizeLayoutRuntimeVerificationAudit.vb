@@ -171,7 +171,7 @@ Namespace Layout
             VerifyCompositionRuntimeStressEvidence(findings, probeCount)
             VerifyDirectControlsScalabilityEvidence(findings, probeCount)
 
-            If findings.Count = 0 Then
+            If Not findings.Exists(Function(f) f.Severity <> DRAVOLIOSizeLayoutRuntimeVerificationFindingSeverity.Info) Then
                 AddInfo(findings, DRAVOLIOSizeLayoutRuntimeVerificationFindingKind.ScaledFactsFinite, "DRAVOLIOSizeLayout.Runtime.NoFindings", "All Size/Layout runtime verification probes completed without warning or error findings.")
             End If
 
