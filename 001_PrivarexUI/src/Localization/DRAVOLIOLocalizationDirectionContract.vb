@@ -110,7 +110,7 @@ Namespace Localization
 
             ' Covers the Unicode Hebrew block, the Arabic block, Arabic Supplement, Arabic
             ' Extended-A, and Arabic Presentation Forms A and B.
-            Return (code >= &H590 AndAlso code <= &H5FF) OrElse (code >= &H600 AndAlso code <= &H6FF) OrElse (code >= &H750 AndAlso code <= &H77F) OrElse (code >= &H8A0 AndAlso code <= &H8FF) OrElse (code >= &HFB50 AndAlso code <= &HFDFF) OrElse (code >= &HFE70 AndAlso code <= &HFEFF)
+            Return (code >= &H590 AndAlso code <= &H5FF) OrElse (code >= &H600 AndAlso code <= &H6FF) OrElse (code >= &H750 AndAlso code <= &H77F) OrElse (code >= &H8A0 AndAlso code <= &H8FF) OrElse (code >= &HFB50 AndAlso code <= &HFDFF) OrElse (code >= &HFE70 AndAlso code < &HFEFF)
         End Function
 
         Private Shared Function IsStrongLtrCodePoint(ByVal code As Integer) As Boolean
