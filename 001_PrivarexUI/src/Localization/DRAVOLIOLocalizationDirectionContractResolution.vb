@@ -73,7 +73,7 @@ Namespace Localization
                         ContentTextDirection = DRAVOLIOLocalizationTextDirection.LeftToRight) OrElse
                        (UiLayoutFlow = DRAVOLIOLocalizationLayoutFlow.Standard AndAlso
                         ContentTextDirection = DRAVOLIOLocalizationTextDirection.RightToLeft) OrElse
-                       (UiTextDirection = ContentTextDirection)
+                       (UiTextDirection <> ContentTextDirection)
             End Get
         End Property
 
