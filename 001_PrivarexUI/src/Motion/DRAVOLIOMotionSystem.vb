@@ -416,7 +416,7 @@ Namespace Motion
 
                     Dim currentConsumer = FindConsumerLocked(consumer.Owner)
                     If Not hasAdditionalFrame Then
-                        If currentConsumer IsNot Nothing Then
+                        If currentConsumer IsNot Nothing AndAlso ReferenceEquals(currentConsumer, consumer) Then
                             RemoveConsumerLocked(consumer.Owner)
                         End If
                         Continue For
