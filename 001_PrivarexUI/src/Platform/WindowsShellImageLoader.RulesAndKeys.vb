@@ -275,7 +275,17 @@ Namespace Platform
         ''' </summary>
         Private Shared Function ResolveShgfiSizeFlag(ByVal request As DRAVOLIOIconRequest) As UInteger
 
-            Dim pixelSize As Integer = ResolveIconPixelSize(request)
+            If request Is Nothing Then Return SHGFI_LARGEICON
+
+            Dim dpi As Single = request.Dpi
+
+            If dpi <= 0.0F OrElse Single.IsNaN(dpi) OrElse Single.IsInfinity(dpi) Then dpi = 1.0F
+
+            Dim sizeDip As Single = request.SizeDip
+
+            If sizeDip <= 0.0F OrElse Single.IsNaN(sizeDip) OrElse Single.IsInfinity(sizeDip) Then sizeDip = 32.0F
+
+            Dim pixelSize As Integer = CInt(Math.Ceiling(CDbl(sizeDip * dpi)))
 
             ' Twenty pixels is the same threshold used in GetIconFromShellIdList.
             If pixelSize <= 20 Then Return SHGFI_SMALLICON
