@@ -192,6 +192,8 @@ Friend NotInheritable Class DRAVOLIODiagnosticsQualityResidualReviewGate
         ' rather than the baseline.
         DRAVOLIOExceptionSilencer.ConfigureStrictness(False, False, False)
 
+        Try
+
         Dim strictDuringScope As Boolean = False
         Dim restoredInsideScope As Boolean = False
         Dim restoredAfterScope As Boolean
@@ -243,6 +245,10 @@ Friend NotInheritable Class DRAVOLIODiagnosticsQualityResidualReviewGate
                              after.DiagnosticsDiskLoggingEnabled = before.DiagnosticsDiskLoggingEnabled
 
         Return strictDuringScope AndAlso restoredInsideScope AndAlso restoredAfterScope
+
+        Finally
+            DRAVOLIOExceptionSilencer.ApplyStrictnessSnapshot(before)
+        End Try
     End Function
 
     Private Shared Function ProbeReleaseDiagnosticsDiskLogRotation() As Boolean
