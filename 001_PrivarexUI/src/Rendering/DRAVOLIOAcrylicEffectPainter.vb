@@ -865,7 +865,7 @@ Namespace Rendering
 
                 If innerRimAlpha > 0 Then
                     Dim innerInfo As DRAVOLIOVisualPrimitivesPainter.StrokeRoundRectInfo =
-                        DRAVOLIOVisualPrimitivesPainter.BuildStrokeRoundRectInfo(r, radiusPx, dpi, Math.Max(0.0F * dpi, 1.0F), Math.Max(1.05F * dpi, 1.0F))
+                        DRAVOLIOVisualPrimitivesPainter.BuildStrokeRoundRectInfo(r, radiusPx, dpi, Math.Max(1.0F * dpi, 1.0F), Math.Max(1.05F * dpi, 1.0F))
                     If innerInfo.HasValue Then
                         Dim innerCol As SKColor = borderInner
                         ' innerRimAlpha replaces the palette inner border's own alpha, and a
