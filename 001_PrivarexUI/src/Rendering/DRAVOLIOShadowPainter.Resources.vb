@@ -236,11 +236,13 @@ Partial Friend NotInheritable Class DRAVOLIOShadowPainter
                 .Clear(Core.Transparent)
                 _buildFill.BlendMode = SKBlendMode.SrcOver
                 _buildFill.Color = New SKColor(shadowBase.Red, shadowBase.Green, shadowBase.Blue, alpha)
-                _buildFill.MaskFilter = SKMaskFilter.CreateBlur(SKBlurStyle.Normal, sigmaPx)
-                ' The shape is drawn offY lower inside the bitmap, which is why _offsetY stays 0.
-                Dim rr = PixelSnap.SnapRectHalf(New SKRect(pad, pad + offY, pad + w, pad + offY + h))
-                .DrawRoundRect(rr, radiusPx, radiusPx, _buildFill)
-                _buildFill.MaskFilter = Nothing
+                Using blur As SKMaskFilter = SKMaskFilter.CreateBlur(SKBlurStyle.Normal, sigmaPx)
+                    _buildFill.MaskFilter = blur
+                    ' The shape is drawn offY lower inside the bitmap, which is why _offsetY stays 0.
+                    Dim rr = PixelSnap.SnapRectHalf(New SKRect(pad, pad + offY, pad + w, pad + offY + h))
+                    .DrawRoundRect(rr, radiusPx, radiusPx, _buildFill)
+                    _buildFill.MaskFilter = Nothing
+                End Using
                 _buildFill.BlendMode = SKBlendMode.SrcOver
             End With
             _img = surf.Snapshot()
@@ -307,10 +309,12 @@ Partial Friend NotInheritable Class DRAVOLIOShadowPainter
                 If s.AlphaA <> 0 AndAlso sigmaA > 0.001F Then
                     _tmpFill.BlendMode = SKBlendMode.SrcOver
                     _tmpFill.Color = New SKColor(shadowBase.Red, shadowBase.Green, shadowBase.Blue, s.AlphaA)
-                    _tmpFill.MaskFilter = SKMaskFilter.CreateBlur(SKBlurStyle.Normal, sigmaA)
-                    Dim rr = PixelSnap.SnapRectHalf(New SKRect(pad, pad + offA, pad + w, pad + offA + h))
-                    .DrawRoundRect(rr, radiusPx, radiusPx, _tmpFill)
-                    _tmpFill.MaskFilter = Nothing
+                    Using blur As SKMaskFilter = SKMaskFilter.CreateBlur(SKBlurStyle.Normal, sigmaA)
+                        _tmpFill.MaskFilter = blur
+                        Dim rr = PixelSnap.SnapRectHalf(New SKRect(pad, pad + offA, pad + w, pad + offA + h))
+                        .DrawRoundRect(rr, radiusPx, radiusPx, _tmpFill)
+                        _tmpFill.MaskFilter = Nothing
+                    End Using
                 End If
 
                 ' Layer B is drawn over A with SrcOver, so where both layers overlap their alphas
@@ -318,10 +322,12 @@ Partial Friend NotInheritable Class DRAVOLIOShadowPainter
                 If s.AlphaB <> 0 AndAlso sigmaB > 0.001F Then
                     _tmpFill.BlendMode = SKBlendMode.SrcOver
                     _tmpFill.Color = New SKColor(shadowBase.Red, shadowBase.Green, shadowBase.Blue, s.AlphaB)
-                    _tmpFill.MaskFilter = SKMaskFilter.CreateBlur(SKBlurStyle.Normal, sigmaB)
-                    Dim rr = PixelSnap.SnapRectHalf(New SKRect(pad, pad + offB, pad + w, pad + offB + h))
-                    .DrawRoundRect(rr, radiusPx, radiusPx, _tmpFill)
-                    _tmpFill.MaskFilter = Nothing
+                    Using blur As SKMaskFilter = SKMaskFilter.CreateBlur(SKBlurStyle.Normal, sigmaB)
+                        _tmpFill.MaskFilter = blur
+                        Dim rr = PixelSnap.SnapRectHalf(New SKRect(pad, pad + offB, pad + w, pad + offB + h))
+                        .DrawRoundRect(rr, radiusPx, radiusPx, _tmpFill)
+                        _tmpFill.MaskFilter = Nothing
+                    End Using
                 End If
 
                 _tmpFill.BlendMode = SKBlendMode.SrcOver
@@ -384,19 +390,23 @@ Partial Friend NotInheritable Class DRAVOLIOShadowPainter
                 If spec.AlphaA <> 0 AndAlso sigmaA > 0.001F Then
                     _tmpFill.BlendMode = SKBlendMode.SrcOver
                     _tmpFill.Color = New SKColor(shadowBase.Red, shadowBase.Green, shadowBase.Blue, spec.AlphaA)
-                    _tmpFill.MaskFilter = SKMaskFilter.CreateBlur(SKBlurStyle.Normal, sigmaA)
-                    Dim rr = PixelSnap.SnapRectHalf(New SKRect(pad, pad + offA, pad + w, pad + offA + h))
-                    .DrawRoundRect(rr, radiusPx, radiusPx, _tmpFill)
-                    _tmpFill.MaskFilter = Nothing
+                    Using blur As SKMaskFilter = SKMaskFilter.CreateBlur(SKBlurStyle.Normal, sigmaA)
+                        _tmpFill.MaskFilter = blur
+                        Dim rr = PixelSnap.SnapRectHalf(New SKRect(pad, pad + offA, pad + w, pad + offA + h))
+                        .DrawRoundRect(rr, radiusPx, radiusPx, _tmpFill)
+                        _tmpFill.MaskFilter = Nothing
+                    End Using
                 End If
 
                 If spec.AlphaB <> 0 AndAlso sigmaB > 0.001F Then
                     _tmpFill.BlendMode = SKBlendMode.SrcOver
                     _tmpFill.Color = New SKColor(shadowBase.Red, shadowBase.Green, shadowBase.Blue, spec.AlphaB)
-                    _tmpFill.MaskFilter = SKMaskFilter.CreateBlur(SKBlurStyle.Normal, sigmaB)
-                    Dim rr = PixelSnap.SnapRectHalf(New SKRect(pad, pad + offB, pad + w, pad + offB + h))
-                    .DrawRoundRect(rr, radiusPx, radiusPx, _tmpFill)
-                    _tmpFill.MaskFilter = Nothing
+                    Using blur As SKMaskFilter = SKMaskFilter.CreateBlur(SKBlurStyle.Normal, sigmaB)
+                        _tmpFill.MaskFilter = blur
+                        Dim rr = PixelSnap.SnapRectHalf(New SKRect(pad, pad + offB, pad + w, pad + offB + h))
+                        .DrawRoundRect(rr, radiusPx, radiusPx, _tmpFill)
+                        _tmpFill.MaskFilter = Nothing
+                    End Using
                 End If
 
                 _tmpFill.BlendMode = SKBlendMode.SrcOver
