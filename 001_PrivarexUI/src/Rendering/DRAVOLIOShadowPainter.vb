@@ -207,10 +207,14 @@ Partial Friend NotInheritable Class DRAVOLIOShadowPainter
         _haloPaint.StrokeWidth = strokePx
         _haloPaint.BlendMode = SKBlendMode.SrcOver
         _haloPaint.Color = New SKColor(effH.Red, effH.Green, effH.Blue, alpha)
-        _haloPaint.MaskFilter = SKMaskFilter.CreateBlur(SKBlurStyle.Normal, sigmaDip * dpi)
-
-        canvas.DrawRoundRect(rr, haloRadius, haloRadius, _haloPaint)
-        _haloPaint.MaskFilter = Nothing
+        Using haloBlur As SKMaskFilter = SKMaskFilter.CreateBlur(SKBlurStyle.Normal, sigmaDip * dpi)
+            _haloPaint.MaskFilter = haloBlur
+            Try
+                canvas.DrawRoundRect(rr, haloRadius, haloRadius, _haloPaint)
+            Finally
+                _haloPaint.MaskFilter = Nothing
+            End Try
+        End Using
         _haloPaint.BlendMode = SKBlendMode.SrcOver
     End Sub
 
