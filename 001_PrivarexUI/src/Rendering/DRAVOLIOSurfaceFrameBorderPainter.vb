@@ -100,10 +100,10 @@ Namespace Rendering
             .Color = glowColor
         }
                 ' A sigma at or below 0.01 draws a plain stroke with no blur filter.
-                If spec.GlowBlurSigmaPx > 0.01F Then
-                    p.ImageFilter = SKImageFilter.CreateBlur(spec.GlowBlurSigmaPx, spec.GlowBlurSigmaPx)
-                End If
-                canvas.DrawRoundRect(glowRect, glowRadius, glowRadius, p)
+                Using blur As SKImageFilter = If(spec.GlowBlurSigmaPx > 0.01F, SKImageFilter.CreateBlur(spec.GlowBlurSigmaPx, spec.GlowBlurSigmaPx), Nothing)
+                    p.ImageFilter = blur
+                    canvas.DrawRoundRect(glowRect, glowRadius, glowRadius, p)
+                End Using
             End Using
 
         End Sub
