@@ -270,6 +270,7 @@ Namespace TextInput
 
                 If segments Is Nothing OrElse segments.Count = 0 Then Continue For
 
+                Dim segmentOrdinal As Integer = 0
                 For Each segment As DRAVOLIOTextWrapSegment In segments
                     If wrappedLines.Count >= LargeDocumentMaxRealizedLines Then Exit For
 
@@ -277,7 +278,7 @@ Namespace TextInput
                     Dim segmentText As String = DRAVOLIOTextLayoutMeasurementGateway.SafeSubstring(logicalText, segment.Start, segment.Length)
 
                     Dim visualIndex As Integer = logicalLineIndex
-                    Dim lineTop As Single = contentR.Top + (visualIndex * lineHeight) - normalizedVerticalScroll + ((wrappedLines.Count Mod Math.Max(1, segments.Count)) * lineHeight)
+                    Dim lineTop As Single = contentR.Top + (visualIndex * lineHeight) - normalizedVerticalScroll + (segmentOrdinal * lineHeight)
                     Dim lineBounds As New SKRect(contentR.Left, lineTop, contentR.Right, lineTop + lineHeight)
                     Dim baselineY As Single = ComputeBaseline(lineBounds, paint)
                     Dim isRtl As Boolean = ResolveIsRtl(segmentText)
@@ -300,6 +301,7 @@ Namespace TextInput
                     ' Only logical lines that produced at least one wrapped line extend the
                     ' realized range.
                     lastRealizedLogicalLine = logicalLineIndex
+                    segmentOrdinal += 1
                 Next
             Next
 
