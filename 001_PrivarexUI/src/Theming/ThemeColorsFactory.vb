@@ -389,11 +389,11 @@ Namespace Theming
         End Function
 
         Private Shared Function DangerFill(neutrals As IMASNeutralTheme, semantics As IMASSemanticTheme, amount As Single) As SKColor
-            Return ThemeColorStyling.ConstrainPerceptual(Values.ColorMath.TowardPerceptualLch(semantics.Danger, SKColor.Parse("#8F1D28"), 0.12F), 0.46F, 0.62F, 0.055F, 0.13F)
+            Return ThemeColorStyling.ConstrainPerceptual(Values.ColorMath.TowardPerceptualLch(semantics.Danger, SKColor.Parse("#8F1D28"), amount), 0.46F, 0.62F, 0.055F, 0.13F)
         End Function
 
         Private Shared Function DangerRing(neutrals As IMASNeutralTheme, semantics As IMASSemanticTheme, amount As Single) As SKColor
-            Return ThemeColorStyling.ConstrainPerceptual(Values.ColorMath.TowardPerceptualLch(semantics.Danger, SKColor.Parse("#6F111B"), 0.2F), 0.34F, 0.5F, 0.06F, 0.14F)
+            Return ThemeColorStyling.ConstrainPerceptual(Values.ColorMath.TowardPerceptualLch(semantics.Danger, SKColor.Parse("#6F111B"), amount), 0.34F, 0.5F, 0.06F, 0.14F)
         End Function
 
         ''' <summary>
