@@ -615,7 +615,7 @@ Namespace Verification
             ' FAILED.
             If _snapshot.FailedCount > 0 OrElse _snapshot.InvalidCount > 0 Then
                 SetStatusBanner("Visual proof FAILED", message, DRAVOLIOToastTone.Danger)
-            ElseIf _snapshot.RequiresApproval Then
+            ElseIf _snapshot.RequiresApproval OrElse Not _snapshot.Passed Then
                 SetStatusBanner("Visual proof needs review", message, DRAVOLIOToastTone.Warning)
             Else
                 SetStatusBanner("Visual proof PASSED", message, DRAVOLIOToastTone.Success)
@@ -1022,7 +1022,7 @@ Namespace Verification
                 _verificationSummary.AddMessage("Capture", "PNG generation is intentionally manual. Press Start PNG capture when you want to regenerate the official proof assets.", DRAVOLIOTextValidationState.Information)
             ElseIf _snapshot.FailedCount > 0 OrElse _snapshot.InvalidCount > 0 Then
                 _verificationSummary.AddMessage("Snapshot", "Visual proof changed against existing baselines: " & _snapshot.FailedCount.ToString(CultureInfo.InvariantCulture) & " changed and " & _snapshot.InvalidCount.ToString(CultureInfo.InvariantCulture) & " invalid entries. This is a baseline-review error, not missing component coverage; the Review queue lists the affected rows.", DRAVOLIOTextValidationState.Error)
-            ElseIf _snapshot.RequiresApproval Then
+            ElseIf _snapshot.RequiresApproval OrElse Not _snapshot.Passed Then
                 _verificationSummary.AddMessage("Snapshot", "Visual proof generated " & _snapshot.SeededCount.ToString(CultureInfo.InvariantCulture) & " new baseline item(s); approval/review is required before this becomes a clean pass.", DRAVOLIOTextValidationState.Warning)
             Else
                 _verificationSummary.AddMessage("Snapshot", "Visual proof passed against the approved baseline.", DRAVOLIOTextValidationState.Success)
