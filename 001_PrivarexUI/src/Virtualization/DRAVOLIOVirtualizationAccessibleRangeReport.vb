@@ -211,14 +211,15 @@ Namespace Virtualization
         End Property
 
         ''' <summary>
-        ''' Needs at least one binding, as many distinct proved ids as bindings, all three
-        ''' capabilities on every binding, and no Error-severity finding. Findings of other
-        ''' severities do not block readiness.
+        ''' Needs at least one binding, as many distinct proved ids as bindings, a proved id
+        ''' matching every binding, all three capabilities on every binding, and no Error-severity
+        ''' finding. Findings of other severities do not block readiness.
         ''' </summary>
         Friend ReadOnly Property IsReady As Boolean
             Get
                 Return _bindings.Count > 0 AndAlso
                     _provedConsumerIds.Count = _bindings.Count AndAlso
+                    ActiveAccessibleRangeProofCount + ComposedAccessibleRangeProofCount = _bindings.Count AndAlso
                     AllBindingsExposeLogicalPositionMetadata AndAlso
                     AllBindingsUseScrollToIndexBridge AndAlso
                     AllSnapshotsBoundedToRealizedRange AndAlso
