@@ -376,7 +376,7 @@ Namespace Scroll
             ElseIf bottom > y + _viewportHeight Then
                 ' Example: position 100, viewport 400, range 550..600 gives y = 200, aligning the
                 ' range bottom with the viewport bottom.
-                y = bottom - _viewportHeight
+                y = Math.Min(top, bottom - _viewportHeight)
             End If
 
             If y < 0.0F Then y = 0.0F
