@@ -512,6 +512,7 @@ Public NotInheritable Class DRAVOLIOTimePicker
                 RequestFocus()
                 _pressed = True
                 ToggleClock(ctx)
+                _pressed = False
                 InvalidateVisual()
                 Return True
 
