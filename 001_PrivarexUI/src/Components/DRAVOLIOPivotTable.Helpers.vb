@@ -105,7 +105,7 @@ Partial Public NotInheritable Class DRAVOLIOPivotTable
         Return windowSnapshot.TotalCellCount >= Math.Max(1, totalCellThreshold) AndAlso
                windowSnapshot.RealizedRowCount <= rowCapacity AndAlso
                windowSnapshot.RealizedColumnCount <= columnCapacity AndAlso
-               windowSnapshot.RealizedCellCount <= rowCapacity * columnCapacity AndAlso
+               windowSnapshot.RealizedCellCount <= CLng(rowCapacity) * columnCapacity AndAlso
                windowSnapshot.CoversPartialMatrix
     End Function
 
