@@ -112,7 +112,7 @@ Namespace Components
             Get
                 ' Example: 3 columns times 4 cards per column gives 12. Both factors are at least
                 ' 1, so the result is at least 1.
-                Return RequestedColumnCapacity * RequestedCardCapacityPerColumn
+                Return CInt(Math.Min(CLng(RequestedColumnCapacity) * CLng(RequestedCardCapacityPerColumn), CLng(Integer.MaxValue)))
             End Get
         End Property
 
