@@ -129,13 +129,14 @@ Namespace Components
         End Function
 
         ''' <summary>
-        ''' Later items shift down but the selection index does not. Removing an item before the
-        ''' selection therefore makes it point at the next avatar. SelectedIndexChanged is raised
-        ''' even when the index is unchanged.
+        ''' Later items shift down and so does the selection index, so removing an item before the
+        ''' selection keeps the same avatar selected. SelectedIndexChanged is raised even when the
+        ''' index is unchanged.
         ''' </summary>
         Public Function RemoveAvatarAt(index As Integer) As DRAVOLIOAvatarGroup
             If index < 0 OrElse index >= _avatars.Count Then Return Me
             _avatars.RemoveAt(index)
+            If index < _selectedIndex Then _selectedIndex -= 1
             CloseOverflowSafe()
             NormalizeSelectionAfterCollectionChange()
             ResetPointerState()
