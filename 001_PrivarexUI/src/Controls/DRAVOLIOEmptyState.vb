@@ -451,9 +451,9 @@ Namespace Controls
             Dim y = bounds.Top - paint.FontMetrics.Ascent
 
             For Each line In lines
-                ' Drawing stops only when the baseline passes the bottom by more than one line
-                ' height, so one line may extend past the bounds.
-                If y > bounds.Bottom + lineHeight Then Exit For
+                ' Drawing stops at the first line whose top would lie at or below the bottom, so
+                ' one line may extend past the bounds but none lies wholly below them.
+                If y + paint.FontMetrics.Ascent >= bounds.Bottom Then Exit For
 
                 ' Empty lines are not drawn but still advance y, which keeps the spacing.
                 If Not String.IsNullOrEmpty(line) Then
