@@ -753,9 +753,9 @@ Namespace Rendering
             ' right-aligned.
             Dim textIsRtl As Boolean = DRAVOLIOToastVisualLifecyclePolicy.ResolveTextIsRtl(text, String.Empty)
             For i As Integer = 0 To lines.Count - 1
-                ' Text is not clipped. Drawing only stops once a baseline falls more than one line
+                ' Text is not clipped. Drawing stops at the first line whose top would lie at or
                 ' below the bounds.
-                If baselineY > bounds.Bottom + lineHeight Then
+                If baselineY + paint.FontMetrics.Ascent >= bounds.Bottom Then
                     Exit For
                 End If
 
