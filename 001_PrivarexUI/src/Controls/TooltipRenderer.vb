@@ -315,9 +315,9 @@ Namespace Controls
                 End If
 
                 y += lineHeight
-                ' Baselines may fall up to one line height below textRect.Bottom, and no clip is
-                ' applied here.
-                If y > textRect.Bottom + lineHeight Then
+                ' The next line is drawn only if its top lies above textRect.Bottom; it may still
+                ' extend below it, and no clip is applied here.
+                If y + paint.FontMetrics.Ascent >= textRect.Bottom Then
                     Exit For
                 End If
             Next
