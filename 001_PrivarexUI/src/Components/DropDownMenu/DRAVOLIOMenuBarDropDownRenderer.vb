@@ -117,7 +117,7 @@ Namespace Components.DropDownMenu
                 ' cannot leave its clip active for the next panel or the caller.
                 canvas.Save()
                 Try
-                    Dim clip As New SKRoundRect()
+                    Using clip As New SKRoundRect()
                     clip.SetRectRadii(pr,
                     {
                         New SKPoint(radius, radius),
@@ -126,6 +126,7 @@ Namespace Components.DropDownMenu
                         New SKPoint(radius, radius)
                     })
                     canvas.ClipRoundRect(clip, SKClipOperation.Intersect, antialias:=False)
+                    End Using
 
                     Dim scrollOffset As Single = m.GetScrollOffsetPx(level)
                     Dim contentTop As Single = pr.Top + itemPadY
