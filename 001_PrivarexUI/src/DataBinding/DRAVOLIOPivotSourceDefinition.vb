@@ -87,8 +87,7 @@ Friend NotInheritable Class DRAVOLIOPivotSourceDefinition
   ''' </summary>
   Private Shared Function NormalizeFieldName(ByVal value As String) As String
     ' This normalizer trims, turns CR/LF/tab into spaces, collapses repeated spaces and caps at 96
-    ' characters. Pivot records only trim and cap, so a name with inner tabs or double spaces
-    ' matches only if it is already in collapsed form.
+    ' characters. Pivot records normalize their field names the same way.
     Dim normalized As String = (If(value, String.Empty)).Trim()
     normalized = normalized.Replace(ControlChars.Cr, " "c).Replace(ControlChars.Lf, " "c).Replace(ControlChars.Tab, " "c)
     Do While normalized.Contains("  ")
