@@ -190,7 +190,7 @@ Namespace Controls
                     lines.Add(DRAVOLIOTextCore.FitEllipsis(rawLine.TrimEnd(), maxWidth, paint))
                 Next
 
-                ApplyFinalEllipsisIfNeeded(lines, maxWidth, paint, maxLines)
+                ApplyFinalEllipsisIfNeeded(lines, maxWidth, paint, maxLines, text, wordWrap)
                 Return lines
             End If
 
@@ -244,7 +244,7 @@ Namespace Controls
                 If currentLine.Length > 0 Then lines.Add(currentLine)
             Next
 
-            ApplyFinalEllipsisIfNeeded(lines, maxWidth, paint, maxLines)
+            ApplyFinalEllipsisIfNeeded(lines, maxWidth, paint, maxLines, text, wordWrap)
             Return lines
         End Function
 
@@ -263,13 +263,15 @@ Namespace Controls
 
         ''' <summary>
         ''' Trims the list to maxLines. Only when the list is exactly full is the last line passed
-        ''' through FitEllipsis again; shorter lists are left as they are.
+        ''' through FitEllipsis again, with an ellipsis added first when the text without a limit
+        ''' wraps to more lines; shorter lists are left as they are.
         ''' </summary>
-        Private Shared Sub ApplyFinalEllipsisIfNeeded(lines As List(Of String), maxWidth As Single, paint As SKPaint, maxLines As Integer)
+        Private Shared Sub ApplyFinalEllipsisIfNeeded(lines As List(Of String), maxWidth As Single, paint As SKPaint, maxLines As Integer, text As String, wordWrap As Boolean)
             If lines Is Nothing OrElse lines.Count = 0 OrElse maxLines <= 0 Then Return
             If lines.Count > maxLines Then lines.RemoveRange(maxLines, lines.Count - maxLines)
             If lines.Count <> maxLines Then Return
-            lines(lines.Count - 1) = DRAVOLIOTextCore.FitEllipsis(lines(lines.Count - 1), maxWidth, paint)
+            Dim truncated As Boolean = BuildWrappedLines(text, paint, maxWidth, wordWrap, 0).Count > maxLines
+            lines(lines.Count - 1) = DRAVOLIOTextCore.FitEllipsis(If(truncated, lines(lines.Count - 1) & ChrW(8230), lines(lines.Count - 1)), maxWidth, paint)
         End Sub
 
     End Class
