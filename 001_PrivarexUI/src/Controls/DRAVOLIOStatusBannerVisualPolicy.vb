@@ -175,10 +175,11 @@ Namespace Controls
 
             ' AddWrappedLine already stops at the limit, so this trim only guards that rule.
             If result.Count > lineLimit Then result.RemoveRange(lineLimit, result.Count - lineLimit)
-            ' Only a full last line is fitted, and it is shortened only when wider than the box,
-            ' as with a single overlong word.
+            ' Only a full last line is fitted. It gets an ellipsis when words were dropped past the
+            ' limit, and is shortened when wider than the box, as with a single overlong word.
             If result.Count = lineLimit AndAlso result.Count > 0 Then
-                result(result.Count - 1) = FitLastLine(result(result.Count - 1), paint, resolvedMaxWidth)
+                Dim truncated = String.Concat(result).Count(Function(c) Not Char.IsWhiteSpace(c)) < source.Count(Function(c) Not Char.IsWhiteSpace(c))
+                result(result.Count - 1) = FitLastLine(If(truncated, result(result.Count - 1) & ChrW(&H2026), result(result.Count - 1)), paint, resolvedMaxWidth)
             End If
 
             Return result
