@@ -836,6 +836,7 @@ Namespace Rendering
             End If
 
             Dim current As String = String.Empty
+            Dim truncated As Boolean = False
             Dim measureSession As DRAVOLIOTextWidthMeasureSession = DRAVOLIOTextWidthMeasureSession.ForPaint(paint)
             For i As Integer = 0 To words.Length - 1
                 Dim word As String = words(i)
@@ -857,6 +858,7 @@ Namespace Rendering
                 ' Stops reading words once the line cap is reached; the rest of the text is
                 ' dropped.
                 If lines.Count >= safeLines Then
+                    truncated = current.Length > 0 OrElse i < words.Length - 1
                     Exit For
                 End If
             Next
@@ -869,10 +871,10 @@ Namespace Rendering
                 lines.RemoveRange(safeLines, lines.Count - safeLines)
             End If
 
-            ' The last line at the cap goes through FitEllipsis, which shortens it only if it is
-            ' too wide.
+            ' The last line at the cap goes through FitEllipsis, which shortens it if it is too
+            ' wide. Dropped words add an ellipsis to it first.
             If lines.Count = safeLines AndAlso lines.Count > 0 Then
-                lines(lines.Count - 1) = FitEllipsis(lines(lines.Count - 1), measureSession, maxWidth)
+                lines(lines.Count - 1) = FitEllipsis(If(truncated, lines(lines.Count - 1) & ChrW(&H2026), lines(lines.Count - 1)), measureSession, maxWidth)
             End If
 
             Return lines
