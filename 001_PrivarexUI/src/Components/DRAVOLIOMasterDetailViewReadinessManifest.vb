@@ -181,9 +181,13 @@ Friend NotInheritable Class DRAVOLIOMasterDetailViewPolicy
             If candidate.Length > maxChars AndAlso current.Length > 0 Then
                 lines.Add(current)
                 current = word
-                ' Hitting maxLines drops the remaining words without an ellipsis. The word held in
-                ' current is also dropped by the count check after the loop.
-                If lines.Count >= maxLines Then Exit For
+                ' Hitting maxLines drops the remaining words, so the last kept line gets an
+                ' ellipsis. The word held in current is also dropped by the count check after the
+                ' loop.
+                If lines.Count >= maxLines Then
+                    lines(lines.Count - 1) &= ChrW(&H2026)
+                    Exit For
+                End If
             Else
                 current = candidate
             End If
