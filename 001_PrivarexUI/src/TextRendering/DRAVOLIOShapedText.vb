@@ -373,7 +373,7 @@ Namespace TextRendering
             Dim code As Integer = AscW(ch) And &HFFFF
             Return (code >= &H590 AndAlso code <= &H8FF) OrElse
                    (code >= &HFB1D AndAlso code <= &HFDFF) OrElse
-                   (code >= &HFE70 AndAlso code <= &HFEFF)
+                   (code >= &HFE70 AndAlso code < &HFEFF)
         End Function
 
         ''' <summary>
