@@ -136,7 +136,7 @@ Namespace Controls
 
                 If (code >= &H590 AndAlso code <= &H8FF) _
                     OrElse (code >= &HFB1D AndAlso code <= &HFDFF) _
-                    OrElse (code >= &HFE70 AndAlso code <= &HFEFF) Then
+                    OrElse (code >= &HFE70 AndAlso code < &HFEFF) Then
                     Return True
                 End If
             Next
