@@ -175,7 +175,7 @@ Namespace TextInput
                 Dim code As Integer = AscW(ch) And &HFFFF
                 If (code >= &H600 AndAlso code <= &H6FF) OrElse (code >= &H750 AndAlso code <= &H77F) OrElse
                    (code >= &H8A0 AndAlso code <= &H8FF) OrElse (code >= &HFB50 AndAlso code <= &HFDFF) OrElse
-                   (code >= &HFE70 AndAlso code <= &HFEFF) Then
+                   (code >= &HFE70 AndAlso code < &HFEFF) Then
                     Return True
                 End If
             Next
