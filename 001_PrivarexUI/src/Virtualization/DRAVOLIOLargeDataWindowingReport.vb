@@ -102,11 +102,12 @@ Friend NotInheritable Class DRAVOLIOLargeDataWindowingReport
     ''' </summary>
     Friend ReadOnly Property IsReady As Boolean
         Get
-            ' An empty catalog is never ready. The check compares counts rather than sets.
-            ' Duplicate bindings make the binding count exceed the de-duplicated proved count, so
-            ' ready stays False. Only Error findings block readiness.
+            ' An empty catalog is never ready. Duplicate bindings make the binding count exceed
+            ' the de-duplicated proved count, so ready stays False. Every binding id must also be
+            ' among the proved ids. Only Error findings block readiness.
             Return _bindings.Count > 0 AndAlso
                    _provedSurfaceIds.Count = _bindings.Count AndAlso
+                   _bindings.All(Function(binding) _provedSurfaceIds.Contains(binding.Id)) AndAlso
                    Not _findings.Any(Function(finding) finding.Severity = DRAVOLIOVirtualizationFindingSeverity.Error)
         End Get
     End Property
