@@ -252,9 +252,10 @@ Namespace Platform
 
             Dim flags As UInteger = SHGFI_ICON Or SHGFI_PIDL
 
-            ' Uses the same 20-pixel threshold as ResolveShgfiSizeFlag; only the small or large
-            ' system icon is available here.
-            If sizePx <= 20 Then
+            ' The caller passes the bucketed size, whose 32 bucket holds every size up to the
+            ' 20-pixel threshold of ResolveShgfiSizeFlag; only the small or large system icon is
+            ' available here.
+            If sizePx <= 32 Then
                 flags = flags Or SHGFI_SMALLICON
             Else
                 flags = flags Or SHGFI_LARGEICON
