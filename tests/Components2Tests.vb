@@ -71,9 +71,39 @@ Namespace Tests
         End Sub
 
         <Fact>
+        Public Sub DownInAListViewWithNothingSelectedSelectsTheFirstItem()
+            ConsumerAppTests.WithWindow(
+                Sub(app, window)
+                    Dim list = window.Controls.AddListView({"Alpha", "Beta", "Gamma"})
+                    window.Controls.LayoutPage(Sub(page) page.FullWidth(list))
+                    window.RefreshNow()
+                    window.Controls.Focus(list)
+
+                    Send(window, "OnKeyDown", New KeyEventArgs(Keys.Down))
+                    Assert.Equal(0, list.SelectedIndex)
+                End Sub)
+        End Sub
+
+        <Fact>
         Public Sub TimelineKeepsWarningStateAndDrawsUnknownStatesAsNormal()
             Assert.Equal(DRAVOLIOTimelineItemState.Warning, DRAVOLIOTimelineVisualPolicy.NormalizeState(DRAVOLIOTimelineItemState.Warning))
             Assert.Equal(DRAVOLIOTimelineItemState.Normal, DRAVOLIOTimelineVisualPolicy.NormalizeState(CType(99, DRAVOLIOTimelineItemState)))
+        End Sub
+
+        <Fact>
+        Public Sub TimelineKeepsTheSelectedItemWhenAnEarlierOneIsRemoved()
+            ConsumerAppTests.WithWindow(
+                Sub(app, window)
+                    Dim timeline = window.Controls.AddTimeline("Release")
+                    timeline.AddItem("Build").AddItem("Test").AddItem("Ship").AddItem("Announce")
+                    timeline.SelectedIndex = 2
+                    Dim raised As Integer = 0
+                    AddHandler timeline.SelectedIndexChanged, Sub(sender, e) raised += 1
+
+                    timeline.RemoveItemAt(0)
+                    Assert.Equal("Ship", timeline.GetItemTitle(timeline.SelectedIndex))
+                    Assert.Equal(1, raised)
+                End Sub)
         End Sub
 
         ''' <summary>
@@ -110,6 +140,26 @@ Namespace Tests
                     ' With the calendar gone, the next key reaches the picker rather than the calendar.
                     Send(window, "OnKeyDown", New KeyEventArgs(Keys.Right))
                     Assert.Equal(New Date?(New Date(2024, 5, 9)), picker.SelectedDate)
+                End Sub)
+        End Sub
+
+        <Fact>
+        Public Sub ReturnOnABreadcrumbActivatesItsSelectedCrumb()
+            ConsumerAppTests.WithWindow(
+                Sub(app, window)
+                    Dim crumbs = window.Controls.AddBreadcrumb({"Home", "Docs", "File"})
+                    window.Controls.LayoutPage(Sub(page) page.FullWidth(crumbs))
+                    window.RefreshNow()
+                    Dim raised As Integer = 0
+                    AddHandler crumbs.SelectedIndexChanged, Sub(sender, e) raised += 1
+
+                    ' Pointing at the first crumb and clicking selects it and gives the breadcrumb the keys.
+                    Dim x = crumbs.BoundsLogical.Left + 24, y = crumbs.BoundsLogical.MidY
+                    Send(window, "OnMouseMove", New MouseEventArgs(MouseButtons.None, 0, CInt(x * window.Dpi), CInt(y * window.Dpi), 0))
+                    Click(window, x, y)
+                    Assert.Equal(0, crumbs.SelectedIndex)
+                    Send(window, "OnKeyDown", New KeyEventArgs(Keys.Return))
+                    Assert.Equal(2, raised)
                 End Sub)
         End Sub
 
@@ -250,6 +300,45 @@ Namespace Tests
                     ' Rows 62 high start about 110 below the palette's top, in title order.
                     Click(window, palette.BoundsLogical.MidX, palette.BoundsLogical.Top + 200)
                     Assert.Equal("file.save", ran)
+                End Sub)
+        End Sub
+
+        <Fact>
+        Public Sub StepKeyOnANumberBeyondTheIntegerRangeStopsAtTheLargestInteger()
+            ConsumerAppTests.WithWindow(
+                Sub(app, window)
+                    Dim box = window.Controls.AddNumericTextBox()
+                    window.Controls.LayoutPage(Sub(page) page.FullWidth(box))
+                    window.RefreshNow()
+                    box.Text = "99999999999"
+                    window.Controls.Focus(box)
+
+                    Send(window, "OnKeyDown", New KeyEventArgs(Keys.Up))
+                    Assert.Equal(New Integer?(Integer.MaxValue), box.IntegerValue)
+                End Sub)
+        End Sub
+
+        <Fact>
+        Public Sub WheelOverACommandPaletteScrollsItsRows()
+            ConsumerAppTests.WithWindow(
+                Sub(app, window)
+                    Dim ran As String = Nothing
+                    Dim palette = window.Controls.AddCommandPalette("Commands")
+                    For i = 1 To 12
+                        Dim id = "command." & i.ToString("00")
+                        palette.AddCommand(id, "Command " & i.ToString("00"), Sub() ran = id)
+                    Next
+                    window.Controls.LayoutPage(Sub(page) page.FullWidth(palette))
+                    Dim painted = Date.UtcNow.AddMilliseconds(300)
+                    ConsumerAppTests.PumpUntil(Function() Date.UtcNow >= painted)
+
+                    ' One notch down moves the list by one row, so the top row is the second command.
+                    Dim x = CInt(palette.BoundsLogical.MidX * window.Dpi)
+                    Dim y = CInt((palette.BoundsLogical.Top + 140) * window.Dpi)
+                    Send(window, "OnMouseMove", New MouseEventArgs(MouseButtons.None, 0, x, y, 0))
+                    Send(window, "OnMouseWheel", New MouseEventArgs(MouseButtons.None, 0, x, y, -120))
+                    Click(window, palette.BoundsLogical.MidX, palette.BoundsLogical.Top + 140)
+                    Assert.Equal("command.02", ran)
                 End Sub)
         End Sub
 

@@ -43,6 +43,16 @@ Namespace Tests
         End Sub
 
         <Fact>
+        Public Sub PivotRecordFieldNamedWithATabIsFoundUnderTheDefinitionsName()
+            Dim definition As New Privarex.UI.DataBinding.DRAVOLIOPivotSourceDefinition("Region", "Quarter", "Net" & vbTab & "Sales")
+            Dim record = Privarex.UI.DataBinding.DRAVOLIOPivotSourceRecord.Create("North", "Q1", 42.0, "Region", "Quarter", "Net" & vbTab & "Sales")
+            Dim value As Object = Nothing
+
+            Assert.True(record.TryGetField(definition.ValueField, value))
+            Assert.Equal(42.0, value)
+        End Sub
+
+        <Fact>
         Public Sub LocalProviderListsFoldersAndFilesWithTheirKinds()
             Dim root As String = Path.Combine(Path.GetTempPath(), "components-tests-" & Guid.NewGuid().ToString("N"))
             Directory.CreateDirectory(Path.Combine(root, "Sub"))
@@ -90,6 +100,19 @@ Namespace Tests
             Assert.True(session.TryResolveCommitValue(value, validation))
             Assert.Equal(42, value)
             Assert.False(session.HasValidationError)
+        End Sub
+
+        <Fact>
+        Public Sub NumericSortKeepsNumbersInOrderAndPutsTextThatIsNotANumberAfterThem()
+            Dim view As New DRAVOLIODataView()
+            view.AddColumn("qty", "Quantity").ValueTypeCode = TypeCode.Int32
+            For Each value In New Object() {9, "12 kg", 10}
+                view.AddRow(value)
+            Next
+
+            view.SortByColumn("qty", DRAVOLIODataGridSortDirection.Ascending)
+
+            Assert.Equal({"9", "10", "12 kg"}, Enumerable.Range(0, view.VisibleRowCount).Select(Function(i) CStr(view.GetVisibleRow(i).GetValue("qty"))))
         End Sub
 
         <Fact>
@@ -192,6 +215,20 @@ Namespace Tests
                     Assert.Equal(3, palette.CommandCount)
                     palette.Query = "Open"
                     Assert.Equal("file.open", palette.SelectedCommandId)
+                End Sub)
+        End Sub
+
+        <Fact>
+        Public Sub ShortValidationSummaryScrollsToItsLastMessages()
+            ConsumerAppTests.WithWindow(
+                Sub(app, window)
+                    Dim summary = window.Controls.AddFormValidationSummary("Form")
+                    summary.AddMessage("Name", "Required").AddMessage("Email", "Invalid").AddMessage("Age", "Too low")
+                    ' 200 DIP leaves room for two message rows.
+                    summary.BoundsLogical = New SkiaSharp.SKRect(20, 20, 580, 220)
+
+                    Dim centre As New SkiaSharp.SKPoint(300 * window.Dpi, 120 * window.Dpi)
+                    Assert.True(ConsumerAppTests.PumpUntil(Function() summary.CanHandlePointerWheel(summary.Host.TryGetContext(), -120, centre)))
                 End Sub)
         End Sub
 

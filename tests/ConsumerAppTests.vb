@@ -72,6 +72,18 @@ Namespace Tests
         End Sub
 
         <Fact>
+        Public Sub NavigatingInOtherLetterCaseKeepsTheRegisteredPageId()
+            WithWindow(
+                Sub(app, window)
+                    window.Pages.RegisterPage("home", "Home", Sub(page) Return)
+                    window.Pages.RegisterPage("settings", "Settings", Sub(page) Return)
+
+                    window.Pages.NavigateTo("SETTINGS")
+                    Assert.Equal("settings", window.Pages.CurrentPageId)
+                End Sub)
+        End Sub
+
+        <Fact>
         Public Sub ClickMeShowsASuccessToastAndADialogThatCloses()
             WithWindow(
                 Sub(app, window)

@@ -101,6 +101,35 @@ Namespace Tests
         End Sub
 
         <Fact>
+        Public Sub FilePickerRenameThatOnlyChangesTheLetterCaseRenamesTheFolder()
+            Dim folder = Path.Combine(Path.GetTempPath(), "PrivarexUI.Tests." & Guid.NewGuid().ToString("N"))
+            Directory.CreateDirectory(Path.Combine(folder, "docs"))
+            Try
+                ConsumerAppTests.WithWindow(
+                    Sub(app, window)
+                        window.Services.FilePicker.ShowOpenFile("tests.picker", "Open File", folder)
+                        Dim picker = DirectCast(OpenFloatContent(Of DRAVOLIOFloatControlsContent)(window).Layer.GetSnapshot()(0), DRAVOLIOFilePickerControl)
+                        Assert.True(ConsumerAppTests.PumpUntil(Function() picker.Browser.Items.Count = 1))
+                        ' Keys reach the picker once its float has finished opening.
+                        Dim settled = Date.UtcNow.AddMilliseconds(500)
+                        ConsumerAppTests.PumpUntil(Function() Date.UtcNow >= settled)
+
+                        ' The rename starts with the whole name selected, so typing replaces it and Return
+                        ' commits.
+                        Assert.True(picker.BeginInlineRenameEntry(picker.Browser.Items(0)))
+                        For Each letter In "DOCS"
+                            RootHost(window).InputCore.KeyPress(New KeyPressEventArgs(letter))
+                        Next
+                        RootHost(window).InputCore.KeyDown(New KeyEventArgs(Keys.Enter))
+
+                        Assert.Equal({"DOCS"}, Directory.GetDirectories(folder).Select(Function(child) Path.GetFileName(child)))
+                    End Sub)
+            Finally
+                Directory.Delete(folder, True)
+            End Try
+        End Sub
+
+        <Fact>
         Public Sub ExplorerViewPreparedBeforeItIsShownListsItsFolder()
             Dim folder = Path.Combine(Path.GetTempPath(), "PrivarexUI.Tests." & Guid.NewGuid().ToString("N"))
             Directory.CreateDirectory(Path.Combine(folder, "docs"))

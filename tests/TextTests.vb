@@ -154,6 +154,21 @@ Namespace Tests
         End Sub
 
         <Fact>
+        Public Sub WrappedLineOfALargeDocumentStacksItsSegmentsInOrder()
+            Dim lines As New List(Of String)(Enumerable.Repeat("x", DRAVOLIOTextParagraphLayout.LargeDocumentWindowingThreshold))
+            lines(3) = "alpha beta gamma delta epsilon zeta eta theta iota kappa"
+            Dim document As DRAVOLIOTextMultilineDocument = DRAVOLIOTextMultilineDocument.FromText(String.Join(vbLf, lines), True)
+            Using paint As SKPaint = CreatePaint()
+                Dim layout As DRAVOLIOTextParagraphLayout = DRAVOLIOTextParagraphLayout.Create(document, New SKRect(0, 0, 120, 300), paint, 0, True, 0)
+                Dim tops As List(Of Single) = layout.Lines.Where(Function(line) line.LogicalLineIndex = 3).Select(Function(line) line.Bounds.Top).ToList()
+                Assert.True(tops.Count > 2)
+                For index As Integer = 1 To tops.Count - 1
+                    Assert.Equal(tops(0) + index * layout.LineHeight, tops(index), 2)
+                Next
+            End Using
+        End Sub
+
+        <Fact>
         Public Sub RequiredRuleRejectsBlankValues()
             Dim rule As DRAVOLIOFormValidationRule = DRAVOLIOFormValidationRule.Required("Needed")
             Assert.False(rule.Validate(Nothing))
