@@ -2,6 +2,7 @@ Imports System.Reflection
 Imports Privarex.UI.Application
 Imports Privarex.UI.Components
 Imports Privarex.UI.Controls
+Imports Privarex.UI.Layout
 Imports Privarex.UI.Theming
 Imports SkiaSharp
 
@@ -247,6 +248,26 @@ Namespace Tests
         End Sub
 
         <Fact>
+        Public Sub DashboardGridShowsAWidgetSelectedBeforeItsFirstPaint()
+            ConsumerAppTests.WithWindow(
+                Sub(app, window)
+                    Dim grid = window.Controls.AddDashboardGrid("Metrics")
+                    For i = 1 To 20
+                        grid.AddWidget("w" & i, "Metric " & i, i.ToString())
+                    Next
+                    grid.SelectWidget("w15")
+                    window.Controls.LayoutPage(Sub(page) page.FullWidth(grid, DRAVOLIOSize.Compact))
+                    Dim painted = Date.UtcNow.AddMilliseconds(300)
+                    ConsumerAppTests.PumpUntil(Function() Date.UtcNow >= painted)
+
+                    ' Three rows of three tiles about 110 high fit from about 66 below the top,
+                    ' ending at the selected w15, so the first tile is w7.
+                    Click(window, grid.BoundsLogical.Left + 150, grid.BoundsLogical.Top + 110)
+                    Assert.Equal("w7", grid.SelectedWidgetKey)
+                End Sub)
+        End Sub
+
+        <Fact>
         Public Sub ButtonAddedToADrawerTakesAClickOnceTheDrawerOpens()
             ConsumerAppTests.WithWindow(
                 Sub(app, window)
@@ -281,6 +302,26 @@ Namespace Tests
                     Dim card = frame.GetPixel(x, CInt((callout.BoundsLogical.Bottom - 6) * window.Dpi))
                     Dim below = frame.GetPixel(x, CInt((callout.BoundsLogical.Bottom + 20) * window.Dpi))
                     Assert.True(CInt(below.Red) - card.Red > 10)
+                End Sub)
+        End Sub
+
+        <Fact>
+        Public Sub ChartLegendShowsAnItemSelectedBeforeItsFirstPaint()
+            ConsumerAppTests.WithWindow(
+                Sub(app, window)
+                    Dim legend = window.Controls.AddChartLegend("Series")
+                    For i = 1 To 20
+                        legend.AddItem("k" & i, "Series " & i)
+                    Next
+                    legend.SelectItem("k15")
+                    window.Controls.LayoutPage(Sub(page) page.FullWidth(legend))
+                    Dim painted = Date.UtcNow.AddMilliseconds(300)
+                    ConsumerAppTests.PumpUntil(Function() Date.UtcNow >= painted)
+
+                    ' Three rows about 49 high fit from about 66 below the top, ending at the
+                    ' selected k15, so the first of them is k13.
+                    Click(window, legend.BoundsLogical.MidX, legend.BoundsLogical.Top + 85)
+                    Assert.Equal("k13", legend.SelectedItemKey)
                 End Sub)
         End Sub
 
@@ -339,6 +380,29 @@ Namespace Tests
                     Send(window, "OnMouseWheel", New MouseEventArgs(MouseButtons.None, 0, x, y, -120))
                     Click(window, palette.BoundsLogical.MidX, palette.BoundsLogical.Top + 140)
                     Assert.Equal("command.02", ran)
+                End Sub)
+        End Sub
+
+        <Fact>
+        Public Sub CommandPaletteShowsARowSelectedBeforeItsFirstPaint()
+            ConsumerAppTests.WithWindow(
+                Sub(app, window)
+                    Dim ran As String = Nothing
+                    Dim palette = window.Controls.AddCommandPalette("Commands")
+                    For i = 1 To 20
+                        Dim id = "command." & i.ToString("00")
+                        palette.AddCommand(id, "Command " & i.ToString("00"), Sub() ran = id)
+                    Next
+                    For i = 1 To 14
+                        palette.SelectNext()
+                    Next
+                    window.Controls.LayoutPage(Sub(page) page.FullWidth(palette))
+                    Dim painted = Date.UtcNow.AddMilliseconds(300)
+                    ConsumerAppTests.PumpUntil(Function() Date.UtcNow >= painted)
+
+                    ' Four rows fit, ending at the selected command 15, so the first row is command 12.
+                    Click(window, palette.BoundsLogical.MidX, palette.BoundsLogical.Top + 140)
+                    Assert.Equal("command.12", ran)
                 End Sub)
         End Sub
 
