@@ -3,7 +3,7 @@ Imports SkiaSharp
 
 Namespace Application
 
-    ' Phase 27-05 scene host for the layered border-window.
+    ' Scene host for the layered border-window.
     '
     ' Hosts the shared drawing surface components used by the border scene:
     '   - ThemeHost        : cached DRAVOLIOThemeContext for the current DPI
@@ -20,7 +20,7 @@ Namespace Application
     Friend NotInheritable Class DRAVOLIOLayeredSceneHost
         Implements IDisposable
 
-        ' Phase 29-09 D-08: callback shape for driving shared BorderWindowDrawHelper draw
+        ' Callback shape for driving shared BorderWindowDrawHelper draw
         ' logic onto the layered surface. Caller (BorderWindow) owns the helper instance.
         Friend Delegate Sub DrawSceneCallback(
             ByVal canvas As SKCanvas,
@@ -414,7 +414,7 @@ Namespace Application
         Private Sub DrawLayeredScene(ByVal canvas As SKCanvas, ByVal width As Integer, ByVal height As Integer)
             If canvas Is Nothing OrElse width <= 0 OrElse height <= 0 Then Return
 
-            ' Phase 29-09.1 hotfix: physical-bitmap-driven theme sync. Update
+            ' Physical-bitmap-driven theme sync. Update
             ' ThemeHost using the actual bitmap dimensions so the rendered
             ' background always matches the layered window bounds; this avoids
             ' the (width - 2*padding) DIP <-> physical-pixel round-trip drift
@@ -431,7 +431,7 @@ Namespace Application
             ' composites correctly. The embedded preview path remains unchanged.
             canvas.Clear(SKColors.Transparent)
 
-            ' Phase 29-09 D-08: delegate scene drawing to BorderWindow callback so
+            ' Delegates scene drawing to the BorderWindow callback so
             ' layered and preview paths share DrawStandardWindow byte-for-byte.
             _drawScene(canvas, width, height, ctx)
             ' Order sets the stacking: the scene callback first, controls over it, and scroll

@@ -811,7 +811,7 @@ Namespace Components
             Return DRAVOLIODashboardGridReadinessManifest.CreateDefault()
         End Function
 
-#Region "Phase 1 / Dashboard selection motion"
+#Region "Dashboard selection motion"
         Private _selectionMotionRunner As Motion.DRAVOLIOMotionTimelineRunner
         Private _selectionMotionFromIndex As Integer = -1
         Private _selectionMotionToIndex As Integer = -1
@@ -978,7 +978,7 @@ Namespace Components
 
 #End Region
 
-#Region "Phase 2 / Dashboard grid state + diagnostics contracts"
+#Region "Dashboard grid state + diagnostics contracts"
 
         ''' <summary>Creates the DashboardGrid state snapshot used by host save/restore layers.</summary>
         Public Function CreateLayoutSnapshot() As DRAVOLIODashboardGridLayoutSnapshot
@@ -1647,7 +1647,7 @@ Namespace Components
 
 
         ' Manual hosting remains an explicit DashboardGrid API. No hidden facade is exposed.
-#Region "Phase 2 / Dashboard widget hosting + scenario"
+#Region "Dashboard widget hosting + scenario"
         Private ReadOnly _hostedWidgetContent As New Dictionary(Of String, DRAVOLIOControlBase)(StringComparer.Ordinal)
         Private _hostedWidgetLifecycleGeneration As Integer
 

@@ -13,7 +13,7 @@ Imports SkiaSharp
 Namespace Controls
 
     ''' <summary>
-    ''' Phase 4 text-capable label primitive.
+    ''' Text-capable label primitive.
     '''
     ''' DRAVOLIOLabel owns text state and text layout invalidation while delegating
     ''' typography color to the existing theme typography surface. The component

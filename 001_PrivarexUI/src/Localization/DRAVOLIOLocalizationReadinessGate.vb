@@ -70,7 +70,7 @@ End Namespace
 Namespace Localization
 
     ''' <summary>
-    ''' Summarizes the Phase 6 localization foundation gate with coverage counts and actionable findings.
+    ''' Summarizes the localization foundation gate with coverage counts and actionable findings.
     ''' </summary>
     Friend NotInheritable Class DRAVOLIOLocalizationReadinessReport
 

@@ -1,5 +1,5 @@
 Namespace Verification
-    ''' <summary>Builds real-runtime snapshot targets for Phase 1-6 verification.</summary>
+    ''' <summary>Builds real-runtime snapshot targets for verification.</summary>
     Friend NotInheritable Class DRAVOLIORenderVerificationTargetCatalog
         Private Sub New()
         End Sub
