@@ -193,58 +193,57 @@ Friend NotInheritable Class DRAVOLIODiagnosticsQualityResidualReviewGate
         DRAVOLIOExceptionSilencer.ConfigureStrictness(False, False, False)
 
         Try
+            Dim strictDuringScope As Boolean = False
+            Dim restoredInsideScope As Boolean = False
+            Dim restoredAfterScope As Boolean
 
-        Dim strictDuringScope As Boolean = False
-        Dim restoredInsideScope As Boolean = False
-        Dim restoredAfterScope As Boolean
+            ' The arguments map to ThrowOnAnySwallowedException, ThrowOnLifecycleBreakingException and
+            ' TraceRepeatedBoundaryExceptions, as checked below.
+            Using New DRAVOLIORuntimeFaultStrictModeScope(True, False, True)
 
-        ' The arguments map to ThrowOnAnySwallowedException, ThrowOnLifecycleBreakingException and
-        ' TraceRepeatedBoundaryExceptions, as checked below.
-        Using New DRAVOLIORuntimeFaultStrictModeScope(True, False, True)
+                Dim duringScope As DRAVOLIORuntimeFaultStrictnessSnapshot = DRAVOLIOExceptionSilencer.CaptureStrictnessSnapshot()
 
-            Dim duringScope As DRAVOLIORuntimeFaultStrictnessSnapshot = DRAVOLIOExceptionSilencer.CaptureStrictnessSnapshot()
+                ' Returning inside Using still disposes the scope.
+                If duringScope Is Nothing Then
+                    Return False
+                End If
 
-            ' Returning inside Using still disposes the scope.
-            If duringScope Is Nothing Then
+                strictDuringScope = duringScope.ThrowOnAnySwallowedException AndAlso
+                                    Not duringScope.ThrowOnLifecycleBreakingException AndAlso
+                                    duringScope.TraceRepeatedBoundaryExceptions AndAlso
+                                    duringScope.StrictModeEnabled
+
+                If Not strictDuringScope Then
+                    Return False
+                End If
+
+            End Using
+
+            ' After disposal the switches must be back to the all-off state set above, not to the
+            ' captured baseline.
+            Dim insideAfterScope As DRAVOLIORuntimeFaultStrictnessSnapshot = DRAVOLIOExceptionSilencer.CaptureStrictnessSnapshot()
+
+            restoredInsideScope = insideAfterScope IsNot Nothing AndAlso
+                                  Not insideAfterScope.ThrowOnAnySwallowedException AndAlso
+                                  Not insideAfterScope.ThrowOnLifecycleBreakingException AndAlso
+                                  Not insideAfterScope.TraceRepeatedBoundaryExceptions
+
+            ' The baseline is reapplied before any early return, so a failed check does not leave
+            ' strictness switched off.
+            DRAVOLIOExceptionSilencer.ApplyStrictnessSnapshot(before)
+
+            If Not restoredInsideScope Then
                 Return False
             End If
 
-            strictDuringScope = duringScope.ThrowOnAnySwallowedException AndAlso
-                                Not duringScope.ThrowOnLifecycleBreakingException AndAlso
-                                duringScope.TraceRepeatedBoundaryExceptions AndAlso
-                                duringScope.StrictModeEnabled
+            Dim after As DRAVOLIORuntimeFaultStrictnessSnapshot = DRAVOLIOExceptionSilencer.CaptureStrictnessSnapshot()
+            restoredAfterScope = after IsNot Nothing AndAlso
+                                 after.ThrowOnAnySwallowedException = before.ThrowOnAnySwallowedException AndAlso
+                                 after.ThrowOnLifecycleBreakingException = before.ThrowOnLifecycleBreakingException AndAlso
+                                 after.TraceRepeatedBoundaryExceptions = before.TraceRepeatedBoundaryExceptions AndAlso
+                                 after.DiagnosticsDiskLoggingEnabled = before.DiagnosticsDiskLoggingEnabled
 
-            If Not strictDuringScope Then
-                Return False
-            End If
-
-        End Using
-
-        ' After disposal the switches must be back to the all-off state set above, not to the
-        ' captured baseline.
-        Dim insideAfterScope As DRAVOLIORuntimeFaultStrictnessSnapshot = DRAVOLIOExceptionSilencer.CaptureStrictnessSnapshot()
-
-        restoredInsideScope = insideAfterScope IsNot Nothing AndAlso
-                              Not insideAfterScope.ThrowOnAnySwallowedException AndAlso
-                              Not insideAfterScope.ThrowOnLifecycleBreakingException AndAlso
-                              Not insideAfterScope.TraceRepeatedBoundaryExceptions
-
-        ' The baseline is reapplied before any early return, so a failed check does not leave
-        ' strictness switched off.
-        DRAVOLIOExceptionSilencer.ApplyStrictnessSnapshot(before)
-
-        If Not restoredInsideScope Then
-            Return False
-        End If
-
-        Dim after As DRAVOLIORuntimeFaultStrictnessSnapshot = DRAVOLIOExceptionSilencer.CaptureStrictnessSnapshot()
-        restoredAfterScope = after IsNot Nothing AndAlso
-                             after.ThrowOnAnySwallowedException = before.ThrowOnAnySwallowedException AndAlso
-                             after.ThrowOnLifecycleBreakingException = before.ThrowOnLifecycleBreakingException AndAlso
-                             after.TraceRepeatedBoundaryExceptions = before.TraceRepeatedBoundaryExceptions AndAlso
-                             after.DiagnosticsDiskLoggingEnabled = before.DiagnosticsDiskLoggingEnabled
-
-        Return strictDuringScope AndAlso restoredInsideScope AndAlso restoredAfterScope
+            Return strictDuringScope AndAlso restoredInsideScope AndAlso restoredAfterScope
 
         Finally
             DRAVOLIOExceptionSilencer.ApplyStrictnessSnapshot(before)
