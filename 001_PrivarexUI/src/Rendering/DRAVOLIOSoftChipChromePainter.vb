@@ -151,25 +151,25 @@ Namespace Rendering
             ' Only the FX cache is refreshed here. The body shader is left as it was.
             EnsureSoftChipFxCache(r, dpi, spec)
             WithTranslatedLocalRect(canvas, r, Sub(lr)
-            WithClipRoundRect(canvas, lr, radius, Sub()
-                                                     ' Edge highlight uses SrcOver, sheen uses Screen and
-                                                     ' inner shade uses Multiply. The shared paint ends
-                                                     ' with no shader and SrcOver for the next user.
-                                                     PrepareChipFxPaint(SKBlendMode.SrcOver)
-                                                     _chipFx.Shader = _edgeHighlightShader
-                                                     canvas.DrawRoundRect(lr, radius, radius, _chipFx)
-                                                     PrepareChipFxPaint(SKBlendMode.Screen)
-                                                     _chipFx.Shader = _sheenShader
-                                                     ' The sheen shader is Nothing whenever SheenA is 0.
-                                                     If _sheenShader IsNot Nothing Then
-                                                         canvas.DrawRoundRect(lr, radius, radius, _chipFx)
-                                                     End If
-                                                     PrepareChipFxPaint(SKBlendMode.Multiply)
-                                                     _chipFx.Shader = _innerShadeShader
-                                                     canvas.DrawRoundRect(lr, radius, radius, _chipFx)
-                                                     _chipFx.Shader = Nothing
-                                                     _chipFx.BlendMode = SKBlendMode.SrcOver
-                                                 End Sub)
+                                                   WithClipRoundRect(canvas, lr, radius, Sub()
+                                                                                             ' Edge highlight uses SrcOver, sheen uses Screen and
+                                                                                             ' inner shade uses Multiply. The shared paint ends
+                                                                                             ' with no shader and SrcOver for the next user.
+                                                                                             PrepareChipFxPaint(SKBlendMode.SrcOver)
+                                                                                             _chipFx.Shader = _edgeHighlightShader
+                                                                                             canvas.DrawRoundRect(lr, radius, radius, _chipFx)
+                                                                                             PrepareChipFxPaint(SKBlendMode.Screen)
+                                                                                             _chipFx.Shader = _sheenShader
+                                                                                             ' The sheen shader is Nothing whenever SheenA is 0.
+                                                                                             If _sheenShader IsNot Nothing Then
+                                                                                                 canvas.DrawRoundRect(lr, radius, radius, _chipFx)
+                                                                                             End If
+                                                                                             PrepareChipFxPaint(SKBlendMode.Multiply)
+                                                                                             _chipFx.Shader = _innerShadeShader
+                                                                                             canvas.DrawRoundRect(lr, radius, radius, _chipFx)
+                                                                                             _chipFx.Shader = Nothing
+                                                                                             _chipFx.BlendMode = SKBlendMode.SrcOver
+                                                                                         End Sub)
                                                End Sub)
             DrawSoftChipCustomWashFx(canvas, r, radius, fxSpec)
             DrawSoftChipCustomInnerGlossFx(canvas, r, radius, fxSpec)
