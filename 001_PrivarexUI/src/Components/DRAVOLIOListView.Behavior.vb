@@ -455,8 +455,6 @@ Partial Public NotInheritable Class DRAVOLIOListView
         End If
 
         Dim current As Integer = SelectedIndex
-        ' With nothing selected, Down lands on the first selectable item and Up on the last.
-        If current < 0 Then current = -1
 
         Select Case keyCode
             Case Keys.Up
