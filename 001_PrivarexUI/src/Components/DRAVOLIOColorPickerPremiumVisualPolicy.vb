@@ -46,8 +46,8 @@ Friend NotInheritable Class DRAVOLIOColorPickerPremiumVisualPolicy
 
         ' The gap is at least 4 px. Below 18 px of usable width, a single full-width primary chip
         ' is returned, still valid.
-        Dim gified = Math.Max(4.0F, 7.0F * dpi)
-        Dim usable = previewRect.Width - gified
+        Dim gapPx = Math.Max(4.0F, 7.0F * dpi)
+        Dim usable = previewRect.Width - gapPx
         If usable < 18.0F Then
             Return New DRAVOLIOColorPickerPremiumPreviewRects() With {
                 .PrimaryRect = previewRect,
@@ -60,12 +60,12 @@ Friend NotInheritable Class DRAVOLIOColorPickerPremiumVisualPolicy
         ' Each chip gets half of width minus gap. For example, width 100 at dpi 1 gives a 7 px gap
         ' and 46.5 px per chip.
         Dim leftW = usable * 0.5F
-        Dim phRight = New SKRect(previewRect.Left, previewRect.Top, previewRect.Left + leftW, previewRect.Bottom)
-        Dim shRight = New SKRect(phRight.Right + gified, previewRect.Top, previewRect.Right, previewRect.Bottom)
+        Dim primaryRect = New SKRect(previewRect.Left, previewRect.Top, previewRect.Left + leftW, previewRect.Bottom)
+        Dim secondaryRect = New SKRect(primaryRect.Right + gapPx, previewRect.Top, previewRect.Right, previewRect.Bottom)
         Return New DRAVOLIOColorPickerPremiumPreviewRects() With {
-            .PrimaryRect = PixelSnap.SnapRectHalf(phRight),
-            .SecondaryRect = PixelSnap.SnapRectHalf(shRight),
-            .GapPx = gified,
+            .PrimaryRect = PixelSnap.SnapRectHalf(primaryRect),
+            .SecondaryRect = PixelSnap.SnapRectHalf(secondaryRect),
+            .GapPx = gapPx,
             .IsValid = True
         }
     End Function
