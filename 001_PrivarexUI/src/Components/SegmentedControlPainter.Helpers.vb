@@ -203,12 +203,12 @@ Namespace Components
 
                 ' Glow centre is at 38% of the height. The radius is max(0.55 * width, 0.82 *
                 ' height), so 100 x 30 gives max(55, 24.6) = 55.
-                Dim glorCx As Single = r.MidX
-                Dim glorCy As Single = r.Top + r.Height * 0.38F
-                Dim glorR As Single = System.Math.Max(r.Width * 0.55F, r.Height * 0.82F)
+                Dim glowCx As Single = r.MidX
+                Dim glowCy As Single = r.Top + r.Height * 0.38F
+                Dim glowRadius As Single = System.Math.Max(r.Width * 0.55F, r.Height * 0.82F)
                 Using shader As SKShader = SKShader.CreateRadialGradient(
-                    New SKPoint(glorCx, glorCy),
-                    glorR,
+                    New SKPoint(glowCx, glowCy),
+                    glowRadius,
                     New SKColor() {
                     ColorMath.Mix(DRAVOLIOAppThemeContracts.Foundation(app).Brand.BrandSilverSoft, SKColors.White, 0.18F).WithAlpha(CByte(18)),
                     ColorMath.Mix(DRAVOLIOAppThemeContracts.Foundation(app).Brand.BrandHighlight, DRAVOLIOAppThemeContracts.Foundation(app).Surface.MaterialWash, 0.32F).WithAlpha(CByte(6)),
