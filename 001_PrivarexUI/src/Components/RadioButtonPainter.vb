@@ -254,7 +254,7 @@ Namespace Components
 
             ' The ring is drawn 1 * dpi inside the bullet, using the ring color mixed 8% toward
             ' white at alpha 88.
-            Dim rbingOptions = New General.DRAVOLIOVisualInteractionOverlaySpec With {
+            Dim ringOverlaySpec = New General.DRAVOLIOVisualInteractionOverlaySpec With {
                 .FillEnabled = False,
                 .RingEnabled = True,
                 .Fill = SKColors.Transparent,
@@ -269,7 +269,7 @@ Namespace Components
                 canvas,
                 bulletRect,
                 contract,
-                rbingOptions,
+                ringOverlaySpec,
                 dpi,
                 0.0F,
                 0.0F,
