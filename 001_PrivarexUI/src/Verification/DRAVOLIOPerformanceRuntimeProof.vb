@@ -321,7 +321,7 @@ Namespace Verification
 
                 Dim verdict As DRAVOLIOPerformanceScenarioVerdict = ResolveVerdict(result)
                 Dim resolvedMessage As String = result.Message
-                Dim redisponibilityContract As DRAVOLIOPerformanceTargetedRemediationContract = ResolveRemediation(result.Scene, verdict, resolvedMessage, resolvedRemediations)
+                Dim remediationContract As DRAVOLIOPerformanceTargetedRemediationContract = ResolveRemediation(result.Scene, verdict, resolvedMessage, resolvedRemediations)
                 entries.Add(New DRAVOLIOPerformanceRuntimeProofBaselineEntry(
                     result.Scene.Kind,
                     result.Scene.ScenarioKind,
@@ -330,7 +330,7 @@ Namespace Verification
                     result.Scene.OperationName,
                     verdict,
                     resolvedMessage,
-                    redisponibilityContract))
+                    remediationContract))
             Next
 
             Return New DRAVOLIOPerformanceRuntimeProofBaselineReport(entries)
