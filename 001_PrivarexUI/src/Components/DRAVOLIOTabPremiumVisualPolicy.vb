@@ -252,19 +252,19 @@ Namespace Components
             Dim insetX As Single = Math.Max(2.0F, 2.5F * d)
             Dim insetY As Single = Math.Max(3.0F, 3.5F * d)
 
-            Dim pktR As SKRect = buttonR
-            pktR.Inflate(-PixelSnap.SnapHalf(insetX), -PixelSnap.SnapHalf(insetY))
+            Dim pocketR As SKRect = buttonR
+            pocketR.Inflate(-PixelSnap.SnapHalf(insetX), -PixelSnap.SnapHalf(insetY))
 
-            Dim side As Single = Math.Min(pktR.Width, pktR.Height)
+            Dim side As Single = Math.Min(pocketR.Width, pocketR.Height)
             ' If the inset collapses the rect, the shrunk rect is returned without squaring it.
             If side <= 1.0F Then
-                Return PixelSnap.SnapRectHalf(pktR)
+                Return PixelSnap.SnapRectHalf(pocketR)
             End If
 
             side = PixelSnap.SnapHalf(side)
 
-            Dim cx As Single = (pktR.Left + pktR.Right) * 0.5F
-            Dim cy As Single = (pktR.Top + pktR.Bottom) * 0.5F
+            Dim cx As Single = (pocketR.Left + pocketR.Right) * 0.5F
+            Dim cy As Single = (pocketR.Top + pocketR.Bottom) * 0.5F
 
             Dim squareR As New SKRect(cx - side * 0.5F,
                                       cy - side * 0.5F,
