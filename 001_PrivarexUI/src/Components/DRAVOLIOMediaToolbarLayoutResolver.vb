@@ -87,12 +87,12 @@ Namespace Components
             Dim heightPx = Min(44.0F * chromeUnitPx, Max(1.0F, stageRect.Height - edgeInsetPx * 2.0F))
             If heightPx <= 1.0F Then Return SKRect.Empty
             Dim safeGroupBreakCount = Max(0, Min(Max(0, safeActionCount - 1), groupBreakCount))
-            Dim echoedGapCount = Max(0, safeActionCount - 1 - safeGroupBreakCount)
+            Dim actionGapCount = Max(0, safeActionCount - 1 - safeGroupBreakCount)
             Dim horizontalPaddingPx = 12.0F * chromeUnitPx
             Dim availableWidthPx = stageRect.Width - edgeInsetPx * 2.0F
             Dim widthPx = Min(640.0F * chromeUnitPx, availableWidthPx)
-            Dim maxFloatingContentWidthPx = safeActionCount * 40.0F * chromeUnitPx + echoedGapCount * 2.0F * chromeUnitPx + safeGroupBreakCount * 9.0F * chromeUnitPx
-            Dim minFloatingContentWidthPx = safeActionCount * 32.0F * chromeUnitPx + echoedGapCount * 1.0F * chromeUnitPx + safeGroupBreakCount * 4.0F * chromeUnitPx
+            Dim maxFloatingContentWidthPx = safeActionCount * 40.0F * chromeUnitPx + actionGapCount * 2.0F * chromeUnitPx + safeGroupBreakCount * 9.0F * chromeUnitPx
+            Dim minFloatingContentWidthPx = safeActionCount * 32.0F * chromeUnitPx + actionGapCount * 1.0F * chromeUnitPx + safeGroupBreakCount * 4.0F * chromeUnitPx
             Dim minFloatingWidthPx = minFloatingContentWidthPx + horizontalPaddingPx * 2.0F
             ' Half a pixel of tolerance keeps rounding from hiding a toolbar that just fits.
             If widthPx < minFloatingWidthPx - 0.5F Then Return SKRect.Empty
