@@ -29,12 +29,12 @@ Namespace Composition
         ''' A null sequence gives an empty dock, and null entries are dropped. Each region's role,
         ''' not its position in the sequence, chooses its dock side.
         ''' </summary>
-        Friend Shared Function Regions(aregions As IEnumerable(Of DRAVOLIOScreenRegion),
+        Friend Shared Function Regions(screenRegions As IEnumerable(Of DRAVOLIOScreenRegion),
                                        Optional padding As DRAVOLIOLayoutThickness = Nothing) As IMASLayoutNode
             Dim items As New List(Of DRAVOLIOLayoutItem)()
 
-            If aregions IsNot Nothing Then
-                For Each region As DRAVOLIOScreenRegion In aregions
+            If screenRegions IsNot Nothing Then
+                For Each region As DRAVOLIOScreenRegion In screenRegions
                     If region IsNot Nothing Then
                         items.Add(region.ToLayoutItem())
                     End If
@@ -48,11 +48,11 @@ Namespace Composition
         ''' Creates an internal DockLayout-backed screen region layout. Regions stay
         ''' loose underneath and only their resolved bounds drive control positions.
         ''' </summary>
-        Friend Shared Function RegionLayout(aregions As IEnumerable(Of DRAVOLIOScreenRegion),
+        Friend Shared Function RegionLayout(screenRegions As IEnumerable(Of DRAVOLIOScreenRegion),
                                                    Optional padding As DRAVOLIOLayoutThickness = Nothing) As IMASLayoutNode
             ' The sequence is handed to the node as given, without the null filtering that Regions
             ' applies.
-            Return New DRAVOLIOScreenRegionLayoutNode(aregions, padding)
+            Return New DRAVOLIOScreenRegionLayoutNode(screenRegions, padding)
         End Function
 
         ''' <summary>
