@@ -231,11 +231,11 @@ Public NotInheritable Class DRAVOLIOAvatar
         Dim normalizedContext As DRAVOLIOSizeContext = DRAVOLIOIntrinsicControlSizeMetrics.EnsureContext(context)
         ' These sizes are fixed. The result does not depend on the name, initials or presence
         ' badge.
-        Dim minSize As New SKSize(44.0F, 44.0F)
-        Dim preferredSize As New SKSize(32.0F, 32.0F)
+        Dim preferredSize As New SKSize(44.0F, 44.0F)
+        Dim minSize As New SKSize(32.0F, 32.0F)
         Dim maxSize As New SKSize(56.0F, 56.0F)
-        Return DRAVOLIOSizeResolver.FromMeasured(minSize,
-                                           preferredSize,
+        Return DRAVOLIOSizeResolver.FromMeasured(preferredSize,
+                                           minSize,
                                            maxSize,
                                            intent,
                                            normalizedContext,
