@@ -203,10 +203,10 @@ Namespace Components
             ' Height is fixed at 52. Only the desired width depends on the avatar count and the
             ' cap.
             Dim desired As New SKSize(DRAVOLIOAvatarGroupLayoutPolicy.MeasureDesiredWidth(_avatars.Count, _maxVisible), 52.0F)
-            Dim measured As New SKSize(132.0F, 52.0F)
-            Dim minimum As New SKSize(Single.PositiveInfinity, 52.0F)
+            Dim minimum As New SKSize(132.0F, 52.0F)
+            Dim maximum As New SKSize(Single.PositiveInfinity, 52.0F)
             ' The 6/4 insets match the content inset in Render and the 12 in MeasureDesiredWidth.
-            Return DRAVOLIOSizeResolver.FromMeasured(desired, measured, minimum, intent, sizeContext, True, False, New DRAVOLIOLayoutInset(6.0F, 4.0F, 6.0F, 4.0F), DRAVOLIOLayoutInset.Empty, DRAVOLIOLayoutInset.Empty, False)
+            Return DRAVOLIOSizeResolver.FromMeasured(desired, minimum, maximum, intent, sizeContext, True, False, New DRAVOLIOLayoutInset(6.0F, 4.0F, 6.0F, 4.0F), DRAVOLIOLayoutInset.Empty, DRAVOLIOLayoutInset.Empty, False)
         End Function
 
         Private Shared Function CreateSizeContext(context As DRAVOLIOLayoutMeasureContext) As DRAVOLIOSizeContext
