@@ -38,8 +38,8 @@ Friend NotInheritable Class DRAVOLIOReducedMotionMutationDuringAnimationGate
         Using clock As New DRAVOLIOMotionFrameClock("reduced-motion-active-runner")
             Dim owner As New Object()
             Dim progressCount As Integer = 0
-            Dim completeCount As Integer = 0
-            Dim interruptCount As Integer = 0
+            Dim frameRequestCount As Integer = 0
+            Dim completionCount As Integer = 0
             Dim firstFrame As DRAVOLIOMotionFrame = Nothing
             Dim runner As DRAVOLIOMotionTimelineRunner = Nothing
 
@@ -59,21 +59,21 @@ Friend NotInheritable Class DRAVOLIOReducedMotionMutationDuringAnimationGate
                     owner,
                     "reduced-motion-active-runner",
                     activePlan,
-                    Sub() completeCount += 1,
+                    Sub() frameRequestCount += 1,
                     Sub(frame As DRAVOLIOMotionFrame)
                         progressCount += 1
                         ' This is overwritten on every progress call, so after the advance it
                         ' holds the latest frame rather than the first.
                         firstFrame = frame
                     End Sub,
-                    Sub(frame As DRAVOLIOMotionFrame) interruptCount += 1,
+                    Sub(frame As DRAVOLIOMotionFrame) completionCount += 1,
                     clock)
 
                 runner.Start()
-                ' Start is expected to give one progress frame and one completion call before any
+                ' Start is expected to give one progress frame and one frame request before any
                 ' advance.
                 If progressCount <> 1 Then Return False
-                If completeCount <> 1 Then Return False
+                If frameRequestCount <> 1 Then Return False
                 If clock.ActiveConsumerCount() <> 1 Then Return False
 
                 ' The mode changes while the runner is still registered on the clock.
@@ -89,12 +89,12 @@ Friend NotInheritable Class DRAVOLIOReducedMotionMutationDuringAnimationGate
                 If reducedFuturePlan.ShouldAnimate Then Return False
                 If reducedFuturePlan.EffectiveDurationMs <> 0 Then Return False
 
-                ' Under the new mode the running runner must keep ticking without interruption,
+                ' Under the new mode the running runner must keep ticking without completing,
                 ' and its frames must keep the original plan's duration.
                 If Not clock.AdvanceScheduledAnimations() Then Return False
                 If progressCount <= 1 Then Return False
-                If completeCount <= 1 Then Return False
-                If interruptCount <> 0 Then Return False
+                If frameRequestCount <= 1 Then Return False
+                If completionCount <> 0 Then Return False
                 If firstFrame Is Nothing Then Return False
                 If firstFrame.DurationMs <> activePlan.EffectiveDurationMs Then Return False
                 If clock.ActiveConsumerCount() <> 1 Then Return False
