@@ -1024,7 +1024,7 @@ Public NotInheritable Class DRAVOLIOComboBox
         DrawInteractionOverlay(canvas, app, rBase, dpi)
 
         Dim chevRc As SKRect = DRAVOLIOVisualPrimitivesPainter.ComputeChevronDownGlyphRect(rBase, dpi)
-        _primitives.DrawChevronDown_Nice(canvas, ctx, chevRc, dpi, Not Enabled)
+        _primitives.DrawChevronDown(canvas, ctx, chevRc, dpi, Not Enabled)
 
         DrawText(canvas, ctx, rBase, dpi, metricDpi)
     End Sub

@@ -182,11 +182,11 @@ Friend NotInheritable Class DRAVOLIOVisualPrimitivesPainter
                           rArrow.MidY + (arrowSize * 0.5F))
     End Function
 
-    Friend Sub DrawChevronDown_Nice(canvas As SKCanvas,
-                                    ctx As DRAVOLIOThemeContext,
-                                    glyphRect As SKRect,
-                                    dpi As Single,
-                                    isDisabled As Boolean)
+    Friend Sub DrawChevronDown(canvas As SKCanvas,
+                               ctx As DRAVOLIOThemeContext,
+                               glyphRect As SKRect,
+                               dpi As Single,
+                               isDisabled As Boolean)
         If _disposed Then Exit Sub
         ' A null canvas or context, or a theme with no input section, draws nothing and does not
         ' throw; only a disposed painter is checked first.
