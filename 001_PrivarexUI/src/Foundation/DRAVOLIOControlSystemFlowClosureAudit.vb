@@ -218,7 +218,7 @@ Friend NotInheritable Class DRAVOLIOControlSystemFlowClosureAudit
         ' A right-to-left culture with mirrored layout is the evidence sought. If ResolveCulture
         ' returns Nothing, closed is False instead of a null access.
         Dim culture As DRAVOLIOLocalizationCultureEntry = DRAVOLIOLocalization.ResolveCulture("ar-SA")
-        Dim closed As Boolean = readiness.ReadyForPhase6Foundation AndAlso
+        Dim closed As Boolean = readiness.IsReady AndAlso
                                 culture IsNot Nothing AndAlso
                                 culture.IsRightToLeft AndAlso
                                 culture.UsesMirroredLayout

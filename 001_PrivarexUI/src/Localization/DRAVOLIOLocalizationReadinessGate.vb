@@ -150,7 +150,7 @@ Namespace Localization
         ''' make this False even though Evaluate adds no finding for that. Warnings never block
         ''' readiness.
         ''' </summary>
-        Friend ReadOnly Property ReadyForPhase6Foundation() As Boolean
+        Friend ReadOnly Property IsReady() As Boolean
             Get
                 Return ErrorCount = 0 AndAlso CultureCount >= 3 AndAlso LocalizedStringCount >= 3 AndAlso FormatSampleCount >= CultureCount AndAlso ExpansionSampleCount >= 3 AndAlso HasRightToLeftCulture AndAlso HasMirroredLayoutCulture
             End Get
@@ -267,7 +267,7 @@ Namespace Localization
             End If
 
             ' Counts come from the snapshot. The readiness thresholds are applied separately by
-            ' ReadyForPhase6Foundation.
+            ' IsReady.
             Return New DRAVOLIOLocalizationReadinessReport(snapshot.CultureCount, snapshot.LocalizedStringCount, snapshot.FormatSampleCount, snapshot.ExpansionSampleCount, snapshot.HasRightToLeftCulture, snapshot.HasMirroredLayoutCulture, findings)
         End Function
 

@@ -182,7 +182,7 @@ Namespace Localization
                 Return
             End If
 
-            If Not report.ReadyForPhase6Foundation Then
+            If Not report.IsReady Then
                 findings.Add(DRAVOLIOLocalizationRuntimeOwnershipFinding.Error(
                     "DRAVOLIOLocalizationRuntimeOwnership.ReadinessBlocked",
                     "DRAVOLIOLocalizationReadinessGate",

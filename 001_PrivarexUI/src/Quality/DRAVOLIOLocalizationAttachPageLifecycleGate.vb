@@ -34,7 +34,7 @@ Friend NotInheritable Class DRAVOLIOLocalizationAttachPageLifecycleGate
             ' besides AttachPage.
             Return readiness IsNot Nothing AndAlso
                    snapshot IsNot Nothing AndAlso
-                   readiness.ReadyForPhase6Foundation _
+                   readiness.IsReady _
                    AndAlso snapshot.ReadyForProductLayer _
                    AndAlso ProbePublicGatewaySurfaceIsAttachOnly()
         Catch ex As Exception

@@ -54,7 +54,7 @@ Friend NotInheritable Class DRAVOLIORenderVerificationInventorySnapshotBuilder
         Dim motionReadiness As DRAVOLIOMotionReadinessReport = DRAVOLIOMotionSystem.EvaluateReadiness()
         Dim registeredSceneCount As Integer = DRAVOLIORenderVerificationShowcaseCapture.RegisteredSceneCount
         Dim themeStatus As String = If(themeReadiness.ReadyForPhase5Foundation, "Ready", "Review")
-        Dim localizationStatus As String = If(localizationReadiness.ReadyForPhase6Foundation, "Ready", "Review")
+        Dim localizationStatus As String = If(localizationReadiness.IsReady, "Ready", "Review")
         Dim motionStatus As String = If(motionReadiness.ReadyForCommercialFoundation, "Ready", "Review")
         ' This compares scenes against distinct components, not against scenarios. For example, 12
         ' scenes and 10 components gives Ready. With no components the count is 0 >= 0, so the
