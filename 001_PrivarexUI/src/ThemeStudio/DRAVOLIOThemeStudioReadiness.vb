@@ -71,7 +71,7 @@ Namespace ThemeStudio
         ''' 9 contrast checks. Checks the gate makes without a count here only count through
         ''' ErrorCount. Warnings never block readiness.
         ''' </summary>
-        Friend ReadOnly Property ReadyForPhase5Foundation As Boolean
+        Friend ReadOnly Property IsReady As Boolean
             Get
                 Return ErrorCount = 0 AndAlso
                        ThemeCount >= 3 AndAlso

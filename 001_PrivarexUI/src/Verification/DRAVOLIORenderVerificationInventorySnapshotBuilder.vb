@@ -53,7 +53,7 @@ Friend NotInheritable Class DRAVOLIORenderVerificationInventorySnapshotBuilder
         Dim localizationReadiness As DRAVOLIOLocalizationReadinessReport = DRAVOLIOLocalization.EvaluateReadiness()
         Dim motionReadiness As DRAVOLIOMotionReadinessReport = DRAVOLIOMotionSystem.EvaluateReadiness()
         Dim registeredSceneCount As Integer = DRAVOLIORenderVerificationShowcaseCapture.RegisteredSceneCount
-        Dim themeStatus As String = If(themeReadiness.ReadyForPhase5Foundation, "Ready", "Review")
+        Dim themeStatus As String = If(themeReadiness.IsReady, "Ready", "Review")
         Dim localizationStatus As String = If(localizationReadiness.IsReady, "Ready", "Review")
         Dim motionStatus As String = If(motionReadiness.ReadyForCommercialFoundation, "Ready", "Review")
         ' This compares scenes against distinct components, not against scenarios. For example, 12
