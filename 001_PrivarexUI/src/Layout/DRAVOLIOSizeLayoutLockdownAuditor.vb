@@ -212,9 +212,9 @@ Friend NotInheritable Class DRAVOLIOSizeLayoutLockdownAuditor
             Return
         End If
 
-        ' Only IsReadyForPhase7Lockdown decides the outcome; the counts are copied into the detail
+        ' Only IsReadyForLockdown decides the outcome; the counts are copied into the detail
         ' text. Closed gives e.g. "Total=25" and pending gives e.g. "Pending=3".
-        If report.IsReadyForPhase7Lockdown Then
+        If report.IsReadyForLockdown Then
             AddInfo(findings, DRAVOLIOSizeLayoutLockdownSurface.ControlMigration, "DRAVOLIOSizeLayout.MigrationClosed", "Final control migration audit has no pending controls.", "Total=" & report.TotalItems.ToString())
         Else
             AddError(findings, DRAVOLIOSizeLayoutLockdownSurface.ControlMigration, "DRAVOLIOSizeLayout.PendingControls", "Some controls are still pending DRAVOLIOSize/DRAVOLIOLayout migration.", "Pending=" & report.PendingItems.ToString())

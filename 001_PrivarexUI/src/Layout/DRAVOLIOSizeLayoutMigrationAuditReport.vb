@@ -43,7 +43,7 @@ Namespace Layout
         ''' <summary>
         ''' Ready when there is at least one row and none is pending migration.
         ''' </summary>
-        Friend ReadOnly Property IsReadyForPhase7Lockdown As Boolean
+        Friend ReadOnly Property IsReadyForLockdown As Boolean
             Get
                 Return TotalItems > 0 AndAlso PendingItems = 0
             End Get

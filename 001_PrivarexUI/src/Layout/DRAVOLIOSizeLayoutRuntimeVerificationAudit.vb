@@ -323,7 +323,7 @@ Namespace Layout
 
             probeCount += 1
             Dim migrationAudit = DRAVOLIOSizeLayoutMigrationAuditor.AuditFinalControlMigration()
-            If migrationAudit Is Nothing OrElse Not migrationAudit.IsReadyForPhase7Lockdown Then
+            If migrationAudit Is Nothing OrElse Not migrationAudit.IsReadyForLockdown Then
                 AddError(findings, DRAVOLIOSizeLayoutRuntimeVerificationFindingKind.MigrationClosure, "DRAVOLIOSizeLayout.Runtime.Migration", "Size/Layout control migration audit is not ready for lockdown. Pending items: " & CStr(If(migrationAudit Is Nothing, "unknown", migrationAudit.PendingItems.ToString(CultureInfo.InvariantCulture))) & ".")
             End If
 
