@@ -81,7 +81,7 @@ Namespace Controls
         ''' Advances the visible toasts by deltaMs; True when any of them changed.
         ''' </summary>
         Friend Function Tick(deltaMs As Integer, previousFrameMs As Double, maxVisible As Integer) As Boolean
-            Dim stepMs = Math.Max(0.0R, CDbl(deltaMs))
+            Dim stepMs = Math.Max(0.0R, deltaMs)
             If stepMs <= 0.0R Then stepMs = Math.Max(0.0R, previousFrameMs)
             Dim moved = False
             Dim visible = Math.Min(_items.Count, Math.Max(1, maxVisible))

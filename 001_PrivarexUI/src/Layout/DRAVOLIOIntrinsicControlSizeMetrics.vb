@@ -553,7 +553,7 @@ Namespace Layout
             Else
                 columns = Math.Max(1, Math.Min(count, CInt(Math.Floor((availableSize.Width - 16.0F + 8.0F) / 128.0F))))
             End If
-            Dim rows As Integer = CInt(Math.Ceiling(count / CDbl(columns)))
+            Dim rows As Integer = CInt(Math.Ceiling(count / columns))
             Return New SKSize(columns * 128.0F - 8.0F + 16.0F, rows * 104.0F - 8.0F + 16.0F)
         End Function
 

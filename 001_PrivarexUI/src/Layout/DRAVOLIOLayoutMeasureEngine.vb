@@ -198,7 +198,7 @@ Namespace Layout
             If children.Count = 0 Then Return SKSize.Empty
             Dim tile As SKSize = ResolveTileSize(node, children)
             Dim columns As Integer = ResolveTileColumns(node, inner.Width, tile.Width, children.Count)
-            Dim rows As Integer = CInt(Math.Ceiling(children.Count / CDbl(columns)))
+            Dim rows As Integer = CInt(Math.Ceiling(children.Count / columns))
             Return New SKSize(tile.Width * columns + node.Spacing * (columns - 1), tile.Height * rows + node.Spacing * (rows - 1))
         End Function
 

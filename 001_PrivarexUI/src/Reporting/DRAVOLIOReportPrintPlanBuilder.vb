@@ -78,7 +78,7 @@ Namespace Reporting
             page.Add(DRAVOLIOReportPrintElementKind.PageTitle)
             y += TitleHeightPx
 
-            Dim paragraphLines As Integer = Math.Max(1, CInt(Math.Ceiling(paragraph.Trim().Length / CDbl(ParagraphCharsPerLine))))
+            Dim paragraphLines As Integer = Math.Max(1, CInt(Math.Ceiling(paragraph.Trim().Length / ParagraphCharsPerLine)))
             page.Add(DRAVOLIOReportPrintElementKind.Paragraph)
             y += paragraphLines * ParagraphLineHeightPx
 

@@ -197,9 +197,9 @@ Namespace Values
         ''' <summary>Converts OKLCH back to sRGB with the given alpha; out-of-gamut channels are clamped.</summary>
         Friend Shared Function FromOklch(lch As OklchColor, alpha As Byte) As SKColor
             Dim hr = lch.H * Math.PI / 180.0R
-            Dim c = Math.Max(0.0R, CDbl(lch.C))
+            Dim c = Math.Max(0.0R, lch.C)
             Dim lab As New OklabColor With {
-                .L = Math.Max(0.0R, Math.Min(1.0R, CDbl(lch.L))),
+                .L = Math.Max(0.0R, Math.Min(1.0R, lch.L)),
                 .A = c * Math.Cos(hr),
                 .B = c * Math.Sin(hr)}
             Return FromOklab(lab, alpha)

@@ -30,7 +30,7 @@ Namespace Verification
         ''' <summary>Differing pixels over all pixels; 0 when there are no pixels.</summary>
         Friend ReadOnly Property DifferenceRatio As Double
             Get
-                Return If(PixelCount = 0, 0.0R, CDbl(DifferentPixelCount) / CDbl(PixelCount))
+                Return If(PixelCount = 0, 0.0R, DifferentPixelCount / PixelCount)
             End Get
         End Property
 

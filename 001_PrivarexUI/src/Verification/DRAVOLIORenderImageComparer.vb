@@ -37,7 +37,7 @@ Namespace Verification
                                                      If delta > effective.ChannelTolerance Then differentPixels += 1
                                                  End Sub)
 
-            Dim ratio As Double = If(pixelCount = 0, 0.0R, CDbl(differentPixels) / CDbl(pixelCount))
+            Dim ratio As Double = If(pixelCount = 0, 0.0R, differentPixels / pixelCount)
             If differentPixels = 0 OrElse ratio <= effective.MaxDifferentPixelRatio Then
                 Return New DRAVOLIORenderDiffResult(scenario, DRAVOLIORenderVerificationOutcome.Passed, pixelCount, differentPixels, maxDelta, effective, "Screenshot matches approved baseline.")
             End If
