@@ -15,17 +15,17 @@ with_display() {
 case "${1:-test}" in
   test)
     build tests/PrivarexUI.Tests.vbproj
-    build 002_PrivarexUIMinimalConsumerApp/src/PrivarexUIMinimalConsumerApp.csproj
-    build 003_part/src/PrivarexUIPackedConsumerProbe.csproj
+    build Privarex.UI.MinimalConsumerApp/PrivarexUIMinimalConsumerApp.csproj
+    build PrivarexUIPackedConsumerProbe/PrivarexUIPackedConsumerProbe.csproj
     (cd tests/bin/Release/net48 && with_display mono "$packages/xunit.runner.console/2.9.3/tools/net48/xunit.console.exe" PrivarexUI.Tests.dll)
     ;;
   app)
-    build 002_PrivarexUIMinimalConsumerApp/src/PrivarexUIMinimalConsumerApp.csproj
-    with_display mono 002_PrivarexUIMinimalConsumerApp/src/bin/Release/net48/PrivarexUIMinimalConsumerApp.exe
+    build Privarex.UI.MinimalConsumerApp/PrivarexUIMinimalConsumerApp.csproj
+    with_display mono Privarex.UI.MinimalConsumerApp/bin/Release/net48/PrivarexUIMinimalConsumerApp.exe
     ;;
   probe)
-    build 003_part/src/PrivarexUIPackedConsumerProbe.csproj
-    mono 003_part/src/bin/Release/net48/PrivarexUIPackedConsumerProbe.exe
+    build PrivarexUIPackedConsumerProbe/PrivarexUIPackedConsumerProbe.csproj
+    mono PrivarexUIPackedConsumerProbe/bin/Release/net48/PrivarexUIPackedConsumerProbe.exe
     ;;
   *) echo "usage: ./run.sh test | app | probe" >&2; exit 2 ;;
 esac

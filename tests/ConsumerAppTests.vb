@@ -8,7 +8,7 @@ Imports Privarex.UI.Output
 Namespace Tests
 
     ''' <summary>
-    ''' The consumer app's jobs, through the calls its MainForm makes (002_PrivarexUIMinimalConsumerApp).
+    ''' The consumer app's jobs, through the calls its MainForm makes (Privarex.UI.MinimalConsumerApp).
     ''' </summary>
     Public Class ConsumerAppTests
 

@@ -4,7 +4,7 @@ Imports Privarex.UI.Diagnostics
 Namespace Tests
 
     ''' <summary>
-    ''' The packed consumer probe's diagnostics read (003_part), after a fault is recorded.
+    ''' The packed consumer probe's diagnostics read (PrivarexUIPackedConsumerProbe), after a fault is recorded.
     ''' </summary>
     Public Class ProbeTests
 
