@@ -277,18 +277,9 @@ Namespace Platform
 
             If request Is Nothing Then Return SHGFI_LARGEICON
 
-            Dim dpi As Single = request.Dpi
-
-            If dpi <= 0.0F OrElse Single.IsNaN(dpi) OrElse Single.IsInfinity(dpi) Then dpi = 1.0F
-
-            Dim sizeDip As Single = request.SizeDip
-
-            If sizeDip <= 0.0F OrElse Single.IsNaN(sizeDip) OrElse Single.IsInfinity(sizeDip) Then sizeDip = 32.0F
-
-            Dim pixelSize As Integer = CInt(Math.Ceiling(CDbl(sizeDip * dpi)))
-
-            ' Twenty pixels is the same threshold used in GetIconFromShellIdList.
-            If pixelSize <= 20 Then Return SHGFI_SMALLICON
+            ' The 32 bucket of ResolveIconPixelSize holds every raw size up to 20 pixels, the same
+            ' threshold GetIconFromShellIdList uses.
+            If ResolveIconPixelSize(request) <= 32 Then Return SHGFI_SMALLICON
 
             Return SHGFI_LARGEICON
 
