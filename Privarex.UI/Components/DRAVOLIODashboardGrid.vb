@@ -1032,14 +1032,7 @@ Namespace Components
 
             ' Hosted content whose widget key is gone is released back to the caller.
             For Each hostedKey In New List(Of String)(_hostedWidgetContent.Keys)
-                If Not _widgetIndexByKey.ContainsKey(hostedKey) Then
-                    Dim orphan = _hostedWidgetContent(hostedKey)
-                    _hostedWidgetContent.Remove(hostedKey)
-                    If orphan IsNot Nothing Then
-                        UnregisterChild(orphan)
-                    End If
-                    _hostedWidgetLifecycleGeneration += 1
-                End If
+                If Not _widgetIndexByKey.ContainsKey(hostedKey) Then UnhostWidgetContent(hostedKey)
             Next
 
             _title = DRAVOLIODashboardGridPolicy.NormalizeTitle(snapshot.Title)
