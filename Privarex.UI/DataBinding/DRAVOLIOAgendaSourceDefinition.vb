@@ -98,7 +98,7 @@ Friend NotInheritable Class DRAVOLIOAgendaSourceDefinition
   ''' <summary>
   ''' Normalizes a field name for dictionary-based row lookup.
   ''' </summary>
-  Private Shared Function NormalizeFieldName(ByVal value As String) As String
+  Friend Shared Function NormalizeFieldName(ByVal value As String) As String
     ' Example: "  Start" & vbTab & "Time  " becomes "Start Time". The name is trimmed, CR/LF/tab
     ' become spaces, and runs of spaces collapse to one.
     Dim normalized As String = (If(value, String.Empty)).Trim()

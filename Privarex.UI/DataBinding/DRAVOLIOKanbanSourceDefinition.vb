@@ -112,7 +112,7 @@ Friend NotInheritable Class DRAVOLIOKanbanSourceDefinition
   ''' <summary>
   ''' Normalizes a field name for dictionary-based row lookup.
   ''' </summary>
-  Private Shared Function NormalizeFieldName(ByVal value As String) As String
+  Friend Shared Function NormalizeFieldName(ByVal value As String) As String
     ' Example: "Due" & vbCrLf & "Date" becomes "Due Date". CR and LF each turn into a space, and
     ' the resulting double space collapses to one. The result is then capped at 96 characters.
     Dim normalized As String = (If(value, String.Empty)).Trim()

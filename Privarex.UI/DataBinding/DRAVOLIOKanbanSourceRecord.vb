@@ -82,15 +82,8 @@ Friend NotInheritable Class DRAVOLIOKanbanSourceRecord
   ''' Normalizes a field name for dictionary-based row lookup.
   ''' </summary>
   Private Shared Function NormalizeFieldName(ByVal value As String) As String
-    ' Trims, turns CR/LF/tab into spaces, collapses repeated spaces and caps at 96 characters, as
-    ' DRAVOLIOKanbanSourceDefinition does.
-    Dim normalized As String = (If(value, String.Empty)).Trim()
-    normalized = normalized.Replace(ControlChars.Cr, " "c).Replace(ControlChars.Lf, " "c).Replace(ControlChars.Tab, " "c)
-    Do While normalized.Contains("  ")
-      normalized = normalized.Replace("  ", " ")
-    Loop
-    If normalized.Length > 96 Then normalized = normalized.Substring(0, 96)
-    Return normalized
+    ' DRAVOLIOKanbanSourceDefinition's normalizer, so both sides name a field alike.
+    Return DRAVOLIOKanbanSourceDefinition.NormalizeFieldName(value)
   End Function
 End Class
 End Namespace

@@ -85,7 +85,7 @@ Friend NotInheritable Class DRAVOLIOPivotSourceDefinition
   ''' <summary>
   ''' Normalizes a field name for dictionary-based row lookup.
   ''' </summary>
-  Private Shared Function NormalizeFieldName(ByVal value As String) As String
+  Friend Shared Function NormalizeFieldName(ByVal value As String) As String
     ' This normalizer trims, turns CR/LF/tab into spaces, collapses repeated spaces and caps at 96
     ' characters. Pivot records normalize their field names the same way.
     Dim normalized As String = (If(value, String.Empty)).Trim()

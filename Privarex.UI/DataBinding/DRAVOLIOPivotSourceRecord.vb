@@ -72,15 +72,8 @@ Friend NotInheritable Class DRAVOLIOPivotSourceRecord
   ''' Normalizes a field name for dictionary-based row lookup.
   ''' </summary>
   Private Shared Function NormalizeFieldName(ByVal value As String) As String
-    ' Trims, turns CR/LF/tab into spaces, collapses repeated spaces and caps at 96 characters, as
-    ' DRAVOLIOPivotSourceDefinition does, so both sides name a field alike.
-    Dim normalized As String = (If(value, String.Empty)).Trim()
-    normalized = normalized.Replace(ControlChars.Cr, " "c).Replace(ControlChars.Lf, " "c).Replace(ControlChars.Tab, " "c)
-    Do While normalized.Contains("  ")
-      normalized = normalized.Replace("  ", " ")
-    Loop
-    If normalized.Length > 96 Then normalized = normalized.Substring(0, 96)
-    Return normalized
+    ' DRAVOLIOPivotSourceDefinition's normalizer, so both sides name a field alike.
+    Return DRAVOLIOPivotSourceDefinition.NormalizeFieldName(value)
   End Function
 End Class
 End Namespace
