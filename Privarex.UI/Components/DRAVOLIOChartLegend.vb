@@ -349,12 +349,10 @@ Namespace Components
             ' This count is set only during paint, yet the wheel, keyboard and SetSelectedIndex
             ' read it between paints. Until the first paint it holds its initial 5.
             _lastVisibleCount = Math.Min(plan.MaxVisibleItems, possibleRows)
-            ' A new visible count brings the selection back into view; otherwise the top row is
-            ' only clamped, so a wheel scroll stays.
+            ' A new visible count brings the selection back into view; otherwise the top row keeps
+            ' the clamp NormalizeViewState gave it, so a wheel scroll stays.
             If _lastVisibleCount <> previousVisibleCount Then
                 _topIndex = DRAVOLIOChartLegendPolicy.EnsureVisibleIndex(_selectedIndex, _topIndex, _items.Count, _lastVisibleCount)
-            Else
-                _topIndex = Math.Max(0, Math.Min(_topIndex, ResolveItemViewportMaxTop()))
             End If
 
             For row As Integer = 0 To Math.Min(_lastVisibleCount, _items.Count - _topIndex) - 1

@@ -694,11 +694,9 @@ Partial Public NotInheritable Class DRAVOLIOPivotTable
         Dim previousRowViewportCapacity = _rowViewportCapacity
         _rowViewportCapacity = Math.Max(1, Math.Min(plan.MaxVisibleRows, visibleCapacity))
         ' A new capacity brings the selected row back into view; otherwise the top row stays where
-        ' the wheel left it.
+        ' the wheel left it, as clamped by NormalizeViewState above.
         If _rowViewportCapacity <> previousRowViewportCapacity Then
             _topRowIndex = DRAVOLIOPivotTablePolicy.EnsureVisibleIndex(GetSelectedRowIndex(), _topRowIndex, _rows.Count, _rowViewportCapacity)
-        Else
-            _topRowIndex = Math.Max(0, Math.Min(_topRowIndex, ResolveRowViewportMaxTop()))
         End If
         ' Near the end of the list, fewer rows than the capacity are drawn.
         Dim visibleRowCount = Math.Min(_rowViewportCapacity, _rows.Count - _topRowIndex)
