@@ -450,10 +450,7 @@ Friend NotInheritable Class DRAVOLIOLayoutApplier
             UnregisterOwner(ownedControl)
         Next
         _owned.Clear()
-
-        If _owned.Count = 0 Then
-            _ownershipByControl.Clear()
-        End If
+        _ownershipByControl.Clear()
     End Sub
 
 End Class
