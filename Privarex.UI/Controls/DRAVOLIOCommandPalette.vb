@@ -286,7 +286,7 @@ Namespace Controls
             ' registry, the id is only dropped from the bound set.
             If ReferenceEquals(_activeRegistry, _ownedRegistry) Then
                 _ownedRegistry.ReleaseRegisteredCommand(normalizedCommandId)
-            ElseIf _boundCommandIds.Remove(normalizedCommandId) AndAlso _boundCommandIds.Count = 0 Then
+            ElseIf _boundCommandIds.Count = 1 AndAlso _boundCommandIds.Contains(normalizedCommandId) Then
                 _boundFilterEmptied = True
             End If
             _boundCommandIds.Remove(normalizedCommandId)
