@@ -415,15 +415,7 @@ Namespace Controls
 
             Dim rendered = String.Join(" ", lines).Trim()
             Dim source = sourceText.Replace(vbCrLf, " ").Replace(vbCr, " ").Replace(vbLf, " ").Trim()
-            Return CountNonWhitespace(source) > CountNonWhitespace(rendered)
-        End Function
-
-        Private Shared Function CountNonWhitespace(value As String) As Integer
-            Dim count = 0
-            For Each ch In value
-                If Not Char.IsWhiteSpace(ch) Then count += 1
-            Next
-            Return count
+            Return source.Count(Function(c) Not Char.IsWhiteSpace(c)) > rendered.Count(Function(c) Not Char.IsWhiteSpace(c))
         End Function
 
         Private Shared Function ResolveLineHeightPx(p As SkiaSharp.SKPaint) As Single
