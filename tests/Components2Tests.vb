@@ -193,6 +193,40 @@ Namespace Tests
         End Sub
 
         <Fact>
+        Public Sub PickerPopupClosedByAClickOutsideLeavesTheFieldDrawnAsBefore()
+            ConsumerAppTests.WithWindow(
+                Sub(app, window)
+                    Dim datePicker = window.Controls.AddDatePicker(New Date(2024, 5, 10))
+                    Dim timePicker = window.Controls.AddTimePicker(New TimeSpan(9, 30, 0))
+                    window.Controls.LayoutPage(Sub(page) page.FullWidth(datePicker).FullWidth(timePicker))
+                    Dim frame As SKBitmap = Nothing
+                    Dim host = window.OwnerForm.Controls.OfType(Of SkiaSharp.Views.Desktop.SKGLControl)().Single()
+                    AddHandler host.PaintSurface, Sub(sender, e) frame = SKBitmap.FromImage(e.Surface.Snapshot())
+                    ' The pixels across a field's left edge, where a focused field draws its ring.
+                    Dim edge = Function(picker As DRAVOLIOControlBase) As String
+                                   frame = Nothing
+                                   window.RefreshNow()
+                                   ConsumerAppTests.PumpUntil(Function() frame IsNot Nothing)
+                                   Return String.Join(" ", From dx In Enumerable.Range(-2, 5)
+                                                           Select frame.GetPixel(CInt(picker.BoundsLogical.Left * window.Dpi) + dx, CInt(picker.BoundsLogical.MidY * window.Dpi)))
+                               End Function
+                    Dim openThenClickOutside = Sub(picker As DRAVOLIOControlBase)
+                                                   Click(window, picker.BoundsLogical.MidX, picker.BoundsLogical.MidY)
+                                                   Click(window, picker.BoundsLogical.Right + 8, picker.BoundsLogical.Bottom + 100)
+                                               End Sub
+                    Dim dateBefore = edge(datePicker)
+                    Dim timeBefore = edge(timePicker)
+
+                    ' Each picker keeps the keyboard focus until the other one takes it.
+                    openThenClickOutside(datePicker)
+                    openThenClickOutside(timePicker)
+                    Assert.Equal(dateBefore, edge(datePicker))
+                    openThenClickOutside(datePicker)
+                    Assert.Equal(timeBefore, edge(timePicker))
+                End Sub)
+        End Sub
+
+        <Fact>
         Public Sub SplitButtonAndGridHeaderMenusTakeArrowKeysAndReturn()
             ConsumerAppTests.WithWindow(
                 Sub(app, window)

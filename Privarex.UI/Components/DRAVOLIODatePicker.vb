@@ -770,7 +770,8 @@ Public NotInheritable Class DRAVOLIODatePicker
             .AnchorRectPx = ResolveCalendarAnchorBoundsPx(boundsPx),
             .InitialBoundsPx = boundsPx,
             .AvailableBoundsPx = ResolveAvailableBoundsPx(boundsPx),
-            .RequestedPresentation = DRAVOLIOFloatPresentationProfiles.DropDownList()
+            .RequestedPresentation = DRAVOLIOFloatPresentationProfiles.DropDownList(),
+            .OnClosed = Sub(args As DRAVOLIOFloatClosedEventArgs) If Not IsCurrentCalendarHandleOpen() Then CloseCalendarSafe()
         }
 
         Return runtime.Show(request)

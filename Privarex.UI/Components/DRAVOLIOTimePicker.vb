@@ -684,7 +684,8 @@ Public NotInheritable Class DRAVOLIOTimePicker
             .AnchorRectPx = ResolveClockAnchorBoundsPx(boundsPx),
             .InitialBoundsPx = boundsPx,
             .AvailableBoundsPx = ResolveAvailableBoundsPx(boundsPx),
-            .RequestedPresentation = DRAVOLIOFloatPresentationProfiles.DropDownList()
+            .RequestedPresentation = DRAVOLIOFloatPresentationProfiles.DropDownList(),
+            .OnClosed = Sub(args As DRAVOLIOFloatClosedEventArgs) If Not IsCurrentClockHandleOpen() Then CloseClockSafe()
         }
         Return runtime.Show(request)
     End Function
