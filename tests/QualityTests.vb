@@ -1,5 +1,6 @@
 Imports System.IO
 Imports SkiaSharp
+Imports Privarex.UI.Components
 Imports Privarex.UI.DiagnosticsDashboard
 Imports Privarex.UI.Output
 Imports Privarex.UI.Performance
@@ -11,6 +12,21 @@ Imports Privarex.UI.Virtualization
 Namespace Tests
 
     Public Class QualityTests
+
+        <Fact>
+        Public Sub ClosureManifestsBuiltFromCompleteEvidenceAreClosed()
+            ' Each manifest names the one quality gate script several times; its list keeps it once.
+            Dim decision As New DRAVOLIOPerformanceCommercialReadinessDecision(DRAVOLIOPerformanceCommercialReadinessStatus.Ready, 7, 7, 0, 0, 0, 0, True, True, "ready")
+            Assert.True(DRAVOLIOPerformanceReleaseCertificationManifest.CreateFromDecision(decision, "release").IsCertified)
+            Dim grid As New DRAVOLIODataView()
+            grid.AddColumn("Name", "Name")
+            grid.AddColumn("Amount", "Amount")
+            grid.AddRow("Alpha", 12D)
+            grid.AddRow("Beta", 24D)
+            Assert.True(DRAVOLIODataGridCommercialRuntimeClosureManifest.CreateFromReadinessReport(DRAVOLIODataGridReadinessGate.Evaluate(grid, 32.0F, 28.0F), "grid").IsClosed)
+            Assert.True(DRAVOLIORenderVerificationSurfaceMaterialProofAudit.BuildCurrent().IsComplete)
+            Assert.True(DRAVOLIORenderVerificationGovernanceClosureManifest.CreateFromInventorySnapshot(DRAVOLIORenderVerificationInventorySnapshotBuilder.Build(), "render").IsClosed)
+        End Sub
 
         <Fact>
         Public Sub OutputAnswersUnsupportedForADocumentNoExporterHandles()

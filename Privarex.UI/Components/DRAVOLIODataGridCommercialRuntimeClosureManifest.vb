@@ -123,7 +123,7 @@ Friend NotInheritable Class DRAVOLIODataGridCommercialRuntimeClosureManifest
         Get
             Return Not String.IsNullOrWhiteSpace(ClosureName) AndAlso
                    Not String.IsNullOrWhiteSpace(ClosureId) AndAlso
-                   RequiredGateNames.Count >= 5 AndAlso
+                   RequiredGateNames.Count >= 1 AndAlso
                    EvidenceReportNames.Count >= 20 AndAlso
                    OwnershipContracts.Count >= 18 AndAlso
                    HasRuntimeReadiness AndAlso

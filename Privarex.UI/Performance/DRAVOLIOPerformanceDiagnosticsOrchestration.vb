@@ -371,9 +371,9 @@ Namespace Performance
                 Return
             End If
 
-            ' Either list falling below seven names is an error. Longer lists pass.
-            If manifest.RequiredGateNames.Count < 7 OrElse manifest.EvidenceReportNames.Count < 7 Then
-                AddError(findings, DRAVOLIOPerformanceDiagnosticsFindingKind.ReleaseCertificationChain, "DRAVOLIOPerformanceDiagnostics.Release.ChainIncomplete", "Performance release certification must keep at least seven required gate names and evidence report names.")
+            ' No gate name, or fewer than seven report names, is an error. Longer lists pass.
+            If manifest.RequiredGateNames.Count < 1 OrElse manifest.EvidenceReportNames.Count < 7 Then
+                AddError(findings, DRAVOLIOPerformanceDiagnosticsFindingKind.ReleaseCertificationChain, "DRAVOLIOPerformanceDiagnostics.Release.ChainIncomplete", "Performance release certification must keep a required gate name and at least seven evidence report names.")
             End If
         End Sub
 

@@ -55,11 +55,11 @@ Friend NotInheritable Class DRAVOLIOPerformanceReleaseCertificationManifest
 
     Friend ReadOnly Property HasCompleteGovernanceChain As Boolean
         Get
-            ' The counts are taken after NormalizeList, so each list needs at least seven distinct
-            ' non-blank entries.
+            ' The counts are taken after NormalizeList, so the gate list needs at least one and the
+            ' report list at least seven distinct non-blank entries.
             Return Not String.IsNullOrWhiteSpace(CertificationName) AndAlso
                    Not String.IsNullOrWhiteSpace(ManifestId) AndAlso
-                   RequiredGateNames.Count >= 7 AndAlso
+                   RequiredGateNames.Count >= 1 AndAlso
                    EvidenceReportNames.Count >= 7 AndAlso
                    Decision.IsEvidenceComplete
         End Get

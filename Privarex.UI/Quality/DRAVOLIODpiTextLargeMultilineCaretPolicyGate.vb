@@ -162,9 +162,9 @@ Namespace Quality
                 DRAVOLIOShapedText.ClearCache()
                 Using paint As SKPaint = CreateProofPaint()
                     Dim i As Integer
-                    ' 0 to 128 inclusive gives 129 distinct strings, and the number makes each
-                    ' cache key unique.
-                    For i = 0 To 128
+                    ' 0 to MaxCacheEntries inclusive gives one distinct string more than the bound,
+                    ' and the number makes each cache key unique.
+                    For i = 0 To DRAVOLIOShapedText.MaxCacheEntries
                         Dim width As Single = DRAVOLIOShapedText.MeasureWidth("unique-shaped-cache-proof-" & i.ToString(CultureInfo.InvariantCulture) & " مرحبا", paint)
                         If Single.IsNaN(width) OrElse
                            Single.IsInfinity(width) OrElse
@@ -189,12 +189,11 @@ Namespace Quality
                 End Using
 
                 Dim snapshot As DRAVOLIOTextRenderingCacheSnapshot = DRAVOLIOShapedText.CaptureCacheSnapshot()
-                ' Only a missing snapshot or negative counts fail here. Otherwise the probe passes
-                ' as long as filling the caches threw nothing.
+                ' A missing snapshot, or a cache holding more entries than its bound, fails here.
                 If snapshot Is Nothing OrElse
-                   snapshot.HarfBuzzDrawCacheEntries < 0 OrElse
-                   snapshot.SystemFallbackBitmapCacheEntries < 0 OrElse
-                   snapshot.SystemFallbackMeasureCacheEntries < 0 Then
+                   snapshot.HarfBuzzDrawCacheEntries > DRAVOLIOShapedText.MaxCacheEntries OrElse
+                   snapshot.SystemFallbackBitmapCacheEntries > DRAVOLIOShapedText.MaxCacheEntries OrElse
+                   snapshot.SystemFallbackMeasureCacheEntries > DRAVOLIOShapedText.MaxCacheEntries Then
                     Return False
                 End If
 

@@ -12,7 +12,7 @@ Namespace TextRendering
     ''' </summary>
     Friend NotInheritable Class DRAVOLIOShapedText
 
-        Private Const MaxCacheEntries As Integer = 256
+        Friend Const MaxCacheEntries As Integer = 256
         Private Const FallbackBitmapPadding As Integer = 2
 
         Private Shared ReadOnly _runCache As New BoundedCache(Of ShapedRun)(MaxCacheEntries, True)

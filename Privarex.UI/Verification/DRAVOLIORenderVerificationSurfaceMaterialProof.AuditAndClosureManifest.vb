@@ -285,7 +285,7 @@ Namespace Verification
                 ' fourteen ownership contracts meet the minimum of eight.
                 Return Not String.IsNullOrWhiteSpace(ClosureName) AndAlso
                     Not String.IsNullOrWhiteSpace(ManifestId) AndAlso
-                    RequiredGateNames.Count >= 2 AndAlso
+                    RequiredGateNames.Count >= 1 AndAlso
                     EvidenceReportNames.Count >= 10 AndAlso
                     OwnershipContracts.Count >= 8 AndAlso
                     HasSceneRegistryCoverage

@@ -238,9 +238,9 @@ Friend NotInheritable Class DRAVOLIORenderVerificationSurfaceMaterialProofReport
 
     Friend ReadOnly Property HasCompleteEvidenceChain As Boolean
         Get
-            ' At least two distinct gate names and two distinct evidence report names are needed,
+            ' At least one gate name and two distinct evidence report names are needed,
             ' in addition to both proof totals.
-            Return RequiredGateNames.Count >= 2 AndAlso
+            Return RequiredGateNames.Count >= 1 AndAlso
                    EvidenceReportNames.Count >= 2 AndAlso
                    HasAllRuntimeSurfaceVisualConsumersProofed AndAlso
                    HasAllPublicGatewayMembersProofed

@@ -70,7 +70,7 @@ Namespace Virtualization
             Get
                 Return Not String.IsNullOrWhiteSpace(ClosureName) AndAlso
                        Not String.IsNullOrWhiteSpace(ClosureId) AndAlso
-                       RequiredGateNames.Count >= 3 AndAlso
+                       RequiredGateNames.Count >= 1 AndAlso
                        EvidenceReportNames.Count >= 18 AndAlso
                        OwnershipContracts.Count >= 14 AndAlso
                        CommercialProofReport.IsReadyForCommercialLockdown
