@@ -406,6 +406,52 @@ Namespace Tests
                 End Sub)
         End Sub
 
+        <Fact>
+        Public Sub CommandPickedUnderMoreReachesItsHiddenMenusHandler()
+            ConsumerAppTests.WithWindow(
+                Sub(app, window)
+                    Dim ran As String = Nothing
+                    Dim bar = window.Controls.AddMenuBar()
+                    For i = 1 To 12
+                        Dim id = "command." & i
+                        bar.AddMenu("Menu" & i.ToString("00") & " Preferences", Sub(m) m.AddAction("Run", id), Sub(c) ran = c)
+                    Next
+                    Dim painted = Date.UtcNow.AddMilliseconds(300)
+                    ConsumerAppTests.PumpUntil(Function() Date.UtcNow >= painted)
+
+                    ' Six menus fit, and More follows them about 880 from the left; its first
+                    ' entry is the seventh menu.
+                    Click(window, 880, bar.BoundsLogical.MidY)
+                    For Each key In {Keys.Down, Keys.Right, Keys.Down, Keys.Enter}
+                        Send(window, "OnKeyDown", New KeyEventArgs(key))
+                    Next
+                    Assert.Equal("command.7", ran)
+                End Sub)
+        End Sub
+
+        <Fact>
+        Public Sub RightToLeftMenuBarPutsTheFirstMenuAtTheRight()
+            Dim culture = Threading.Thread.CurrentThread.CurrentUICulture
+            Threading.Thread.CurrentThread.CurrentUICulture = New Globalization.CultureInfo("ar-SA")
+            Try
+                ConsumerAppTests.WithWindow(
+                    Sub(app, window)
+                        Dim ran As String = Nothing
+                        Dim bar = window.Controls.AddMenuBar(Sub(b) b.AddMenu("File", Sub(m) m.AddAction("Open", "file.open")).AddMenu("Edit", Sub(m) m.AddAction("Undo", "edit.undo")).OnCommand(Sub(c) ran = c))
+                        Dim painted = Date.UtcNow.AddMilliseconds(300)
+                        ConsumerAppTests.PumpUntil(Function() Date.UtcNow >= painted)
+
+                        Click(window, bar.BoundsLogical.Right - 24, bar.BoundsLogical.MidY)
+                        Send(window, "OnKeyDown", New KeyEventArgs(Keys.Down))
+                        Send(window, "OnKeyDown", New KeyEventArgs(Keys.Enter))
+                        Assert.Equal("file.open", ran)
+                    End Sub)
+            Finally
+                Threading.Thread.CurrentThread.CurrentUICulture = culture
+                Localization.DRAVOLIOLocalization.SynchronizeRuntimeEnvironmentWithCurrentThread("test", False)
+            End Try
+        End Sub
+
     End Class
 
 End Namespace

@@ -550,9 +550,6 @@ Namespace Components
             For index As Integer = 0 To _menus.Count - 1
                 order.Add(index)
             Next
-            If isRtl Then
-                order.Reverse()
-            End If
             Return order
         End Function
 
@@ -642,7 +639,7 @@ Namespace Components
         ''' <summary>
         ''' Runs on every render before slots are placed, so hit testing always uses the latest
         ''' layout and anything not drawn this time cannot be hit. The overflow command map is
-        ''' cleared too, so it holds only what an overflow open has built since the last render.
+        ''' kept, so commands from an open More popup still reach their menu's handler.
         ''' </summary>
         Private Sub ResetRenderedMenuBounds()
             For Each entry As MenuEntry In _menus
@@ -650,7 +647,6 @@ Namespace Components
             Next
             _overflowBoundsPx = SKRect.Empty
             _overflowMenuIndices.Clear()
-            _overflowCommandOwnerById.Clear()
         End Sub
 
         Private Sub DrawMenuItem(ByVal canvas As SKCanvas, ByVal ctx As DRAVOLIOThemeContext, _
