@@ -29,6 +29,11 @@ Namespace Tests
         End Sub
 
         <Fact>
+        Public Sub DpiTextAndCaretGatePassesWithItsCachesWithinTheirBound()
+            Assert.True(Privarex.UI.Quality.DRAVOLIODpiTextLargeMultilineCaretPolicyGate.Passes())
+        End Sub
+
+        <Fact>
         Public Sub OutputAnswersUnsupportedForADocumentNoExporterHandles()
             Dim result As DRAVOLIOOutputResult = DRAVOLIOOutputProductRuntime.Export(
                 New DRAVOLIOOutputRequest(DRAVOLIOOutputArtifactKind.Document, DRAVOLIOOutputFormat.Pdf, DRAVOLIOOutputTarget.Memory(), Nothing), "test")

@@ -103,7 +103,7 @@ Namespace Quality
         Private Shared Function ProbeComplexCaretRoundTrip() As Boolean
             Try
                 Using paint As SKPaint = CreateProofPaint()
-                    Const joinedText As String = "é مرحبا"
+                    Const joinedText As String = "e" & ChrW(&H301) & " مرحبا"
                     Dim joinedXs() As Single = DRAVOLIOShapedText.BuildCaretXs(joinedText, paint, 0.0F, False)
                     ' Index 1 must sit at the same x as index 0 (within 0.01), so no separate
                     ' caret stop is placed between the first two text units. In left-to-right mode
