@@ -306,6 +306,30 @@ Namespace Tests
         End Sub
 
         <Fact>
+        Public Sub SelectedTabShadesTheGapBesideIt()
+            ConsumerAppTests.WithWindow(
+                Sub(app, window)
+                    Dim selected = window.Controls.AddTabControl(Sub(t) t.WithTab("Tab").WithTab("Tab"))
+                    Dim none = window.Controls.AddTabControl(Sub(t) t.WithTab("Tab").WithTab("Tab").WithSelectedIndex(-1))
+                    window.Controls.LayoutPage(Sub(page)
+                                                   page.FullWidth(selected)
+                                                   page.FullWidth(none)
+                                               End Sub)
+                    Dim frame As SKBitmap = Nothing
+                    Dim host = window.OwnerForm.Controls.OfType(Of SkiaSharp.Views.Desktop.SKGLControl)().Single()
+                    AddHandler host.PaintSurface, Sub(sender, e) frame = SKBitmap.FromImage(e.Surface.Snapshot())
+                    window.RefreshNow()
+                    Assert.True(ConsumerAppTests.PumpUntil(Function() frame IsNot Nothing))
+
+                    ' Two equal tabs leave a gap in the middle; the selected first tab's shadow darkens it.
+                    Dim x = CInt(selected.BoundsLogical.MidX * window.Dpi)
+                    Dim shaded = frame.GetPixel(x, CInt(selected.BoundsLogical.MidY * window.Dpi))
+                    Dim plain = frame.GetPixel(x, CInt(none.BoundsLogical.MidY * window.Dpi))
+                    Assert.True(CInt(plain.Red) - shaded.Red >= 3)
+                End Sub)
+        End Sub
+
+        <Fact>
         Public Sub ChartLegendShowsAnItemSelectedBeforeItsFirstPaint()
             ConsumerAppTests.WithWindow(
                 Sub(app, window)

@@ -22,7 +22,7 @@ Namespace Components
             DRAVOLIOArchitectureRuntime.ResolveContractOrThrow(GetType(DRAVOLIOTabControl))
 
         Private Shared ReadOnly _tabItemContract As DRAVOLIOResolvedComponentContract =
-            DRAVOLIOArchitectureRuntime.ResolveContractOrThrow(GetType(DRAVOLIOTabControl))
+            DRAVOLIOArchitectureRuntime.ResolveContractOrThrow(GetType(DRAVOLIOTabItemContract))
 
         ''' <summary>
         ''' Both painters are required and are held for the renderer's lifetime. Passing Nothing
@@ -408,6 +408,16 @@ Namespace Components
             Return CByte(v)
         End Function
 
+    End Class
+
+    ''' <summary>
+    ''' Architectural component for one tab item; the type is the key for the item contract.
+    ''' </summary>
+    Friend NotInheritable Class DRAVOLIOTabItemContract
+        Implements IMASArchitecturalComponent
+
+        Private Sub New()
+        End Sub
     End Class
 
 End Namespace
