@@ -124,6 +124,20 @@ Namespace Tests
             Send(window, "OnMouseUp", at)
         End Sub
 
+        ''' <summary>
+        ''' Repaints the window and returns the frame it drew.
+        ''' </summary>
+        Private Shared Function PaintedFrame(window As DRAVOLIOApplicationWindow) As SKBitmap
+            Dim frame As SKBitmap = Nothing
+            Dim host = window.OwnerForm.Controls.OfType(Of SkiaSharp.Views.Desktop.SKGLControl)().Single()
+            Dim grab As EventHandler(Of SkiaSharp.Views.Desktop.SKPaintGLSurfaceEventArgs) = Sub(sender, e) frame = SKBitmap.FromImage(e.Surface.Snapshot())
+            AddHandler host.PaintSurface, grab
+            window.RefreshNow()
+            Assert.True(ConsumerAppTests.PumpUntil(Function() frame IsNot Nothing))
+            RemoveHandler host.PaintSurface, grab
+            Return frame
+        End Function
+
         <Fact>
         Public Sub DayPickedInTheCalendarClosesThePopup()
             ConsumerAppTests.WithWindow(
@@ -199,14 +213,9 @@ Namespace Tests
                     Dim datePicker = window.Controls.AddDatePicker(New Date(2024, 5, 10))
                     Dim timePicker = window.Controls.AddTimePicker(New TimeSpan(9, 30, 0))
                     window.Controls.LayoutPage(Sub(page) page.FullWidth(datePicker).FullWidth(timePicker))
-                    Dim frame As SKBitmap = Nothing
-                    Dim host = window.OwnerForm.Controls.OfType(Of SkiaSharp.Views.Desktop.SKGLControl)().Single()
-                    AddHandler host.PaintSurface, Sub(sender, e) frame = SKBitmap.FromImage(e.Surface.Snapshot())
                     ' The pixels across a field's left edge, where a focused field draws its ring.
                     Dim edge = Function(picker As DRAVOLIOControlBase) As String
-                                   frame = Nothing
-                                   window.RefreshNow()
-                                   ConsumerAppTests.PumpUntil(Function() frame IsNot Nothing)
+                                   Dim frame = PaintedFrame(window)
                                    Return String.Join(" ", From dx In Enumerable.Range(-2, 5)
                                                            Select frame.GetPixel(CInt(picker.BoundsLogical.Left * window.Dpi) + dx, CInt(picker.BoundsLogical.MidY * window.Dpi)))
                                End Function
@@ -325,11 +334,7 @@ Namespace Tests
                 Sub(app, window)
                     Dim callout = window.Controls.AddCallout("Saved", "Your changes are stored.")
                     window.Controls.LayoutPage(Sub(page) page.FullWidth(callout))
-                    Dim frame As SKBitmap = Nothing
-                    Dim host = window.OwnerForm.Controls.OfType(Of SkiaSharp.Views.Desktop.SKGLControl)().Single()
-                    AddHandler host.PaintSurface, Sub(sender, e) frame = SKBitmap.FromImage(e.Surface.Snapshot())
-                    window.RefreshNow()
-                    Assert.True(ConsumerAppTests.PumpUntil(Function() frame IsNot Nothing))
+                    Dim frame = PaintedFrame(window)
 
                     ' The card's lower edge is shaded darker than the page below it, away from the text.
                     Dim x = CInt((callout.BoundsLogical.Right - 40) * window.Dpi)
@@ -349,11 +354,7 @@ Namespace Tests
                                                    page.FullWidth(selected)
                                                    page.FullWidth(none)
                                                End Sub)
-                    Dim frame As SKBitmap = Nothing
-                    Dim host = window.OwnerForm.Controls.OfType(Of SkiaSharp.Views.Desktop.SKGLControl)().Single()
-                    AddHandler host.PaintSurface, Sub(sender, e) frame = SKBitmap.FromImage(e.Surface.Snapshot())
-                    window.RefreshNow()
-                    Assert.True(ConsumerAppTests.PumpUntil(Function() frame IsNot Nothing))
+                    Dim frame = PaintedFrame(window)
 
                     ' Two equal tabs leave a gap in the middle; the selected first tab's shadow darkens it.
                     Dim x = CInt(selected.BoundsLogical.MidX * window.Dpi)
