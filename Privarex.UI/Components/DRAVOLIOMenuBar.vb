@@ -407,7 +407,7 @@ Namespace Components
         Private Function BuildMenuRenderSlots(ByVal ctx As DRAVOLIOThemeContext, ByVal content As SKRect,
                                               ByVal dpi As Single, ByVal isRtl As Boolean,
                                               ByVal metrics As List(Of MenuItemMetric)) As List(Of MenuRenderSlot)
-            Dim visualOrder = BuildVisualOrder(isRtl)
+            Dim visualOrder = BuildVisualOrder()
             Dim naturalPaddingPx As Single = 13.0F * dpi
             Dim naturalGapPx As Single = 3.0F * dpi
 
@@ -545,7 +545,7 @@ Namespace Components
             Return New SKRect(content.Right - width, content.Top, content.Right, content.Bottom)
         End Function
 
-        Private Function BuildVisualOrder(ByVal isRtl As Boolean) As List(Of Integer)
+        Private Function BuildVisualOrder() As List(Of Integer)
             Dim order As New List(Of Integer)(_menus.Count)
             For index As Integer = 0 To _menus.Count - 1
                 order.Add(index)
