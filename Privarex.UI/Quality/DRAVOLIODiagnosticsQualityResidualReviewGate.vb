@@ -228,8 +228,8 @@ Friend NotInheritable Class DRAVOLIODiagnosticsQualityResidualReviewGate
                                   Not insideAfterScope.ThrowOnLifecycleBreakingException AndAlso
                                   Not insideAfterScope.TraceRepeatedBoundaryExceptions
 
-            ' The baseline is reapplied before any early return, so a failed check does not leave
-            ' strictness switched off.
+            ' The baseline is reapplied here so the check below can read it back; Finally reapplies
+            ' it on the other exits.
             DRAVOLIOExceptionSilencer.ApplyStrictnessSnapshot(before)
 
             If Not restoredInsideScope Then
